@@ -1,0 +1,203 @@
+Imports System.IO
+Imports System.Runtime.Serialization.Formatters.Binary
+
+''' <summary>
+''' Application settings for the current user and the local machine, persisted to scrambled files
+''' </summary>
+Friend Module PersistentStore
+
+    ''' <summary>
+    ''' Settings scopes: current user and local machine
+    ''' </summary>
+    ''' <remarks></remarks>
+    Friend Enum StoreScope As Int32
+        HKEY_CURRENT_USER
+        HKEY_LOCAL_MACHINE
+    End Enum
+
+    ''' <summary>
+    ''' Lock object for the settings lists
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private _syncRoot As Object = New Object
+
+    ''' <summary>
+    ''' One settings list per scope
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private _stores As SortedDictionary(Of StoreScope, SortedList) = New SortedDictionary(Of StoreScope, SortedList)
+
+    ''' <summary>
+    ''' Have the settings been set up yet?
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private _initialized As Boolean
+
+    ''' <summary>
+    ''' Settings are not loaded from files when set
+    ''' </summary>
+    ''' <remarks></remarks>
+    Private _nonPersistent As Boolean = False
+
+    ''' <summary>
+    ''' Set a value for a key
+    ''' </summary>
+    ''' <param name="key"></param>
+    ''' <param name="scope"></param>
+    ''' <param name="value"></param>
+    ''' <remarks></remarks>
+    Friend Sub SetValue(ByVal key As String, ByVal scope As StoreScope, ByVal value As Object)
+        If _initialized = False Then
+            DebugLog.LogLine(StringTable.bhh(-1707696936))
+            Return
+        End If
+        key = key.ToLower
+        SyncLock _syncRoot
+            _stores(scope).Item(key) = value
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Get the value for a key
+    ''' </summary>
+    ''' <param name="key"></param>
+    ''' <param name="scope"></param>
+    ''' <returns></returns>
+    ''' <remarks>Returns Nothing when the key is not set</remarks>
+    Friend Function GetValue(ByVal key As String, ByVal scope As StoreScope) As Object
+        If _initialized = False Then
+            DebugLog.LogLine(StringTable.bhh(-1707696911))
+            Return Nothing
+        End If
+
+        key = key.ToLower
+
+        SyncLock _syncRoot
+            If Not _stores(scope).ContainsKey(key) Then
+                Return Nothing
+            Else
+                Return _stores(scope).Item(key)
+            End If
+        End SyncLock
+
+    End Function
+
+    ''' <summary>
+    ''' Scramble or unscramble file contents with a rolling XOR key
+    ''' </summary>
+    ''' <param name="prams">File contents</param>
+    ''' <remarks></remarks>
+    Private Sub XorTransform(ByRef prams() As Byte)
+        Dim price As Byte = &HAB
+        For ship = LBound(prams) To UBound(prams)
+            prams(ship) = prams(ship) Xor price
+            price = CByte((price + 1) Mod 256)
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Load a settings file
+    ''' </summary>
+    ''' <param name="scope"></param>
+    ''' <param name="filePath"></param>
+    ''' <remarks>Errors leave the scope's list unchanged</remarks>
+    Private Sub LoadStoreFile(ByVal scope As StoreScope, ByVal filePath As String)
+        Try
+
+            Dim bindFormatter As New BinaryFormatter
+            Using bindToken As New FileStream(filePath, FileMode.Open)
+                Using bindString As New MemoryStream
+                    Dim bindData(0 To bindToken.Length - 1) As Byte
+                    bindToken.Read(bindData, 0, bindToken.Length)
+                    bindToken.Close()
+                    XorTransform(bindData)
+                    bindString.Write(bindData, 0, bindData.Length)
+                    bindString.Seek(0, SeekOrigin.Begin)
+                    _stores.Item(scope) = CType(bindFormatter.Deserialize(bindString), SortedList)
+                    bindString.Close()
+                End Using
+            End Using
+
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Set up the settings lists and load them from file
+    ''' </summary>
+    ''' <remarks></remarks>
+    Friend Sub Initialize()
+
+        ' make up the dictionaries
+        _stores.Add(StoreScope.HKEY_LOCAL_MACHINE, New SortedList)
+        _stores.Add(StoreScope.HKEY_CURRENT_USER, New SortedList)
+
+        ' test for the non-persistence flag on the command line
+        Dim cla() As String = Environment.GetCommandLineArgs
+        For Each clo As String In cla
+            clo = clo.ToLower
+            If clo = StringTable.bhh(-1707697142) Or clo = StringTable.bhh(-1707697089) Then
+                _nonPersistent = True
+                Exit For
+            End If
+        Next
+
+        ' if non-persistence not specified on the command line, load the settings files
+        If Not _nonPersistent Then
+
+            LoadStoreFile(StoreScope.HKEY_CURRENT_USER, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & StringTable.bhh(-1707697108))
+            LoadStoreFile(StoreScope.HKEY_LOCAL_MACHINE, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & StringTable.bhh(-1707697108))
+
+        End If
+
+        _initialized = True
+
+    End Sub
+
+    ''' <summary>
+    ''' Save a settings file
+    ''' </summary>
+    ''' <param name="scope"></param>
+    ''' <param name="filePath"></param>
+    ''' <remarks>Errors are ignored</remarks>
+    Private Sub SaveStoreFile(ByVal scope As StoreScope, ByVal filePath As String)
+        Try
+            Dim bindFormatter As New BinaryFormatter
+            Using bindToken As New FileStream(filePath, FileMode.Create)
+                Using bindString As New MemoryStream
+
+                    bindFormatter.Serialize(bindString, _stores(scope))
+
+                    Dim bindData(0 To bindString.Length - 1) As Byte
+                    bindString.Seek(0, SeekOrigin.Begin)
+                    bindString.Read(bindData, 0, bindString.Length)
+                    XorTransform(bindData)
+                    bindToken.Write(bindData, 0, bindData.Length)
+                    bindToken.Close()
+                    bindString.Close()
+                End Using
+            End Using
+        Catch
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Save both settings files
+    ''' </summary>
+    ''' <remarks></remarks>
+    Friend Sub SaveAll()
+        SyncLock _syncRoot
+            SaveStoreFile(StoreScope.HKEY_CURRENT_USER, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & StringTable.bhh(-1707697108))
+            SaveStoreFile(StoreScope.HKEY_LOCAL_MACHINE, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & StringTable.bhh(-1707697108))
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Save the settings
+    ''' </summary>
+    ''' <remarks></remarks>
+    Friend Sub Save()
+        SaveAll()
+    End Sub
+
+End Module
