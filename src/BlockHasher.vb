@@ -19,7 +19,7 @@ Friend Module BlockHasher
 
             ' While pj flags the buffer, reread 6144 further on, at most three times; after that
             ' the last read is used anyway.
-            While retries < 3 And BufferUtil.pj(sector.Bytes)
+            While retries < 3 And BufferUtil.IsAllZeros(sector.Bytes)
                 mediaCoordinate += 6144L
                 job.Volume.me(mediaCoordinate, sector)
                 retries += 1

@@ -721,7 +721,7 @@ Module ClusterBuilder
 
                 For i = 0 To EntryCodec.agp - 1
 
-                    go.AddChild(New LayoutXml.Segment(0, EntryCodec.ago.Item(i).mf(), EntryCodec.ago.Item(i)))
+                    go.AddChild(New LayoutXml.Segment(0, EntryCodec.ago(i).mf(), EntryCodec.ago(i)))
 
                 Next
 

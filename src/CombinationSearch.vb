@@ -34,7 +34,7 @@ Partial Friend Module CombinationSearch
         ParseLayout(resolved, groups, pairs)
         ReportStatus("storage space layout written", groups.Count, pairs.Count, Now.Subtract(started).TotalSeconds)
 
-        If CancelState.Cancelled Then
+        If CancelState.bhz Then
             Return False
         End If
 
@@ -59,7 +59,7 @@ Partial Friend Module CombinationSearch
                 If CheckGroup(groups(groupIndex), 1) Then
                     Return True
                 End If
-                If CancelState.Cancelled Then
+                If CancelState.bhz Then
                     Return False
                 End If
             Next
@@ -69,7 +69,7 @@ Partial Friend Module CombinationSearch
                     Return True
                 End If
 
-                If CancelState.Cancelled Then
+                If CancelState.bhz Then
                     Return False
                 End If
             Next
@@ -80,7 +80,7 @@ Partial Friend Module CombinationSearch
                     Return True
                 End If
 
-                If CancelState.Cancelled Then
+                If CancelState.bhz Then
                     Return False
                 End If
             Next
@@ -90,7 +90,7 @@ Partial Friend Module CombinationSearch
                 If CheckGroup(groups(groupIndex), 1) Then
                     Return True
                 End If
-                If CancelState.Cancelled Then
+                If CancelState.bhz Then
                     Return False
                 End If
             Next
@@ -105,7 +105,7 @@ Partial Friend Module CombinationSearch
                 If CheckGroup(groups(groupIndex), attempt) Then
                     Return True
                 End If
-                If CancelState.Cancelled Then
+                If CancelState.bhz Then
                     Return False
                 End If
             Next
@@ -126,7 +126,7 @@ Partial Friend Module CombinationSearch
             Bits.Unpack(pair.SecondRef, catalogIndex, diskOffset)
             Dim match As Sources.Context = Nothing
             For diskIndex As Integer = 0 To _disks.Count - 1
-                If CancelState.Cancelled Then
+                If CancelState.bhz Then
                     Return False
                 End If
                 If OverlapChecker.CheckMemberOverlap(frame._children(memberIndex), memberOffset, _disks(diskIndex), diskOffset) Then
@@ -169,7 +169,7 @@ Partial Friend Module CombinationSearch
             ' the first disk of a matching pair is recorded.
             For first As Integer = 0 To _disks.Count - 1
                 For second As Integer = first + 1 To _disks.Count - 1
-                    If CancelState.Cancelled Then
+                    If CancelState.bhz Then
                         Return False
                     End If
 
@@ -221,7 +221,7 @@ Partial Friend Module CombinationSearch
         ' one of them.
         EntropyAnalyzer.AnalyzeAll(_disks, New List(Of Long)(offsets), _columnHints)
 
-        If CancelState.Cancelled Then
+        If CancelState.bhz Then
             Return False
         End If
 
@@ -331,7 +331,7 @@ Partial Friend Module CombinationSearch
             Next
 
             Dim order(columns.Count - 1) As Integer
-            If CancelState.Cancelled Then
+            If CancelState.bhz Then
                 Return False
             End If
             If TryOrder(columns, order, 0, New List(Of Sources.Context)) Then
@@ -377,7 +377,7 @@ Partial Friend Module CombinationSearch
     ''' each column, and the caller reads the candidates from it.
     ''' </summary>
     Private Function TryOrder(ByVal columns As List(Of List(Of SearchCandidate)), ByRef order() As Integer, ByVal position As Integer, ByVal used As List(Of Sources.Context)) As Boolean
-        If CancelState.Cancelled Then
+        If CancelState.bhz Then
             Return False
         End If
         If position < order.Length Then
@@ -418,7 +418,7 @@ Partial Friend Module CombinationSearch
             ' table may have at most about 5 percent. A wrong order is usually rejected by the
             ' cheapest stage.
             For index As Integer = 10 To 19
-                If CancelState.Cancelled Then
+                If CancelState.bhz Then
                     Return False
                 End If
                 Dim parity As Integer = 0
@@ -434,7 +434,7 @@ Partial Friend Module CombinationSearch
             If Not mismatch Then
                 Dim errors As Integer = 0
                 For index As Integer = 256 * 1024 To 256 * 1024 + 1023
-                    If CancelState.Cancelled Then
+                    If CancelState.bhz Then
                         Return False
                     End If
                     Dim parity As Integer = 0
@@ -455,7 +455,7 @@ Partial Friend Module CombinationSearch
             If Not mismatch Then
                 Dim errors As Integer = 0
                 For index As Integer = 0 To 16 * 1024 * 1024 - 1
-                    If CancelState.Cancelled Then
+                    If CancelState.bhz Then
                         Return False
                     End If
                     Dim parity As Integer = 0

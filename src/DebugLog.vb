@@ -30,7 +30,7 @@ Friend Module DebugLog
 #Region " Logging functions "
 
 
-    Friend Sub LogFormat(ByVal format As String, ByVal arg1 As Object, ByVal arg2 As Object, ByVal arg3 As Object, ByVal arg4 As Object, ByVal arg5 As Object, ByVal arg6 As Object, ByVal arg7 As Object, ByVal arg8 As Object, ByVal arg9 As Object)
+    Friend Sub LogFormat(ByVal format As String, ByVal arg1 As Object, Optional ByVal arg2 As Object = Nothing, Optional ByVal arg3 As Object = Nothing, Optional ByVal arg4 As Object = Nothing, Optional ByVal arg5 As Object = Nothing, Optional ByVal arg6 As Object = Nothing, Optional ByVal arg7 As Object = Nothing, Optional ByVal arg8 As Object = Nothing, Optional ByVal arg9 As Object = Nothing)
 
         ' This is checked before String.Format, so formatting costs nothing when logging is off.
         If Not loggingIsActive Then

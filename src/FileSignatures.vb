@@ -469,9 +469,9 @@ Friend Module FileSignatures
     End Function
 
     Friend Sub RunFromCommandLine()
-        Dim args(MyServices2.GetSecondaryInstance().CommandLineArgs.Count - 1) As String
-        For i As Integer = 0 To (MyServices2.GetSecondaryInstance().CommandLineArgs.Count - 1)
-            args(i) = MyServices2.GetSecondaryInstance().CommandLineArgs(i).ToLower().Trim().Remove(0, 1)
+        Dim args(My.Application.CommandLineArgs.Count - 1) As String
+        For i As Integer = 0 To (My.Application.CommandLineArgs.Count - 1)
+            args(i) = My.Application.CommandLineArgs(i).ToLower().Trim().Remove(0, 1)
             Continue For
         Next
         Dim definitionsFile As String = String.Empty
@@ -502,7 +502,7 @@ Friend Module FileSignatures
         EntryCodec.agj(0).Add(allRule)
         BuildSignatureTables()
         DebugLog.LogLine(StringTable.bhh(-1707699380))
-        MyServices2.GetFormsHolder().tl().Hide()
+        My.Forms.SplashScreen.Hide()
         If IO.Directory.Exists(targetFolder) = False Then Exit Sub
         ScanDirectory(New System.IO.DirectoryInfo(targetFolder))
         DebugLog.LogLine(StringTable.bhh(-1707699344))

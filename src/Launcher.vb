@@ -6,7 +6,7 @@ Module Launcher
     ''' Shows tl topmost for about two seconds before the main dialog. Session.rc and Session.rd
     ''' bracket the dialog.
     ''' </summary>
-    <STAThread()> Public Sub StartApplication()
+    <STAThread()> Public Sub Main()
 
         Application.EnableVisualStyles()
         AppConfig.atp("Select three disks as pool members to add to list")
@@ -18,9 +18,9 @@ Module Launcher
         AppConfig.atj(deviceCount.ToString)
         AppConfig.aul()
 
-        MyServices2.GetFormsHolder.tl.TopMost = True
+        My.Forms.SplashScreen.TopMost = True
         Dim startTime As DateTime = Now
-        MyServices2.GetFormsHolder.tl.Show()
+        My.Forms.SplashScreen.Show()
         Session.rc()
 
         ' DoEvents keeps tl painting during the wait.
@@ -30,7 +30,7 @@ Module Launcher
             Threading.Thread.Sleep(100)
         Loop Until Now.Subtract(startTime).TotalSeconds >= 2
 
-        MyServices2.GetFormsHolder.tk.ShowDialog()
+        My.Forms.MainWnd.ShowDialog()
         Session.rd()
         Application.Exit()
 

@@ -826,7 +826,7 @@ Friend Module LayoutXml
             End Select
 
             Dim pattern As String = StringTable.bhh(-1707685800)
-            Return String.Format(pattern, GetModeName(), GetWidth(), _children.Count, state, BufferUtil.ox(CountCompleteRows() * 512), BufferUtil.ox(Span * 512))
+            Return String.Format(pattern, GetModeName(), GetWidth(), _children.Count, state, StringUtils.FormatByteSize(CountCompleteRows() * 512), StringUtils.FormatByteSize(Span * 512))
         End Function
 
         Friend Overrides ReadOnly Property Span As Int64
@@ -889,7 +889,7 @@ Friend Module LayoutXml
                     End If
                     Dim device As Integer
                     Dim slot As Int64
-                    Bits.aor(entry, device, slot)
+                    Bits.Unpack(entry, device, slot)
                     ' All four modes add the same fixed 264192 past the start of the slot; keep
                     ' these formulas in step.
                     Dim childOffset As Int64 = slot * 524288 + 264192 + (512 * sectorIndex) + within
@@ -927,7 +927,7 @@ Friend Module LayoutXml
                         Dim entry As Integer = _groups.Item(CInt(row)).Item(column)
 
                         If entry >= 0 Then
-                            Bits.aor(entry, device, slot)
+                            Bits.Unpack(entry, device, slot)
                             childOffset = slot * 524288 + 264192 + (512 * sectorIndex) + within
 
                             ' query data
@@ -964,7 +964,7 @@ Friend Module LayoutXml
                         Dim entry As Integer = _groups.Item(CInt(row)).Item(column)
 
                         If entry >= 0 Then
-                            Bits.aor(entry, device, slot)
+                            Bits.Unpack(entry, device, slot)
                             childOffset = slot * 524288 + 264192 + (512 * sectorIndex) + within
 
                             ' query data
@@ -1003,7 +1003,7 @@ Friend Module LayoutXml
                         Dim entry As Integer = _groups.Item(CInt(row)).Item(CInt(column))
                         Dim device As Integer
                         Dim slot As Int64
-                        Bits.aor(entry, device, slot)
+                        Bits.Unpack(entry, device, slot)
                         Dim childOffset As Int64 = slot * 524288 + 264192 + (512 * sectorIndex) + within
 
                         If _children.Item(device).TryGetBlock(childOffset, block) Then
@@ -1029,7 +1029,7 @@ Friend Module LayoutXml
                             End If
                             Dim partDevice As Integer
                             Dim partSlot As Int64
-                            Bits.aor(partEntry, partDevice, partSlot)
+                            Bits.Unpack(partEntry, partDevice, partSlot)
                             Dim partOffset As Int64 = partSlot * 524288 + 264192 + (512 * sectorIndex) + within
 
                             If Not _children.Item(partDevice).TryGetBlock(partOffset, piece) Then
@@ -1177,7 +1177,7 @@ Friend Module LayoutXml
                                 Else
                                     Dim device As Integer
                                     Dim slot As Int64
-                                    Bits.aor(_groups.Item(key).Item(i), device, slot)
+                                    Bits.Unpack(_groups.Item(key).Item(i), device, slot)
                                     ' Part is missing.
                                     If IsMissing(device) Then
                                         state = Redundancy.Partial
@@ -1206,7 +1206,7 @@ Friend Module LayoutXml
                             Else
                                 Dim device As Integer
                                 Dim slot As Int64
-                                Bits.aor(_groups.Item(key).Item(i), device, slot)
+                                Bits.Unpack(_groups.Item(key).Item(i), device, slot)
                                 If IsMissing(device) Then
                                     missing += 1
                                 End If

@@ -216,8 +216,8 @@ Public Class MainWnd
             End If
             ' Span and CountCompleteRows count 512-byte units; 2048 units is 1,048,576 bytes. The
             ' 512L keeps the product in Long.
-            oListItem.SubItems.Add("Size: " + BufferUtil.ox(ClusterBuilder.Results(iPool).Span() * 512L))
-            oListItem.SubItems.Add("Size: " + BufferUtil.ox(ClusterBuilder.Results(iPool).CountCompleteRows() * 512L))
+            oListItem.SubItems.Add("Size: " + StringUtils.FormatByteSize(ClusterBuilder.Results(iPool).Span() * 512L))
+            oListItem.SubItems.Add("Size: " + StringUtils.FormatByteSize(ClusterBuilder.Results(iPool).CountCompleteRows() * 512L))
             oListItem.Tag = ClusterBuilder.Results(iPool)
             ListViewVolumes.Items.Add(oListItem)
         Next
@@ -231,7 +231,7 @@ Public Class MainWnd
         Handles TimerDelayedStart.Tick
 
         ' Runs once: the 500 ms delay lets the form show before the disk list is built.
-        MyServices2.GetFormsHolder().tl().Hide()
+        My.Forms.SplashScreen.Hide()
         TimerDelayedStart.Enabled = False
 
         ' Kick start the whole process
@@ -380,7 +380,7 @@ Public Class MainWnd
     Private Function ConfirmRedundancy() As Boolean
         Dim oFrame As LayoutXml.Frame = GetMenuStripItemTabSpaceDb()
         ' The dialog appears only for insufficient redundancy, because AndAlso short-circuits.
-        If oFrame.AssessRedundancy() = LayoutXml.Redundancy.Insufficient AndAlso MessageBox.Show(Me, "The redundancy of this volume is insufficient. Continue anyway?", "Warning", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.No Then
+        If oFrame.AssessRedundancy() = LayoutXml.Redundancy.Partial AndAlso MessageBox.Show(Me, "The redundancy of this volume is insufficient. Continue anyway?", "Warning", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.No Then
             Return False
         End If
         Return True
@@ -544,7 +544,7 @@ Public Class MainWnd
         Dim oSave As New DiskImageWriter(strVhdFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oSave)
         ' Finish runs after CopyDisk has written every sector.
-        oSave.Finish()
+        oSave.Prepare()
     End Sub
 
     Private Sub SaveToVHDXToolStripMenuItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SaveToVHDXToolStripMenuItem.Click
@@ -560,7 +560,7 @@ Public Class MainWnd
         dj.aij("Saving VHDX of " + oFrame.Describe())
         Dim oSave As New VirtualDiskImage(strVhdxFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oSave)
-        oSave.Finish()
+        oSave.Prepare()
     End Sub
 
     ''' <summary>
@@ -634,7 +634,7 @@ Public Class MainWnd
         ' Blocks this handler until bl.xt() returns True.
         While Not bl.xt()
             System.Threading.Thread.Sleep(110)
-            AppHost.amj()
+            AppHost.ProcessEvents()
         End While
 
         TimerProgress.Enabled = False
@@ -690,14 +690,14 @@ Public Class MainWnd
         If strKey <> String.Empty Then
             ' strMessage is passed ByRef to ann and must be assigned first.
             strMessage = String.Empty
-            If Identity.ann(strKey, strMessage) Then
+            If Identity.CheckKey(strKey, strMessage) Then
                 strLicensedChecksum = BlockHasher.Checksum
-                Identity.anp(strKey)
+                Identity.SaveKey(strKey)
                 Return True
             End If
         End If
 
-        Dim bResult As Boolean = MyServices2.GetFormsHolder().tj().ShowDialog() = DialogResult.OK
+        Dim bResult As Boolean = My.Forms.LicenseDialog.ShowDialog() = DialogResult.OK
         If bResult Then
             Identity.anl(BlockHasher.Checksum, Identity.ano())
             strLicensedChecksum = BlockHasher.Checksum
@@ -715,7 +715,7 @@ Public Class MainWnd
     End Sub
 
     Private Sub BtnHelp_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles BtnHelp.Click
-        AppHost.amh(Me, "https://help.example/storage-spaces-recovery")
+        AppHost.StartProcess(Me, "https://help.example/storage-spaces-recovery")
     End Sub
 
     ''' <summary>
@@ -821,6 +821,34 @@ Public Class MainWnd
             Return iValueX - iValueY
         End Function
     End Class
+
+    Friend Function GetDisksRichTextBox() As RichTextBox
+        Return RichTextBoxDisks
+    End Function
+
+    Friend Function GetSpacedbRichTextBox() As RichTextBox
+        Return RichTextSpacedb
+    End Function
+
+    Friend Function GetDeepScanRichTextBox() As RichTextBox
+        Return RichTextDeepScan
+    End Function
+
+    Friend Function GetVolumesRichTextBox() As RichTextBox
+        Return RichTextVolumes
+    End Function
+
+    Friend ReadOnly Property GetDeepScanSplitButton As ToolStripSplitButton
+        Get
+            Return BtnDeepScan
+        End Get
+    End Property
+
+    Friend ReadOnly Property GetFindDisksButton As ToolStripButton
+        Get
+            Return BtnFindDisks
+        End Get
+    End Property
 
     Friend Delegate Sub ProgressCallback()
 

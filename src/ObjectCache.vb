@@ -136,7 +136,7 @@ Friend Module ObjectCache
 
     Private Function GetAvailableMemory() As Long
 
-        Dim lng As Long = CLng(Math.Min(MyServices2.GetDefaultInstance().Info.AvailablePhysicalMemory, MyServices2.GetDefaultInstance().Info.AvailableVirtualMemory))
+        Dim lng As Long = CLng(Math.Min(My.Computer.Info.AvailablePhysicalMemory, My.Computer.Info.AvailableVirtualMemory))
 
         Return lng
 
@@ -147,7 +147,7 @@ Friend Module ObjectCache
         Dim Free_baseline As Long = GetAvailableMemory()
         ' The goal is 20% of the smaller of total physical and total virtual memory, but never
         ' less than 100 MiB. For example, 8 GiB gives about 1.6 GiB.
-        Dim Goal As Long = CLng(Math.Max(Math.Min(MyServices2.GetDefaultInstance().Info.TotalPhysicalMemory, MyServices2.GetDefaultInstance().Info.TotalVirtualMemory) * 0.2, 1024 * 1024 * 100))
+        Dim Goal As Long = CLng(Math.Max(Math.Min(My.Computer.Info.TotalPhysicalMemory, My.Computer.Info.TotalVirtualMemory) * 0.2, 1024 * 1024 * 100))
 
         While True
 

@@ -710,13 +710,13 @@ Module RecoveryScanner
             view.Items.Add(New ListViewItem(StringTable.bhh(-1707676212)))
 
             view.Columns(0).AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
-            MyServices2.GetFormsHolder.tk.GetDeepScanSplitButton.Enabled = True
+            My.Forms.MainWnd.GetDeepScanSplitButton.Enabled = True
             Exit Sub
 
 
         Else
 
-            MyServices2.GetFormsHolder.tk.GetDeepScanSplitButton.Enabled = True
+            My.Forms.MainWnd.GetDeepScanSplitButton.Enabled = True
 
         End If
 
@@ -759,7 +759,7 @@ Module RecoveryScanner
                 diskItem.IndentCount = 2
 
                 diskItem.SubItems.Add(String.Empty)
-                diskItem.SubItems.Add(BufferUtil.ox(memberDisk.yv))
+                diskItem.SubItems.Add(StringUtils.FormatByteSize(memberDisk.yv))
                 diskItem.SubItems.Add(memberDisk.jv)
 
                 view.Items.Add(diskItem)
@@ -787,21 +787,21 @@ Module RecoveryScanner
                 'Equal stripes etc
                 poolItem.SubItems.Add(pool.GetModeName)
 
-                poolItem.SubItems.Add(BufferUtil.ox(pool.CountCompleteRows * 512))
+                poolItem.SubItems.Add(StringUtils.FormatByteSize(pool.CountCompleteRows * 512))
 
                 Dim status As String = String.Empty
 
                 ' Missing plexes always call for more disks. Missing extents do so only for
                 ' non-simple layouts.
                 Select Case pool.AssessRedundancy
-                    Case LayoutXml.Redundancy.Ok
+                    Case LayoutXml.Redundancy.Healthy
                         status = "OK"
 
-                    Case LayoutXml.Redundancy.MissingPlexes
+                    Case LayoutXml.Redundancy.Invalid
                         needsDisks = True
                         status = "Missing plexes!"
 
-                    Case LayoutXml.Redundancy.MissingExtents
+                    Case LayoutXml.Redundancy.Partial
 
 
                         needsDisks = needsDisks Or pool.GetMode <> LayoutTypes.BoundKind.Simple
@@ -825,7 +825,7 @@ Module RecoveryScanner
 
 
         ' Finding disks is never offered in read-only mode.
-        MyServices2.GetFormsHolder.tk.GetFindDisksButton.Enabled = needsDisks And Not (_readOnlyMode)
+        My.Forms.MainWnd.GetFindDisksButton.Enabled = needsDisks And Not (_readOnlyMode)
 
         'Perform formatting
         For Each column As ColumnHeader In view.Columns

@@ -26,7 +26,7 @@ Module ReportExporter
       ' A missing registry key leaves myReg as Nothing, so any failure here, or a missing
       ' directory or helper file, shows the restart prompt and returns False.
       Try
-         Dim myReg As Microsoft.Win32.RegistryKey = MyServices2.GetDefaultInstance().Registry.LocalMachine.OpenSubKey("Software\Recovery Explorer Standard")
+         Dim myReg As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("Software\Recovery Explorer Standard")
          xmlInstallDir = CStr(myReg.GetValue("Installation Dir"))
          jsonInstallDir = CStr(myReg.GetValue("Json Helper Filename"))
          myReg.Close()
@@ -44,7 +44,7 @@ Module ReportExporter
       If TypeOf cast Is LayoutXml.Frame Then
          outfilePath = "strefaBlocks.xml"
       End If
-      Dim request As String = BufferUtil.AddTrailingSeparator(xmlInstallDir) & outfilePath
+      Dim request As String = StringUtils.AppendSeparatorIfMissing(xmlInstallDir) & outfilePath
 
       Dim writer As XmlWriter = XmlWriter.Create(request, XmlSettings)
       writer.WriteStartDocument()

@@ -65,4 +65,19 @@ Module SectorModule
 
     End Class
 
+    ''' <summary>
+    ''' Copies the first length marshalled bytes of a sequential or explicit layout object into
+    ''' target, starting at offset.
+    ''' </summary>
+    Friend Sub Copy(ByVal target As Byte(), ByVal offset As UInteger, ByVal length As UInteger, ByVal source As Object)
+        Dim size As Integer = Runtime.InteropServices.Marshal.SizeOf(source)
+        Dim memory As IntPtr = Runtime.InteropServices.Marshal.AllocHGlobal(size)
+        Try
+            Runtime.InteropServices.Marshal.StructureToPtr(source, memory, False)
+            Runtime.InteropServices.Marshal.Copy(memory, target, CInt(offset), CInt(Math.Min(length, CUInt(size))))
+        Finally
+            Runtime.InteropServices.Marshal.FreeHGlobal(memory)
+        End Try
+    End Sub
+
 End Module

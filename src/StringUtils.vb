@@ -14,7 +14,7 @@ Module StringUtils
     Function FindNextField(ByRef text As String, ByRef field As String, ByRef separator As String, ByVal start As Int64) As Int64
         Dim found As Int64
 
-        found = InStr(start, text, separator) ' search for name starting at start
+        found = InStr(CInt(start), text, separator) ' search for name starting at start
         If found > 0 Then
             field = Mid(text, start, found - start) ' extract name from string
             Return (found + Len(separator))

@@ -24,10 +24,10 @@ Friend Module SlotRegistry
         For cmfPosition = 0 To 255
             Dim currentSignature As String = cmfPosition.ToString
             Try
-                AppHost.amj()
+                AppHost.ProcessEvents()
                 cmfSeg = New PathSources.FileDataSource(currentSignature)
                 _slots.Add(cmfPosition, cmfSeg)
-                AppHost.amj()
+                AppHost.ProcessEvents()
             Catch ex1 As Exception
                 ' skip on exception
             End Try

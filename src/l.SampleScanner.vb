@@ -87,7 +87,7 @@ Friend Module EntropyAnalyzer
 
             SyncLock MFTMap
                 If Not MFTMap.ContainsKey(job.Source) Then
-                    MFTMap.Add(job.Source, New Dictionary(Of Int64, Int32)())
+                    MFTMap.Add(job.Source, New Dictionary(Of Int64, Int32())())
                 End If
                 If Not MFTMap(job.Source).ContainsKey(job.Offset) Then
                     MFTMap(job.Source).Add(job.Offset, New Int32(0 To 8) {})
@@ -116,7 +116,7 @@ Friend Module EntropyAnalyzer
 
         For Each hint As Long In batch.Offsets
             Dim readPosition As Long = hint * 524288 + 264192
-            batch.Source.yz(readPosition, 524288, buffer)
+            batch.Source.ReadBytes(readPosition, 524288, buffer)
 
             ' one job per block size, all sharing the buffer
             Dim jobs As List(Of AnalysisJob) = New List(Of AnalysisJob)

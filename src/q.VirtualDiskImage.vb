@@ -26,7 +26,7 @@ Partial Friend NotInheritable Class VirtualDiskImage
     End Sub
 
     Friend Overrides Sub WriteBlock(ByVal sector As Long, ByVal data As Byte())
-        If BufferUtil.pj(data) Then
+        If BufferUtil.IsAllZeros(data) Then
             Return
         End If
         Dim remaining As Integer = data.Length

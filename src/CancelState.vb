@@ -1,0 +1,8 @@
+''' <summary>
+''' The cancel flag: Stop raises it and long-running work polls it.
+''' </summary>
+Friend Module CancelState
+
+    Friend bhz As Boolean = False
+
+End Module

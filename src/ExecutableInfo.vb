@@ -1,0 +1,129 @@
+Namespace ExecutableInfo
+
+    ''' <summary>
+    ''' A volume opened as \\.\X:, read through its backing object xy.
+    ''' </summary>
+    Friend Class ExecutableItem
+        Inherits Sources.Context
+
+        ''' <summary>
+        ''' Reads the volume through the owner's handle.
+        ''' </summary>
+        Friend NotInheritable Class VolumeBacking
+            Private ReadOnly _owner As ExecutableItem
+
+            Friend Sub New(ByVal owner As ExecutableItem)
+                _owner = owner
+            End Sub
+
+            Friend Function aiy() As String
+                Return _owner.m_groupDescription
+            End Function
+
+            Friend Function aiw(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
+                Return _owner.ReadSector(position, sector)
+            End Function
+
+            Friend Function aiv() As Long
+                Return _owner.DiskSize() * 512
+            End Function
+        End Class
+
+        Protected xy As VolumeBacking = Nothing
+        Private m_letter As String = String.Empty
+
+        Public Sub New()
+        End Sub
+
+        Friend Sub New(ByVal driveLetter As String)
+            m_letter = driveLetter
+            m_hGroupHandle = NativeMethods.CreateFile(DisplayPath, &H80000000, 3, IntPtr.Zero, 3, 0, IntPtr.Zero)
+            If m_hGroupHandle = UInteger.MaxValue Then
+                Throw New Exception("Unable to open " & DisplayPath)
+            End If
+            m_groupDescription = "Volume: " & DisplayPath
+            Identify()
+            xy = New VolumeBacking(Me)
+        End Sub
+
+        Private Function ReadSector(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
+            Return MyBase.me(position, sector)
+        End Function
+
+        Friend Overrides ReadOnly Property DisplayPath As String
+            Get
+                Return "\\.\" & m_letter & ":"
+            End Get
+        End Property
+
+        Friend Overrides ReadOnly Property GetDisplayName As String
+            Get
+                Return DisplayPath
+            End Get
+        End Property
+
+        Friend Overrides ReadOnly Property GetDescription As String
+            Get
+                If xy Is Nothing Then
+                    Return String.Empty
+                End If
+                Return xy.aiy()
+            End Get
+        End Property
+
+        Friend Overrides ReadOnly Property GetKind As Sources.DiskType
+            Get
+                Return Sources.DiskType.Volume
+            End Get
+        End Property
+
+        Friend Overridable ReadOnly Property SizeDisplay As String
+            Get
+                Return BufferUtil.CreateSeparatedNumber(GetSize)
+            End Get
+        End Property
+
+        Friend Overridable ReadOnly Property Category As Sources.ColumnType
+            Get
+                Return GetStatus
+            End Get
+        End Property
+
+        Friend Overridable ReadOnly Property GetSize As Long
+            Get
+                If xy Is Nothing Then
+                    Return 0
+                End If
+                Return xy.aiv()
+            End Get
+        End Property
+
+        Friend Overridable Function TryReadValue(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
+            If xy Is Nothing Then
+                sector = New SectorModule.Sector()
+                Return False
+            End If
+            Return xy.aiw(position, sector)
+        End Function
+
+        Friend Overrides Function [me](ByVal sector As Long, ByRef buffer As SectorModule.Sector) As Boolean
+            Return TryReadValue(sector, buffer)
+        End Function
+
+        Friend Overrides Function mf() As Long
+            Return GetSize \ 512
+        End Function
+
+        Friend Overridable Sub FillListViewItem(ByVal item As ListViewItem, ByVal view As ListView)
+            item.Text = DisplayPath
+            item.SubItems.Add(SizeDisplay)
+            MyBase.FillListItem(item, view)
+        End Sub
+
+        Friend Overrides Sub FillListItem(ByVal item As ListViewItem, ByVal list As ListView)
+            FillListViewItem(item, list)
+        End Sub
+
+    End Class
+
+End Namespace

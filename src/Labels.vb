@@ -1,0 +1,8 @@
+''' <summary>
+''' Addresses the program opens.
+''' </summary>
+Friend Module Labels
+
+    Friend Const OrderPageNoKeyURL As String = "https://order.example/storage-spaces-recovery"
+
+End Module

@@ -1,0 +1,46 @@
+Namespace PathSources
+
+    ''' <summary>
+    ''' A physical drive, opened read-only as \\.\PhysicalDriveN. The constructor throws when the
+    ''' drive cannot be opened.
+    ''' </summary>
+    Friend NotInheritable Class FileDataSource
+        Inherits Sources.Context
+
+        Private m_driveNumber As String = String.Empty
+
+        Friend Sub New(ByVal driveNumber As String)
+            m_driveNumber = driveNumber
+            m_hGroupHandle = NativeMethods.CreateFile(GetDisplayName, &H80000000, 3, IntPtr.Zero, 3, 0, IntPtr.Zero)
+            If m_hGroupHandle = UInteger.MaxValue Then
+                Throw New Exception("Unable to open " & GetDisplayName)
+            End If
+            m_groupDescription = "Drive: " & GetDisplayName
+            Identify()
+        End Sub
+
+        ''' <summary>
+        ''' The drive number, which identifies the drive when md() has nothing.
+        ''' </summary>
+        Friend Function bdf() As String
+            Return m_driveNumber
+        End Function
+
+        Friend Overrides ReadOnly Property GetDisplayName As String
+            Get
+                Return "\\.\PhysicalDrive" & m_driveNumber
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Model column, then the size in bytes, then the base columns.
+        ''' </summary>
+        Friend Overrides Sub FillListItem(ByVal item As ListViewItem, ByVal list As ListView)
+            item.Text = GetDisplayName
+            item.SubItems.Add(BufferUtil.CreateSeparatedNumber(DiskSize() * 512))
+            MyBase.FillListItem(item, list)
+        End Sub
+
+    End Class
+
+End Namespace
