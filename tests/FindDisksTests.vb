@@ -1,0 +1,176 @@
+Imports System.Threading
+
+Public Class FindDisksTests
+
+    Private Const Unit As Integer = 262144
+
+    ''' <summary>
+    ''' Slab 0 of a column of a three-column parity space: each 256 KiB unit holds low-nibble data,
+    ''' high-nibble data or their XOR where the parity rotation puts it, so parity units have the
+    ''' highest entropy.
+    ''' </summary>
+    Private Shared Function ParitySlab(ByVal column As Integer) As Byte()
+        Dim units(2)() As Byte
+        For kind As Integer = 0 To 2
+            units(kind) = New Byte(Unit - 1) {}
+            For i As Integer = 0 To Unit - 1
+                units(kind)(i) = CByte(i And {15, 240, 255}(kind))
+            Next
+        Next
+        Dim slab(1024 * Unit - 1) As Byte
+        For index As Integer = 0 To 1023
+            Dim parityColumn As Integer = (2 + 2 * index) Mod 3
+            Buffer.BlockCopy(units((column - parityColumn + 2) Mod 3), 0, slab, index * Unit, Unit)
+        Next
+        Return slab
+    End Function
+
+    ''' <summary>
+    ''' Names the images as the drives the program lists, opens the window, checks every drive and
+    ''' scans them.
+    ''' </summary>
+    Private Shared Function ScanInWindow(ByVal images As PoolImages) As MainWnd
+        For i As Integer = 0 To images.Paths.Count - 1
+            Dim drive As String = Path.Combine(images.Folder, "PhysicalDrive" & i.ToString())
+            File.Move(images.Paths(i), drive)
+            images.Paths(i) = drive
+        Next
+        Environment.SetEnvironmentVariable("STORAGE_SPACES_DRIVES", images.Folder)
+        Dim window As MainWnd = My.Forms.MainWnd
+        window.Show()
+        Assert.True(StartupTests.WaitFor(Function() window.ListViewDisks.Items.Count = images.Paths.Count))
+        For Each item As ListViewItem In window.ListViewDisks.Items
+            item.Checked = True
+        Next
+        window.BtnStart.PerformClick()
+        Environment.SetEnvironmentVariable("STORAGE_SPACES_DRIVES", Nothing)
+        Return window
+    End Function
+
+    ''' <summary>
+    ''' Does what Find Disks does behind the licence gate and waits until the search enables Close.
+    ''' Returns the space with the given name.
+    ''' </summary>
+    Private Shared Function SearchBehindTheGate(ByVal window As MainWnd, ByVal space As String) As LayoutXml.Frame
+        CancelState.bhz = False
+        window.BtnCloseFindDisks.Enabled = False
+        window.MainPages.TabPages.Clear()
+        window.MainPages.TabPages.Add(window.TabFindDisksProgress)
+        Dim frames As New List(Of LayoutXml.Frame)
+        For Each item As ListViewItem In window.ListViewPools.Items
+            If item.Tag IsNot Nothing Then
+                frames.Add(CType(item.Tag, LayoutXml.Frame))
+            End If
+        Next
+        CombinationSearch.StartSearch(New List(Of Sources.Context)(EntryCodec.ago), frames)
+        Dim deadline As Date = Now.AddMinutes(2)
+        While Not window.BtnCloseFindDisks.Enabled AndAlso Now < deadline
+            Application.DoEvents()
+            Thread.Sleep(20)
+        End While
+        Assert.True(window.BtnCloseFindDisks.Enabled)
+        Return frames.Single(Function(frame) frame.GetLabel() = space)
+    End Function
+
+    Private Shared Function LogLines(ByVal window As MainWnd) As List(Of String)
+        Return window.ListViewFindDisksLog.Items.Cast(Of ListViewItem)().Select(Function(item) item.SubItems(1).Text).ToList()
+    End Function
+
+    <Fact>
+    Public Sub FindDisksPutsTheParityMemberWithoutHeaderBackInItsSpace()
+        Using images As New PoolImages(3)
+            images.AddPoolName("Parity pool")
+            images.AddSpaceName(1, "Parity space")
+            For column As Integer = 0 To 2
+                images.AddMember(column, column)
+                images.AddExtent(1, 0, column, column, 0)
+                images.AddExtent(1, 2, column, column, 1)
+            Next
+            images.WriteMetadata()
+            images.WipeHeader(2)
+            For column As Integer = 0 To 2
+                images.Write(column, PoolImages.DiskSector(0, 0), ParitySlab(column))
+            Next
+
+            Dim window As MainWnd = ScanInWindow(images)
+            Dim space As LayoutXml.Frame = SearchBehindTheGate(window, "Parity space")
+            Assert.Contains("Checking physical disk structure (attempt 1): 1, 2", LogLines(window))
+            Assert.Equal("Disks located: 1", LogLines(window).Last())
+            Assert.StartsWith("Step ", window.LabelFindDisksProgress.Text)
+
+            window.BtnCloseFindDisks.PerformClick()
+            Dim row As ListViewItem = window.ListViewPools.Items.Cast(Of ListViewItem)().Single(Function(item) item.Tag Is space)
+            Assert.Equal("OK", row.SubItems(3).Text)
+            Assert.Equal(EntryCodec.ago, space._children.Select(Function(child) CType(child, LayoutXml.Segment)._source))
+            window.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FindDisksFindsTheMirrorCopyWithoutHeader()
+        Using images As New PoolImages(2)
+            images.AddPoolName("Mirror pool")
+            images.AddSpaceName(1, "Mirror space")
+            For column As Integer = 0 To 1
+                images.AddMember(column, column)
+                images.AddExtent(1, 0, column, column, 0)
+                images.AddExtent(1, 1, column, column, 1)
+            Next
+            images.WriteMetadata()
+            images.WipeHeader(1)
+            Dim slab(1024 * Unit - 1) As Byte
+            For i As Integer = 0 To Unit - 1
+                slab(i) = CByte(i Mod 251 + 1)
+            Next
+            For index As Integer = 1 To 1023
+                Buffer.BlockCopy(slab, 0, slab, index * Unit, Unit)
+            Next
+            images.Write(0, PoolImages.DiskSector(0, 0), slab)
+            images.Write(1, PoolImages.DiskSector(0, 0), slab)
+
+            Dim window As MainWnd = ScanInWindow(images)
+            Dim space As LayoutXml.Frame = SearchBehindTheGate(window, "Mirror space")
+            Assert.Contains("Checking partition layout: 1, 2", LogLines(window))
+            Assert.Same(EntryCodec.ago(1), CType(space._children(1), LayoutXml.Segment)._source)
+            Assert.Equal(LayoutXml.Redundancy.Healthy, space.AssessRedundancy())
+            window.Close()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TransformListsTheParityRowsAndMirrorCopiesThatLackAMember()
+        ' A parity space (child 2 missing; row 1 lacks a column) and a mirror (children 1 and 2
+        ' missing; row 0 keeps a copy, row 1 none), as DescribeFrames writes them.
+        Dim frames As String = String.Join(vbCrLf, "2",
+            "4", "3", "2,", "2", "0, 2, 1048578, 2097154,", "1, -1, 1048579, 2097155,",
+            "2", "2", "1, 2,", "2", "0, 2, 1048578,", "1, 1048579, 2097155,")
+        Assert.Equal(String.Join(vbCrLf, "1", "2", "0, 0, 1, 2, 3, True", "1, 2, 1048578, -1", "1, -1, 1048579, 2097155"), Tokenizer.Transform(2, frames))
+    End Sub
+
+    <Fact>
+    Public Sub FindDisksStopsAtTheLicenceDialogAndSearchesNothing()
+        Dim window As MainWnd = My.Forms.MainWnd
+        window.Show()
+        Dim page As TabPage = window.MainPages.TabPages(0)
+        Dim shown As Boolean = False
+        Using closer As New Windows.Forms.Timer()
+            AddHandler closer.Tick, Sub()
+                                        For Each dialog As LicenseDialog In Application.OpenForms.OfType(Of LicenseDialog)().ToList()
+                                            shown = True
+                                            dialog.Cancel_Button.PerformClick()
+                                        Next
+                                    End Sub
+            closer.Interval = 50
+            closer.Start()
+            ' As after a scan that found a space lacking a member.
+            window.BtnFindDisks.Enabled = True
+            window.BtnFindDisks.PerformClick()
+        End Using
+        Assert.True(shown)
+        Assert.Same(page, window.MainPages.TabPages(0))
+        Assert.True(window.BtnFindDisks.Enabled)
+        Assert.False(window.BtnStop.Enabled)
+        window.Close()
+    End Sub
+
+End Class
