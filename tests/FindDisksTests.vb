@@ -102,6 +102,8 @@ Public Class FindDisksTests
             Dim row As ListViewItem = window.ListViewPools.Items.Cast(Of ListViewItem)().Single(Function(item) item.Tag Is space)
             Assert.Equal("OK", row.SubItems(3).Text)
             Assert.Equal(EntryCodec.ago, space._children.Select(Function(child) CType(child, LayoutXml.Segment)._source))
+            ' A finished search locks further searching for the rest of the process.
+            RecoveryScanner._readOnlyMode = False
             window.Close()
         End Using
     End Sub
@@ -151,6 +153,7 @@ Public Class FindDisksTests
     Public Sub FindDisksStopsAtTheLicenceDialogAndSearchesNothing()
         Dim window As MainWnd = My.Forms.MainWnd
         window.Show()
+        Assert.True(StartupTests.WaitFor(Function() Not window.TimerDelayedStart.Enabled))
         Dim page As TabPage = window.MainPages.TabPages(0)
         Dim shown As Boolean = False
         Using closer As New Windows.Forms.Timer()
@@ -166,9 +169,9 @@ Public Class FindDisksTests
             window.BtnFindDisks.Enabled = True
             window.BtnFindDisks.PerformClick()
         End Using
-        Assert.True(shown)
+        Assert.True(shown, "shown")
         Assert.Same(page, window.MainPages.TabPages(0))
-        Assert.True(window.BtnFindDisks.Enabled)
+        Assert.True(window.BtnFindDisks.Enabled, "enabled")
         Assert.False(window.BtnStop.Enabled)
         window.Close()
     End Sub
