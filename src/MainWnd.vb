@@ -86,8 +86,12 @@ Public Class MainWnd
         ListViewVolumes.SelectedItems.Clear()
 
         ' Set the new visible tab page
+        ' No page is selected while they are removed: Mono's TabControl would otherwise look up
+        ' the removed selected page when the focus moves on.
+        MainPages.SelectedIndex = -1
         MainPages.TabPages.Clear()
         MainPages.TabPages.Add(tabNew)
+        MainPages.SelectedIndex = 0
     End Sub
 
     Private Sub cMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
