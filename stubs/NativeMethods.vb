@@ -100,7 +100,11 @@ Friend Module NativeMethods
             Case MoveMethod.FileEnd
                 distance += stream.Length
         End Select
-        stream.Position = distance
+        ' Setting Position drops the stream's read buffer even when it does not move, which makes
+        ' sector-by-sector reads slow; only a real move sets it.
+        If stream.Position <> distance Then
+            stream.Position = distance
+        End If
         high = CUInt(distance \ 4294967296L)
         Return CUInt(distance Mod 4294967296L)
     End Function
