@@ -55,6 +55,9 @@ Public Class DiskTests
             Dim missing As String = Path.Combine(images.Folder, "missing.img")
             Using window As New MainWnd(), answerer As New DialogAnswerer()
                 Try
+                    ' A quit left on the queue by an earlier program run in this process would end the
+                    ' first message box at once, unanswered.
+                    Application.DoEvents()
                     AddDiskImages(window, vhdx, images.Paths(0), missing, images.Paths(1))
                     Assert.Equal(New String() {"Error: Cannot open disk image " & vhdx & " because of: Cannot handle VHDX files", "Error: Cannot open disk image " & missing & " because of: Unable to create virtual disk for " & missing}, answerer.Seen)
                     Assert.Equal(images.Paths, window.ListViewDisks.CheckedItems.Cast(Of ListViewItem)().Select(Function(item) item.Text))
