@@ -41,9 +41,12 @@ Friend MustInherit Class DiskHandle
 
    Protected Function GetPosition() As Long
       Dim high As UInteger
-      Dim highPtr As IntPtr = New IntPtr(CLng(high))
+      ' GetFileSize writes the high half where highPtr points, so it needs memory of its own.
+      Dim highPtr As IntPtr = Marshal.AllocHGlobal(4)
+      Marshal.WriteInt32(highPtr, 0)
       Dim low As UInteger = NativeMethods.GetFileSize(_handle, highPtr)
-      high = CUInt(highPtr.ToInt32())
+      high = CUInt(Marshal.ReadInt32(highPtr))
+      Marshal.FreeHGlobal(highPtr)
       Dim highPart As Long = high
       Dim lowPart As Long = low
       ' For example, high 1 and low 512 give 4294967808.

@@ -512,7 +512,7 @@ Public Class MainWnd
         End If
 
         dj.aij("Saving raw image of " + oFrame.Describe())
-        Dim oImage As New ae(strFileName, CInt(oFrame.Span()))
+        Dim oImage As New ae(strFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oImage)
         ' Called only after the whole volume has been copied.
         oImage.Prepare()
