@@ -547,7 +547,7 @@ Public Class MainWnd
         dj.aij("Saving VHD of " + oFrame.Describe())
         Dim oSave As New DiskImageWriter(strVhdFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oSave)
-        ' Finish runs after CopyDisk has written every sector.
+        ' Prepare runs after CopyDisk has written every sector.
         oSave.Prepare()
     End Sub
 
