@@ -86,8 +86,12 @@ Public Class MainWnd
         ListViewVolumes.SelectedItems.Clear()
 
         ' Set the new visible tab page
+        ' No page is selected while they are removed: Mono's TabControl would otherwise look up
+        ' the removed selected page when the focus moves on.
+        MainPages.SelectedIndex = -1
         MainPages.TabPages.Clear()
         MainPages.TabPages.Add(tabNew)
+        MainPages.SelectedIndex = 0
     End Sub
 
     Private Sub cMain_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
@@ -512,7 +516,7 @@ Public Class MainWnd
         End If
 
         dj.aij("Saving raw image of " + oFrame.Describe())
-        Dim oImage As New ae(strFileName, CInt(oFrame.Span()))
+        Dim oImage As New ae(strFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oImage)
         ' Called only after the whole volume has been copied.
         oImage.Prepare()
@@ -543,7 +547,7 @@ Public Class MainWnd
         dj.aij("Saving VHD of " + oFrame.Describe())
         Dim oSave As New DiskImageWriter(strVhdFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oSave)
-        ' Finish runs after CopyDisk has written every sector.
+        ' Prepare runs after CopyDisk has written every sector.
         oSave.Prepare()
     End Sub
 

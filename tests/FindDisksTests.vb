@@ -1,8 +1,20 @@
 Imports System.Threading
 
 Public Class FindDisksTests
+    Implements IDisposable
 
     Private Const Unit As Integer = 262144
+
+    ''' <summary>
+    ''' Each test opens a window of its own and closes it, with the disks it opened, at its end.
+    ''' </summary>
+    Public Sub New()
+        My.Forms.MainWnd = Nothing
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        ScanTests.CloseWindow()
+    End Sub
 
     ''' <summary>
     ''' Slab 0 of a column of a three-column parity space: each 256 KiB unit holds low-nibble data,
@@ -30,6 +42,7 @@ Public Class FindDisksTests
     ''' scans them.
     ''' </summary>
     Private Shared Function ScanInWindow(ByVal images As PoolImages) As MainWnd
+        ScanTests.ClearScanResults()
         For i As Integer = 0 To images.Paths.Count - 1
             Dim drive As String = Path.Combine(images.Folder, "PhysicalDrive" & i.ToString())
             File.Move(images.Paths(i), drive)
@@ -104,7 +117,6 @@ Public Class FindDisksTests
             Assert.Equal(EntryCodec.ago, space._children.Select(Function(child) CType(child, LayoutXml.Segment)._source))
             ' A finished search locks further searching for the rest of the process.
             RecoveryScanner._readOnlyMode = False
-            window.Close()
         End Using
     End Sub
 
@@ -135,7 +147,6 @@ Public Class FindDisksTests
             Assert.Contains("Checking partition layout: 1, 2", LogLines(window))
             Assert.Same(EntryCodec.ago(1), CType(space._children(1), LayoutXml.Segment)._source)
             Assert.Equal(LayoutXml.Redundancy.Healthy, space.AssessRedundancy())
-            window.Close()
         End Using
     End Sub
 
@@ -173,7 +184,6 @@ Public Class FindDisksTests
         Assert.Same(page, window.MainPages.TabPages(0))
         Assert.True(window.BtnFindDisks.Enabled, "enabled")
         Assert.False(window.BtnStop.Enabled)
-        window.Close()
     End Sub
 
 End Class
