@@ -3,27 +3,71 @@
 ''' </summary>
 Friend Module BatchCodec
 
+    ''' <summary>
+    ''' Slab to its place (abn) and its votes for other slabs of the same space (abo).
+    ''' </summary>
     Friend aam As New Dictionary(Of Integer, BatchState)
+    ''' <summary>
+    ''' Slab to the place of another slab relative to it (PackedFields: row and column offset,
+    ''' kind, width), by the column the slab itself would have, to that slab and its votes.
+    ''' </summary>
     Friend aaq As New Dictionary(Of Integer, Dictionary(Of Long, Dictionary(Of Integer, Dictionary(Of Integer, Long))))
 
+    ''' <summary>
+    ''' One aaq vote: if Slab is in column [Variant], Target lies at Tier from it.
+    ''' </summary>
     Friend NotInheritable Class BatchItem
+        Friend Slab As Integer
+        Friend Tier As Long
+        Friend [Variant] As Integer
+        Friend Target As Integer
+        Friend Votes As Long
+
         Friend Sub Write(ByVal writer As IO.BinaryWriter)
+            writer.Write(Slab)
+            writer.Write(Tier)
+            writer.Write([Variant])
+            writer.Write(Target)
+            writer.Write(Votes)
         End Sub
 
         Friend Shared Function Read(ByVal reader As IO.BinaryReader) As BatchItem
-            Return New BatchItem()
+            Dim item As New BatchItem()
+            item.Slab = reader.ReadInt32()
+            item.Tier = reader.ReadInt64()
+            item.Variant = reader.ReadInt32()
+            item.Target = reader.ReadInt32()
+            item.Votes = reader.ReadInt64()
+            Return item
         End Function
     End Class
 
+    ''' <summary>
+    ''' abn is the PackedFields place (row, kind, space, column, width), -1 when unknown; abo maps
+    ''' slabs of the same space to votes.
+    ''' </summary>
     Friend NotInheritable Class BatchState
         Friend abn As Long = -1
         Friend abo As New Dictionary(Of Integer, Long)
 
         Friend Sub Write(ByVal writer As IO.BinaryWriter)
+            writer.Write(abn)
+            writer.Write(abo.Count)
+            For Each pair As KeyValuePair(Of Integer, Long) In abo
+                writer.Write(pair.Key)
+                writer.Write(pair.Value)
+            Next
         End Sub
 
         Friend Shared Function Read(ByVal reader As IO.BinaryReader) As BatchState
-            Return New BatchState()
+            Dim state As New BatchState()
+            state.abn = reader.ReadInt64()
+            Dim count As Integer = reader.ReadInt32()
+            For i As Integer = 0 To count - 1
+                Dim key As Integer = reader.ReadInt32()
+                state.abo.Add(key, reader.ReadInt64())
+            Next
+            Return state
         End Function
     End Class
 

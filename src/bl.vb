@@ -1,13 +1,419 @@
+Imports System.Threading
+
 ''' <summary>
-''' The deep scan engine.
+''' The deep scan engine. It finds spaces whose pool metadata is gone from what their slabs still
+''' hold. Phase 1 reads every 256 MiB slab of the checked disks and records NTFS boot sectors,
+''' FILE and INDX records, pointers and their target blocks, and container headers. Phase 2 feeds
+''' Planner, which ranks the layouts (kind and column count) the FILE records fit, and turns the
+''' records into slab votes: a boot sector fixes its volume's MFT start, so each FILE record whose
+''' place agrees with a layout gives its slab a row and column (BatchCodec.aam); consecutive
+''' records vote their slabs into one space (abo) and give relative places (BatchCodec.aaq);
+''' INDX parents and pointers that reach into one slab link the slabs that hold them
+''' (EntryCodec.agm, agl). Phase 3 saves the dataset and lets ClusterBuilder build the frames.
 ''' </summary>
 Friend Module bl
 
+    Private Const SlabSectors As Integer = 524288
+    Private Const FirstSlabSector As Long = 264192
+
+    ''' <summary>
+    ''' Slabs (Bits entries) already scanned, with the number of structures found in each; a
+    ''' loaded dataset lets the scan skip them.
+    ''' </summary>
+    Friend Scanned As New SortedDictionary(Of Integer, Long)
+    ''' <summary>
+    ''' The NTFS boot sectors found; each is one volume.
+    ''' </summary>
+    Friend Volumes As New List(Of EntryCodec.BlockEntry)
+    ''' <summary>
+    ''' Container headers found; Offset is slab * 2^28 + byte in the slab.
+    ''' </summary>
+    Friend Items As New List(Of Signatures.Signature)
+
+    Private _running As Boolean = False
+
+    ''' <summary>
+    ''' Starts the deep scan over EntryCodec.ago on its own thread.
+    ''' </summary>
     Friend Sub xu()
+        _running = True
+        Dim worker As New Thread(AddressOf Run)
+        worker.IsBackground = True
+        worker.Start()
     End Sub
 
+    ''' <summary>
+    ''' True once the scan has ended, finished or stopped.
+    ''' </summary>
     Friend Function xt() As Boolean
+        Return Not _running
+    End Function
+
+    Private Sub Run()
+        Try
+            ProgressReporter.qe(1, 0, 0)
+            ProgressReporter.qe(2, 0, 0)
+            ProgressReporter.qe(3, 0, 0)
+            FindStructures()
+            If CancelState.bhz Then Return
+            FindLayout()
+            If CancelState.bhz Then Return
+            If DataCache.DataDirectory <> String.Empty Then
+                DataCache.SaveDataset()
+            End If
+            ClusterBuilder.Results.Clear()
+            ClusterBuilder.RunClustering()
+            ProgressReporter.qe(3, 0, 1)
+        Catch ex As Exception
+            DebugLog.LogException(ex)
+        Finally
+            _running = False
+        End Try
+    End Sub
+
+#Region "Phase 1: structures in the slabs"
+
+    Private Sub FindStructures()
+        Dim slabs As New List(Of Integer)
+        For disk As Integer = 0 To EntryCodec.agp - 1
+            ' Slots 0 and 1 are the pool metadata window; data slabs start at slot 2.
+            Dim slots As Long = (EntryCodec.ago(disk).mf() - FirstSlabSector) \ SlabSectors
+            For slot As Long = 2 To slots - 1
+                If Not Scanned.ContainsKey(Bits.aoq(disk, slot)) Then
+                    slabs.Add(Bits.aoq(disk, slot))
+                End If
+            Next
+        Next
+        Dim buffer As Byte() = BufferPool.aln()
+        Try
+            For i As Integer = 0 To slabs.Count - 1
+                If CancelState.bhz Then Return
+                Dim disk As Integer
+                Dim slot As Long
+                Bits.Unpack(slabs(i), disk, slot)
+                EntryCodec.ago(disk).ReadBytes(slot * SlabSectors + FirstSlabSector, SlabSectors, buffer)
+                Scanned(slabs(i)) = ScanSlab(slabs(i), buffer)
+                ProgressReporter.qe(1, 0, (i + 1) / slabs.Count)
+            Next
+        Finally
+            BufferPool.alo(buffer)
+        End Try
+        ProgressReporter.qe(1, 0, 1)
+    End Sub
+
+    Private Function IsZero(ByVal data As Byte(), ByVal start As Integer) As Boolean
+        For i As Integer = start To start + 511 Step 8
+            If BitConverter.ToInt64(data, i) <> 0 Then Return False
+        Next
         Return True
     End Function
+
+    Private Function IsText(ByVal data As Byte(), ByVal start As Integer, ByVal text As String) As Boolean
+        For i As Integer = 0 To text.Length - 1
+            If data(start + i) <> AscW(text(i)) Then Return False
+        Next
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Records the structures that start on a sector of the slab; returns how many it found.
+    ''' </summary>
+    Private Function ScanSlab(ByVal slab As Integer, ByVal data As Byte()) As Long
+        Dim scan As New EntryCodec.ScanBuffer()
+        scan.ahl = data
+        Dim found As New List(Of Fingerprints.Fingerprint)
+        Dim count As Long = 0
+        For p As Integer = 0 To data.Length - 512 Step 512
+            If IsZero(data, p) Then Continue For
+            Dim sector As Integer = p \ 512
+
+            If IsText(data, p, "FILE") Then
+                Dim record As New Fingerprints.FileRecordFingerprint()
+                record.Offset = sector
+                record.Checksum = BitConverter.ToUInt32(data, p + 44)
+                record.LastSectionIndex = BitConverter.ToUInt16(data, p + 6) - 1
+                If record.Match(scan, p) Then found.Add(record)
+            ElseIf IsText(data, p, "INDX") Then
+                Dim entry As Long = BitConverter.ToUInt32(data, p + 24) + 24L
+                If entry <= 512 Then
+                    Dim index As New Fingerprints.IndxFingerprint()
+                    index.Offset = sector
+                    index.Checkpoint = BitConverter.ToInt64(data, p + 16)
+                    index.MaskedTag = BitConverter.ToInt64(data, CInt(p + entry + 16)) And &HFFFFFFFFFFFFL
+                    If index.Match(scan, p) Then found.Add(index)
+                End If
+            ElseIf IsText(data, p + 3, "NTFS    ") AndAlso data(p + 510) = &H55 AndAlso data(p + 511) = &HAA Then
+                Dim volume As New EntryCodec.BlockEntry()
+                volume.Slab = slab
+                volume.Sector = sector
+                volume.Type = EntryCodec.NtfsFsStartType.Mft
+                ' MFT cluster times bytes per cluster, in sectors.
+                volume.Key = BitConverter.ToInt64(data, p + 48) * data(p + 13) * BitConverter.ToUInt16(data, p + 11) \ 512
+                Volumes.Add(volume)
+                count += 1
+            End If
+
+            ' A block a pointer may reach: it starts with its own pointer value.
+            Dim start As Long = BitConverter.ToInt64(data, p)
+            If start > 0 AndAlso start < &H1000000000000L Then
+                Dim target As New Fingerprints.PointerFingerprint()
+                target.Offset = start * 32
+                If target.Match(scan, p) Then
+                    EntryCodec.ags(start) = slab * 1048576L + sector
+                    count += 1
+                End If
+            End If
+
+            ' Pointers anywhere in the sector, past its first qword.
+            For q As Integer = p + 8 To Math.Min(p + 504, data.Length - 264) Step 8
+                Dim pointers As List(Of Fingerprints.Fingerprint) = Fingerprints.PointerFingerprint.FindPointers(data, q)
+                If pointers IsNot Nothing Then found.AddRange(pointers)
+            Next
+
+            Dim headers As List(Of Signatures.Signature) = Nothing
+            If Signatures.ValidTags(BitConverter.ToUInt16(data, p)) Then
+                headers = Signatures.TaggedBlockSignature.ParseBlocks(data, p)
+                If headers Is Nothing Then headers = Signatures.RiffListSignature.ParseList(data, p)
+                If headers Is Nothing Then headers = Signatures.PhotoshopSignature.ParsePhotoshop(data, p)
+            ElseIf data(p) = AscW("0"c) Then
+                headers = Signatures.AviChunkSignature.ParseChunks(data, p)
+            End If
+            If headers IsNot Nothing Then
+                For Each header As Signatures.Signature In headers
+                    header.Offset += slab * 268435456L
+                    Items.Add(header)
+                Next
+                count += headers.Count
+            End If
+        Next
+        If found.Count > 0 Then
+            EntryCodec.agj(slab) = found
+        End If
+        Return count + found.Count
+    End Function
+
+#End Region
+
+#Region "Phase 2: the layout"
+
+    ''' <summary>
+    ''' One FILE record found: its slab, its sector in the slab and its MFT record number.
+    ''' </summary>
+    Private NotInheritable Class FoundRecord
+        Friend Slab As Integer
+        Friend Sector As Long
+        Friend Number As Long
+    End Class
+
+    ''' <summary>
+    ''' Where volume sector v lies under a layout: its row, column and sector in the slab.
+    ''' Matches LayoutXml.Frame.TryGetBlock for Simple and Parity.
+    ''' </summary>
+    Friend Sub Place(ByVal v As Long, ByVal kind As LayoutTypes.BoundKind, ByVal width As Integer, ByRef row As Long, ByRef column As Integer, ByRef sector As Long)
+        Dim unit As Long = v \ 512
+        Dim data As Integer = If(kind = LayoutTypes.BoundKind.Parity, width - 1, width)
+        row = unit \ (data * 1024L)
+        Dim stripe As Long = (unit Mod (data * 1024L)) \ data
+        If kind = LayoutTypes.BoundKind.Parity Then
+            Dim parity As Long = (data + data * stripe) Mod width
+            column = CInt((parity + 1 + unit Mod data) Mod width)
+        Else
+            column = CInt(unit Mod width)
+        End If
+        sector = stripe * 512 + v Mod 512
+    End Sub
+
+    ''' <summary>
+    ''' The inverse of Place within one row: the volume sector, from the row's start, of sector
+    ''' in a slab of column; -1 for a parity unit.
+    ''' </summary>
+    Private Function Unplace(ByVal sector As Long, ByVal column As Integer, ByVal kind As LayoutTypes.BoundKind, ByVal width As Integer) As Long
+        Dim stripe As Long = sector \ 512
+        If kind = LayoutTypes.BoundKind.Parity Then
+            Dim data As Integer = width - 1
+            Dim parity As Long = (data + data * stripe) Mod width
+            If column = parity Then Return -1
+            Dim index As Long = ((column - parity - 1) Mod width + width) Mod width
+            Return (stripe * data + index) * 512 + sector Mod 512
+        End If
+        Return (stripe * width + column) * 512 + sector Mod 512
+    End Function
+
+    Friend Sub AddReference(ByVal slab As Integer, ByVal match As Integer, ByVal votes As Long)
+        If Not EntryCodec.agm.ContainsKey(slab) Then EntryCodec.agm.Add(slab, New Dictionary(Of Integer, Long))
+        If Not EntryCodec.agm(slab).ContainsKey(match) Then EntryCodec.agm(slab).Add(match, 0)
+        EntryCodec.agm(slab)(match) += votes
+        If Not EntryCodec.agl.ContainsKey(match) Then EntryCodec.agl.Add(match, New List(Of Integer))
+        If Not EntryCodec.agl(match).Contains(slab) Then EntryCodec.agl(match).Add(slab)
+    End Sub
+
+    Friend Sub AddLink(ByVal slab As Integer, ByVal tier As Long, ByVal column As Integer, ByVal target As Integer, ByVal votes As Long)
+        If Not BatchCodec.aaq.ContainsKey(slab) Then BatchCodec.aaq.Add(slab, New Dictionary(Of Long, Dictionary(Of Integer, Dictionary(Of Integer, Long))))
+        If Not BatchCodec.aaq(slab).ContainsKey(tier) Then BatchCodec.aaq(slab).Add(tier, New Dictionary(Of Integer, Dictionary(Of Integer, Long)))
+        If Not BatchCodec.aaq(slab)(tier).ContainsKey(column) Then BatchCodec.aaq(slab)(tier).Add(column, New Dictionary(Of Integer, Long))
+        If Not BatchCodec.aaq(slab)(tier)(column).ContainsKey(target) Then BatchCodec.aaq(slab)(tier)(column).Add(target, 0)
+        BatchCodec.aaq(slab)(tier)(column)(target) += votes
+    End Sub
+
+    Private Sub Vote(ByVal slab As Integer, ByVal other As Integer)
+        If slab = other Then Return
+        For Each pair As Integer() In {New Integer() {slab, other}, New Integer() {other, slab}}
+            Dim votes As Dictionary(Of Integer, Long) = BatchCodec.aam(pair(0)).abo
+            If Not votes.ContainsKey(pair(1)) Then votes.Add(pair(1), 0)
+            votes(pair(1)) += 1
+        Next
+    End Sub
+
+    Private Sub FindLayout()
+        EntryCodec.agm.Clear()
+        EntryCodec.agl.Clear()
+        BatchCodec.aam.Clear()
+        BatchCodec.aaq.Clear()
+        Planner.ResetIndexes()
+        Planner.SimpleCandidates.Clear()
+        Planner.ParityCandidates.Clear()
+
+        Dim records As New List(Of FoundRecord)
+        Dim slabsByNumber As New Dictionary(Of Long, List(Of Integer))
+        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.agj
+            BatchCodec.aam(pair.Key) = New BatchCodec.BatchState()
+            For Each found As Fingerprints.Fingerprint In pair.Value
+                Dim record As Fingerprints.FileRecordFingerprint = TryCast(found, Fingerprints.FileRecordFingerprint)
+                If record Is Nothing Then Continue For
+                records.Add(New FoundRecord With {.Slab = pair.Key, .Sector = record.Offset, .Number = record.Checksum})
+                If Not slabsByNumber.ContainsKey(record.Checksum) Then slabsByNumber.Add(record.Checksum, New List(Of Integer))
+                slabsByNumber(record.Checksum).Add(pair.Key)
+            Next
+        Next
+        records.Sort(Function(a, b) a.Number.CompareTo(b.Number))
+
+        ' Planner pairs the volume sector each boot sector expects a record at with the sector the
+        ' record was found at; pointer targets count as hits at the pointed place.
+        Dim samples As Boolean = False
+        For Each record As FoundRecord In records
+            Planner.AddSecondaryEntry(EntryCodec.NtfsFsStartType.Mft, record.Number, 0, record.Sector)
+            For Each volume As EntryCodec.BlockEntry In Volumes
+                Planner.AddPrimaryEntry(EntryCodec.NtfsFsStartType.Mft, record.Number, 0, volume.Key + 2 * record.Number)
+                samples = True
+            Next
+        Next
+        ' INDX parents and pointers link the slab holding them to the slab they reach into.
+        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.agj
+            For Each found As Fingerprints.Fingerprint In pair.Value
+                If TypeOf found Is Fingerprints.IndxFingerprint Then
+                    Dim parent As Long = CType(found, Fingerprints.IndxFingerprint).MaskedTag And &HFFFFFFFFL
+                    If slabsByNumber.ContainsKey(parent) Then
+                        For Each match As Integer In slabsByNumber(parent)
+                            AddReference(pair.Key, match, 1)
+                        Next
+                    End If
+                ElseIf TypeOf found Is Fingerprints.PointerFingerprint AndAlso EntryCodec.ags.ContainsKey(found.Offset \ 32) Then
+                    Dim target As Long = EntryCodec.ags(found.Offset \ 32)
+                    Planner.IncrementHitCount(found.Offset \ 32, target Mod 1048576L)
+                    AddReference(pair.Key, CInt(target \ 1048576L), 1)
+                    samples = True
+                End If
+            Next
+        Next
+        ProgressReporter.qe(2, 0, 0.2)
+        If samples Then
+            Planner.RunAnalysis()
+        End If
+        ProgressReporter.qe(2, 0, 0.4)
+
+        ' The layouts Planner considers, those it ranks first ahead of the rest.
+        Dim ranked As New List(Of Planner.Candidate)(Planner.SimpleCandidates)
+        ranked.AddRange(Planner.ParityCandidates)
+        ranked.Sort(Function(a, b) b.Score.CompareTo(a.Score))
+        For width As Integer = 1 To 8
+            ranked.Add(New Planner.Candidate With {.Kind = LayoutTypes.BoundKind.Simple, .Period = width})
+            If width >= 3 Then ranked.Add(New Planner.Candidate With {.Kind = LayoutTypes.BoundKind.Parity, .Period = width})
+        Next
+        Dim layouts As New List(Of Planner.Candidate)
+        For Each candidate As Planner.Candidate In ranked
+            Dim known As Boolean = False
+            For Each layout As Planner.Candidate In layouts
+                known = known OrElse (layout.Kind = candidate.Kind AndAlso layout.Period = candidate.Period)
+            Next
+            If Not known AndAlso candidate.Period >= 1 Then layouts.Add(candidate)
+        Next
+
+        ' Each volume takes the layout most of its records agree with; the records that agree
+        ' give their slabs a place, and consecutive ones vote their slabs into one space.
+        Dim places As New Dictionary(Of Integer, Dictionary(Of Long, Long))
+        Dim chains As New List(Of List(Of FoundRecord))
+        For v As Integer = 0 To Volumes.Count - 1
+            Dim best As New List(Of FoundRecord)
+            Dim bestLayout As Planner.Candidate = Nothing
+            For Each layout As Planner.Candidate In layouts
+                ' A record agrees when it lies where the layout puts it, and no other slab
+                ' claims the same row and column.
+                Dim claims As New Dictionary(Of Long, List(Of FoundRecord))
+                For Each record As FoundRecord In records
+                    Dim row As Long, column As Integer, sector As Long
+                    Place(Volumes(v).Key + 2 * record.Number, layout.Kind, CInt(layout.Period), row, column, sector)
+                    If sector <> record.Sector Then Continue For
+                    If Not claims.ContainsKey(row * 16 + column) Then claims.Add(row * 16 + column, New List(Of FoundRecord))
+                    claims(row * 16 + column).Add(record)
+                Next
+                Dim agreeing As New List(Of FoundRecord)
+                For Each claim As List(Of FoundRecord) In claims.Values
+                    If claim.TrueForAll(Function(r) r.Slab = claim(0).Slab) Then agreeing.AddRange(claim)
+                Next
+                agreeing.Sort(Function(a, b) a.Number.CompareTo(b.Number))
+                If agreeing.Count > best.Count Then
+                    best = agreeing
+                    bestLayout = layout
+                End If
+            Next
+            For Each record As FoundRecord In best
+                Dim row As Long, column As Integer, sector As Long
+                Place(Volumes(v).Key + 2 * record.Number, bestLayout.Kind, CInt(bestLayout.Period), row, column, sector)
+                Dim packed As Long = PackedFields.Pack(row, bestLayout.Kind, v + 1, column, bestLayout.Period)
+                If Not places.ContainsKey(record.Slab) Then places.Add(record.Slab, New Dictionary(Of Long, Long))
+                If Not places(record.Slab).ContainsKey(packed) Then places(record.Slab).Add(packed, 0)
+                places(record.Slab)(packed) += 1
+            Next
+            chains.Add(best)
+        Next
+        For Each pair As KeyValuePair(Of Integer, Dictionary(Of Long, Long)) In places
+            Dim most As Long = 0
+            For Each candidate As KeyValuePair(Of Long, Long) In pair.Value
+                If candidate.Value > most Then
+                    most = candidate.Value
+                    BatchCodec.aam(pair.Key).abn = candidate.Key
+                End If
+            Next
+        Next
+        For Each chain As List(Of FoundRecord) In chains
+            For i As Integer = 1 To chain.Count - 1
+                Vote(chain(i - 1).Slab, chain(i).Slab)
+            Next
+        Next
+        ProgressReporter.qe(2, 0, 0.7)
+
+        ' Consecutive records also tell, for each column a slab may have, where the next one's
+        ' slab lies relative to it; ClusterBuilder lends places along these links.
+        For i As Integer = 1 To records.Count - 1
+            Dim first As FoundRecord = records(i - 1)
+            Dim second As FoundRecord = records(i)
+            If first.Slab = second.Slab Then Continue For
+            For Each layout As Planner.Candidate In layouts
+                Dim width As Integer = CInt(layout.Period)
+                For column As Integer = 0 To width - 1
+                    Dim start As Long = Unplace(first.Sector, column, layout.Kind, width)
+                    If start < 0 Then Continue For
+                    Dim row As Long, other As Integer, sector As Long
+                    Place(start + 2 * (second.Number - first.Number), layout.Kind, width, row, other, sector)
+                    If sector = second.Sector Then
+                        AddLink(first.Slab, PackedFields.Pack(row, layout.Kind, 0, (other - column + width) Mod width, width), column, second.Slab, 1)
+                    End If
+                Next
+            Next
+        Next
+        ProgressReporter.qe(2, 0, 1)
+    End Sub
+
+#End Region
 
 End Module

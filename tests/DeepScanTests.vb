@@ -1,0 +1,136 @@
+Imports System.Reflection
+
+Public Class DeepScanTests
+
+    ''' <summary>
+    ''' Empties the deep-scan state, as on a fresh start, and checks the image disks.
+    ''' </summary>
+    Friend Shared Sub StartState(ByVal images As PoolImages)
+        bl.Scanned.Clear()
+        bl.Volumes.Clear()
+        bl.Items.Clear()
+        EntryCodec.agj.Clear()
+        EntryCodec.ags.Clear()
+        EntryCodec.agm.Clear()
+        EntryCodec.agl.Clear()
+        BatchCodec.aam.Clear()
+        BatchCodec.aaq.Clear()
+        ClusterBuilder.Results.Clear()
+        CancelState.bhz = False
+        EntryCodec.ago = images.Paths.Select(Function(p) CType(New FileSourceDisk(p), Sources.Context)).ToArray()
+        EntryCodec.agp = EntryCodec.ago.Length
+    End Sub
+
+    Friend Shared Function FileRecord(ByVal number As Long) As Byte()
+        Dim record(511) As Byte
+        Text.Encoding.ASCII.GetBytes("FILE").CopyTo(record, 0)
+        record(6) = 3
+        BitConverter.GetBytes(CUInt(number)).CopyTo(record, 44)
+        Return record
+    End Function
+
+    ''' <summary>
+    ''' Writes an NTFS volume of a space whose metadata is gone: a boot sector at volume sector 0
+    ''' (MFT at cluster mftCluster, 8 sectors a cluster) and, in the first units of each of the
+    ''' six rows, a FILE record numbered by its place after the MFT start, at sector shift of
+    ''' its unit. Slab row r of column c lies on disks(c) in image slab firstSlab + r.
+    ''' </summary>
+    Friend Shared Function WriteVolume(ByVal images As PoolImages, ByVal kind As LayoutTypes.BoundKind, ByVal disks As Integer(), ByVal firstSlab As Integer, ByVal mftCluster As Integer, ByVal shift As Integer) As Dictionary(Of Long, Long)
+        Dim width As Integer = disks.Length
+        Dim dataColumns As Integer = If(kind = LayoutTypes.BoundKind.Parity, width - 1, width)
+        Dim written As New Dictionary(Of Long, Long)
+        Dim boot(511) As Byte
+        Text.Encoding.ASCII.GetBytes("NTFS    ").CopyTo(boot, 3)
+        BitConverter.GetBytes(CUShort(512)).CopyTo(boot, 11)
+        boot(13) = 8
+        BitConverter.GetBytes(CLng(mftCluster)).CopyTo(boot, 48)
+        boot(510) = &H55
+        boot(511) = &HAA
+        images.Write(disks(0), PoolImages.DiskSector(firstSlab, 0), boot)
+        For row As Integer = 0 To 5
+            For unit As Integer = 0 To width - 1
+                Dim v As Long = (CLng(row) * dataColumns * 1024 + unit) * 512 + shift
+                Dim number As Long = (v - mftCluster * 8) \ 2
+                Dim r As Long, column As Integer, sector As Long
+                bl.Place(v, kind, width, r, column, sector)
+                images.Write(disks(column), PoolImages.DiskSector(firstSlab + r, sector), FileRecord(number))
+                written.Add(v, number)
+            Next
+        Next
+        Return written
+    End Function
+
+    Friend Shared Sub WaitForEngine()
+        Dim deadline As Date = Now.AddMinutes(3)
+        While Not bl.xt() AndAlso Now < deadline
+            Threading.Thread.Sleep(50)
+        End While
+        Assert.True(bl.xt())
+    End Sub
+
+    <Fact>
+    Public Sub TheDeepScanFindsAParitySpaceWithoutMetadataAndListsItOnTheVolumesPage()
+        Using images As New PoolImages(3, 6), data As New PoolImages(0)
+            Dim written As Dictionary(Of Long, Long) = WriteVolume(images, LayoutTypes.BoundKind.Parity, {0, 1, 2}, 0, 2, 16)
+            For disk As Integer = 0 To 2
+                images.WipeHeader(disk)
+            Next
+            StartState(images)
+            DataCache.DataDirectory = data.Folder
+            DataCache.SaveDataset()
+            bl.xu()
+            WaitForEngine()
+
+            Dim frame As LayoutXml.Frame = ClusterBuilder.Results.Single()
+            Assert.Equal(LayoutTypes.BoundKind.Parity, frame.GetMode())
+            Assert.Equal(3, frame.GetWidth())
+            For Each record As KeyValuePair(Of Long, Long) In written
+                Dim block As SectorModule.Sector = Nothing
+                Assert.True(frame.TryGetBlock(record.Key, block))
+                Assert.Equal(FileRecord(record.Value), block.Bytes)
+            Next
+            Dim p1, p2, p3 As Integer
+            ProgressReporter.qd(p1, p2, p3)
+            Assert.Equal({ProgressReporter.qb, ProgressReporter.qb, ProgressReporter.qb}, {p1, p2, p3})
+
+            Dim window As New MainWnd()
+            Try
+                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+                GetType(MainWnd).GetMethod("cMain_Load", flags).Invoke(window, {Nothing, EventArgs.Empty})
+                GetType(MainWnd).GetMethod("ShowStoragePoolInfoTree", flags).Invoke(window, Nothing)
+                Assert.Same(window.TabVolumes, window.MainPages.TabPages(0))
+                Dim row As ListViewItem = window.ListViewVolumes.Items.Cast(Of ListViewItem)().Single()
+                Assert.Equal(LayoutXml.ModeName(LayoutTypes.BoundKind.Parity), row.SubItems(1).Text)
+                Assert.Equal("Size: " & StringUtils.FormatByteSize(6L * 2 * 268435456), row.SubItems(3).Text)
+                Assert.Same(frame, row.Tag)
+            Finally
+                window.Dispose()
+                Launcher._mainWindow = Nothing
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StopEndsTheDeepScanWithoutVolumes()
+        Using images As New PoolImages(3, 6)
+            WriteVolume(images, LayoutTypes.BoundKind.Parity, {0, 1, 2}, 0, 2, 16)
+            StartState(images)
+            DataCache.DataDirectory = String.Empty
+            Try
+                bl.xu()
+                CancelState.bhz = True
+                WaitForEngine()
+                Assert.Empty(ClusterBuilder.Results)
+                Assert.InRange(bl.Scanned.Count, 0, 17)
+            Finally
+                CancelState.bhz = False
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheSignatureDownloadRefusesSoTheDeepScanCannotStart()
+        Assert.NotEqual(String.Empty, FileSignatures.EnsureLoaded())
+    End Sub
+
+End Class
