@@ -46,14 +46,18 @@ Public Class DataCacheTests
     End Sub
 
     <Fact>
-    Public Sub AnEmptyFolderOrADamagedFileIsRefusedAndNothingChanges()
+    Public Sub LoadRefusesAnEmptyFolderOrADamagedFileAndNothingChanges()
         Using images As New PoolImages(1, 0), empty As New PoolImages(0), damaged As New PoolImages(0)
             FillState(images)
             Dim before As Byte() = Saved(damaged.Folder)
             File.WriteAllBytes(Path.Combine(damaged.Folder, "deepscan.dat"), before.Take(before.Length - 9).ToArray())
 
-            Assert.False(DataCache.LoadDataset(empty.Folder))
-            Assert.False(DataCache.LoadDataset(damaged.Folder))
+            Using window As MainWnd = DeepScanTests.LoadedWindow()
+                For Each folder As String In {empty.Folder, damaged.Folder}
+                    Dim seen As String = DeepScanTests.RunWithFolder(window, "LoadtoolStripMenuItem_Click", folder).Single()
+                    Assert.EndsWith(": Cannot load the deep scan data from this folder.", seen)
+                Next
+            End Using
 
             Assert.Equal(before, Saved(empty.Folder))
         End Using

@@ -60,6 +60,46 @@ Public Class DeepScanTests
         Return written
     End Function
 
+    Private Shared ReadOnly Hidden As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
+
+    ''' <summary>
+    ''' A main window past its Load handler, as the program shows it, without the start-up
+    ''' listing of the computer's disks.
+    ''' </summary>
+    Friend Shared Function LoadedWindow() As MainWnd
+        Dim window As New MainWnd()
+        GetType(MainWnd).GetMethod("cMain_Load", Hidden).Invoke(window, {Nothing, EventArgs.Empty})
+        window.TimerDelayedStart.Enabled = False
+        Return window
+    End Function
+
+    ''' <summary>
+    ''' Runs a private handler of the window whose folder dialog is answered OK on folder; returns
+    ''' the message boxes it showed.
+    ''' </summary>
+    Friend Shared Function RunWithFolder(ByVal window As MainWnd, ByVal handler As String, ByVal folder As String) As List(Of String)
+        window.FolderBrowserDeepScan.SelectedPath = folder
+        Dim shown As New List(Of Form)
+        Using clicker As New Timer() With {.Interval = 250}, answerer As New DialogAnswerer()
+            ' The dialog is answered on the tick after the one that first sees it, once it has
+            ' settled on the folder.
+            AddHandler clicker.Tick, Sub()
+                                         For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.Text = "Browse For Folder").ToList()
+                                             If shown.Contains(dialog) Then dialog.AcceptButton.PerformClick() Else shown.Add(dialog)
+                                         Next
+                                     End Sub
+            clicker.Start()
+            Dim parameters As Object() = If(handler = "RunDeepScan", Nothing, {Nothing, EventArgs.Empty})
+            ' Mono's folder dialog now and then returns Cancel without showing; the handler then
+            ' ends at once, and is run again.
+            For attempt As Integer = 1 To 3
+                GetType(MainWnd).GetMethod(handler, Hidden).Invoke(window, parameters)
+                If shown.Count > 0 Then Exit For
+            Next
+            Return answerer.Seen
+        End Using
+    End Function
+
     Friend Shared Sub WaitForEngine()
         Dim deadline As Date = Now.AddMinutes(3)
         While Not bl.xt() AndAlso Now < deadline
@@ -93,11 +133,9 @@ Public Class DeepScanTests
             ProgressReporter.qd(p1, p2, p3)
             Assert.Equal({ProgressReporter.qb, ProgressReporter.qb, ProgressReporter.qb}, {p1, p2, p3})
 
-            Dim window As New MainWnd()
+            Dim window As MainWnd = LoadedWindow()
             Try
-                Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
-                GetType(MainWnd).GetMethod("cMain_Load", flags).Invoke(window, {Nothing, EventArgs.Empty})
-                GetType(MainWnd).GetMethod("ShowStoragePoolInfoTree", flags).Invoke(window, Nothing)
+                GetType(MainWnd).GetMethod("ShowStoragePoolInfoTree", Hidden).Invoke(window, Nothing)
                 Assert.Same(window.TabVolumes, window.MainPages.TabPages(0))
                 Dim row As ListViewItem = window.ListViewVolumes.Items.Cast(Of ListViewItem)().Single()
                 Assert.Equal(LayoutXml.ModeName(LayoutTypes.BoundKind.Parity), row.SubItems(1).Text)
@@ -129,8 +167,28 @@ Public Class DeepScanTests
     End Sub
 
     <Fact>
-    Public Sub TheSignatureDownloadRefusesSoTheDeepScanCannotStart()
-        Assert.NotEqual(String.Empty, FileSignatures.EnsureLoaded())
+    Public Sub DeepScanRefusesAFolderThatIsNotEmpty()
+        Using images As New PoolImages(1, 0)
+            Using window As MainWnd = LoadedWindow()
+                window.BtnDeepScan.Enabled = True
+                Assert.Equal({"Error: Please select an empty folder."}, RunWithFolder(window, "RunDeepScan", images.Folder))
+                Assert.True(window.BtnDeepScan.Enabled)
+            End Using
+            Assert.False(File.Exists(Path.Combine(images.Folder, "deepscan.dat")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub DeepScanAsUsersSeeItStopsAtTheSignatureDownload()
+        Using images As New PoolImages(1, 0), data As New PoolImages(0)
+            StartState(images)
+            Using window As MainWnd = LoadedWindow()
+                Dim seen As String = RunWithFolder(window, "RunDeepScan", data.Folder).Single()
+                Assert.StartsWith("Error: Cannot start the deep scan: ", seen)
+                Assert.True(seen.Length > "Error: Cannot start the deep scan: ".Length)
+            End Using
+            Assert.Empty(Directory.GetFiles(data.Folder))
+        End Using
     End Sub
 
 End Class
