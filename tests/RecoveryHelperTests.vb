@@ -47,6 +47,7 @@ Public Class RecoveryHelperTests
                 key.SetValue("Json Helper Filename", Path.GetFullPath(Path.Combine(tests, "..", "..", "..", "..", "stubs", "recovery-helper")))
             End Using
 
+            ScanTests.ClearScanResults()
             RecoveryScanner.ScanDisks({New FileSourceDisk(images.Paths(0))})
             Dim window As MainWnd = My.Forms.MainWnd
             RecoveryScanner.PopulateResults(window.ListViewPools)

@@ -37,6 +37,8 @@ Public NotInheritable Class SavedPools
         Next
         Mirror.WriteMetadata(0)
 
+        ' Frames left by other tests' scans would hide these ones as duplicates.
+        ScanTests.ClearScanResults()
         RecoveryScanner.ScanDisks({New FileSourceDisk(Simple.Paths(0)), New FileSourceDisk(Mirror.Paths(0))})
     End Sub
 
