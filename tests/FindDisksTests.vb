@@ -92,13 +92,7 @@ Public Class FindDisksTests
     <Fact>
     Public Sub FindDisksPutsTheParityMemberWithoutHeaderBackInItsSpace()
         Using images As New PoolImages(3)
-            images.AddPoolName("Parity pool")
-            images.AddSpaceName(1, "Parity space")
-            For column As Integer = 0 To 2
-                images.AddMember(column, column)
-                images.AddExtent(1, 0, column, column, 0)
-                images.AddExtent(1, 2, column, column, 1)
-            Next
+            images.AddPool("Parity pool", 1, "Parity space", 2)
             images.WriteMetadata()
             images.WipeHeader(2)
             For column As Integer = 0 To 2
@@ -123,13 +117,7 @@ Public Class FindDisksTests
     <Fact>
     Public Sub FindDisksFindsTheMirrorCopyWithoutHeader()
         Using images As New PoolImages(2)
-            images.AddPoolName("Mirror pool")
-            images.AddSpaceName(1, "Mirror space")
-            For column As Integer = 0 To 1
-                images.AddMember(column, column)
-                images.AddExtent(1, 0, column, column, 0)
-                images.AddExtent(1, 1, column, column, 1)
-            Next
+            images.AddPool("Mirror pool", 1, "Mirror space")
             images.WriteMetadata()
             images.WipeHeader(1)
             Dim slab(1024 * Unit - 1) As Byte

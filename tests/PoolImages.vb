@@ -87,6 +87,23 @@ Friend NotInheritable Class PoolImages
     End Sub
 
     ''' <summary>
+    ''' Names the pool, adds disk n as member n and adds the named space over physical slabs 0 and 1
+    ''' of every disk: slab row r, column n on disk n at data offset r * dataColumns.
+    ''' </summary>
+    Friend Sub AddPool(ByVal pool As String, ByVal space As Integer, ByVal name As String, Optional ByVal dataColumns As Integer = 1)
+        AddPoolName(pool)
+        For disk As Integer = 0 To Paths.Count - 1
+            AddMember(disk, disk)
+        Next
+        AddSpaceName(space, name)
+        For row As Integer = 0 To 1
+            For column As Integer = 0 To Paths.Count - 1
+                AddExtent(space, row * dataColumns, column, column, row)
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
     ''' Writes the header and all records added so far to the listed disks (all when none).
     ''' </summary>
     Friend Sub WriteMetadata(ByVal ParamArray disks As Integer())

@@ -33,11 +33,7 @@ Public Class RecoveryHelperTests
     <Fact>
     Public Sub StartRecoveryWritesTheLayoutAndStartsTheRegisteredHelper()
         Using images As New PoolImages(1)
-            images.AddPoolName("Pool")
-            images.AddMember(0, 0)
-            images.AddSpaceName(5, "Vol")
-            images.AddExtent(5, 0, 0, 0, 0)
-            images.AddExtent(5, 1, 0, 0, 1)
+            images.AddPool("Pool", 5, "Vol")
             images.WriteMetadata()
             Dim installDir As String = Path.Combine(images.Folder, "helper") & Path.DirectorySeparatorChar
             Directory.CreateDirectory(installDir)

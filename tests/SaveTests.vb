@@ -13,11 +13,7 @@ Public NotInheritable Class SavedPools
     Friend ReadOnly Mirror As New PoolImages(2)
 
     Public Sub New()
-        Simple.AddPoolName("SavePool")
-        Simple.AddMember(0, 0)
-        Simple.AddSpaceName(5, "SaveSimple")
-        Simple.AddExtent(5, 0, 0, 0, 0)
-        Simple.AddExtent(5, 1, 0, 0, 1)
+        Simple.AddPool("SavePool", 5, "SaveSimple")
         Simple.WriteMetadata()
         ' Data at the start, across the first 2 MiB boundary and in the last sector of the space.
         Dim random As New Random(1)
@@ -27,14 +23,7 @@ Public NotInheritable Class SavedPools
             Simple.Write(0, PoolImages.DiskSector(place(0), place(1)), data)
         Next
 
-        Mirror.AddPoolName("MirrorPool")
-        Mirror.AddMember(0, 0)
-        Mirror.AddMember(1, 1)
-        Mirror.AddSpaceName(6, "SaveMirror")
-        For row As Integer = 0 To 1
-            Mirror.AddExtent(6, row, 0, 0, row)
-            Mirror.AddExtent(6, row, 1, 1, row)
-        Next
+        Mirror.AddPool("MirrorPool", 6, "SaveMirror")
         Mirror.WriteMetadata(0)
 
         RecoveryScanner.ScanDisks({New FileSourceDisk(Simple.Paths(0)), New FileSourceDisk(Mirror.Paths(0))})

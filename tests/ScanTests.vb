@@ -69,11 +69,7 @@ Public Class ScanTests
     <Fact>
     Public Sub FasterScanListsThePoolItsDiskAndASimpleSpaceThatReadsTheDiskSectors()
         Using images As New PoolImages(1)
-            images.AddPoolName("Pool")
-            images.AddMember(0, 0)
-            images.AddSpaceName(5, "Space with a name of two parts")
-            images.AddExtent(5, 0, 0, 0, 0)
-            images.AddExtent(5, 1, 0, 0, 1)
+            images.AddPool("Pool", 5, "Space with a name of two parts")
             images.WriteMetadata()
             Dim written As New Dictionary(Of Long, Byte())
             For Each sector As Long In New Long() {0, PoolImages.SlabSectors + 7, 2 * PoolImages.SlabSectors - 1}
@@ -108,14 +104,7 @@ Public Class ScanTests
     <Fact>
     Public Sub AMirrorOfTwoDisksReadsFromEitherCopyAndShowsAMissingCopy()
         Using images As New PoolImages(2)
-            images.AddPoolName("Mirrors")
-            images.AddMember(0, 0)
-            images.AddMember(1, 1)
-            images.AddSpaceName(1, "Mirror")
-            For row As Integer = 0 To 1
-                images.AddExtent(1, row, 0, 0, row)
-                images.AddExtent(1, row, 1, 1, row)
-            Next
+            images.AddPool("Mirrors", 1, "Mirror")
             images.WriteMetadata()
             Dim sector As Long = PoolImages.SlabSectors + 5
             Dim written As Byte() = Data()
@@ -147,16 +136,7 @@ Public Class ScanTests
     <Fact>
     Public Sub AParitySpaceRebuildsTheUnitsOfAnUncheckedDisk()
         Using images As New PoolImages(3)
-            images.AddPoolName("Parity pool")
-            For member As Integer = 0 To 2
-                images.AddMember(member, member)
-            Next
-            images.AddSpaceName(2, "Parity")
-            For row As Integer = 0 To 1
-                For column As Integer = 0 To 2
-                    images.AddExtent(2, row * 2, column, column, row)
-                Next
-            Next
+            images.AddPool("Parity pool", 2, "Parity", 2)
             images.WriteMetadata()
             Const Within As Integer = 3
             Dim units As Byte()() = Enumerable.Range(0, 4).Select(Function(unit) Data()).ToArray()
