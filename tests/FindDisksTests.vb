@@ -1,5 +1,3 @@
-Imports System.Threading
-
 Public Class FindDisksTests
     Implements IDisposable
 
@@ -76,12 +74,7 @@ Public Class FindDisksTests
             End If
         Next
         CombinationSearch.StartSearch(New List(Of Sources.Context)(EntryCodec.ago), frames)
-        Dim deadline As Date = Now.AddMinutes(2)
-        While Not window.BtnCloseFindDisks.Enabled AndAlso Now < deadline
-            Application.DoEvents()
-            Thread.Sleep(20)
-        End While
-        Assert.True(window.BtnCloseFindDisks.Enabled)
+        Assert.True(StartupTests.WaitFor(Function() window.BtnCloseFindDisks.Enabled, 120))
         Return frames.Single(Function(frame) frame.GetLabel() = space)
     End Function
 

@@ -94,6 +94,17 @@ Public Class SaveTests
         Return raw
     End Function
 
+    ''' <summary>
+    ''' Checks that qemu-img reads the image in the given format and converts it to a copy of the
+    ''' raw image.
+    ''' </summary>
+    Private Sub AssertQemuReadsTheRawImage(ByVal image As String, ByVal format As String)
+        Assert.Contains("file format: " & format, Run("qemu-img", "info """ & image & """"))
+        Dim converted As String = image & ".raw"
+        Run("qemu-img", "convert -f " & format & " -O raw """ & image & """ """ & converted & """")
+        Run("cmp", """" & RawImage() & """ """ & converted & """")
+    End Sub
+
     <Fact>
     Public Sub ExportWritesTheLayoutAsXmlAndCancelWritesNothing()
         SelectSpace("SaveSimple")
@@ -120,12 +131,11 @@ Public Class SaveTests
         Assert.Equal(frame.Span * 512, New FileInfo(raw).Length)
         Using stream As New FileStream(raw, FileMode.Open, FileAccess.Read)
             For Each sector As Long In {0L, 127L, 128L, 4095L, 4096L, 4101L, 524288L, frame.Span - 1}
-                Dim expected As SectorModule.Sector = Nothing
-                Assert.True(frame.TryGetBlock(sector, expected))
+                Dim expected As Byte() = ScanTests.ReadVolume(frame, sector)
                 Dim actual(511) As Byte
                 stream.Position = sector * 512
                 stream.Read(actual, 0, 512)
-                Assert.Equal(expected.Bytes, actual)
+                Assert.Equal(expected, actual)
             Next
         End Using
     End Sub
@@ -135,10 +145,7 @@ Public Class SaveTests
         SelectSpace("SaveSimple")
         Dim vhd As String = Path.Combine(_pools.Simple.Folder, "space.vhd")
         SaveAs(_window.SaveToVHDToolStripMenuItem, vhd)
-        Assert.Contains("file format: vpc", Run("qemu-img", "info """ & vhd & """"))
-        Dim converted As String = vhd & ".raw"
-        Run("qemu-img", "convert -f vpc -O raw """ & vhd & """ """ & converted & """")
-        Run("cmp", """" & RawImage() & """ """ & converted & """")
+        AssertQemuReadsTheRawImage(vhd, "vpc")
     End Sub
 
     <Fact>
@@ -147,10 +154,7 @@ Public Class SaveTests
         Dim vhdx As String = Path.Combine(_pools.Simple.Folder, "space.vhdx")
         SaveAs(_window.SaveToVHDXToolStripMenuItem, vhdx)
         Run("qemu-img", "check -f vhdx """ & vhdx & """")
-        Assert.Contains("file format: vhdx", Run("qemu-img", "info """ & vhdx & """"))
-        Dim converted As String = vhdx & ".raw"
-        Run("qemu-img", "convert -f vhdx -O raw """ & vhdx & """ """ & converted & """")
-        Run("cmp", """" & RawImage() & """ """ & converted & """")
+        AssertQemuReadsTheRawImage(vhdx, "vhdx")
     End Sub
 
     <Fact>

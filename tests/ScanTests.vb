@@ -37,7 +37,7 @@ Public Class ScanTests
         Return view.Items.Cast(Of ListViewItem)().Select(Function(item) TryCast(item.Tag, LayoutXml.Frame)).Single(Function(tag) tag IsNot Nothing)
     End Function
 
-    Private Shared Function ReadVolume(ByVal space As LayoutXml.Frame, ByVal sector As Long) As Byte()
+    Friend Shared Function ReadVolume(ByVal space As LayoutXml.Frame, ByVal sector As Long) As Byte()
         Dim block As SectorModule.Sector = Nothing
         Assert.True(space.TryGetBlock(sector, block))
         Return block.Bytes

@@ -3,10 +3,10 @@ Imports System.Threading
 Public Class StartupTests
 
     ''' <summary>
-    ''' Pumps messages until the condition holds or ten seconds pass.
+    ''' Pumps messages until the condition holds or the seconds (ten unless given) pass.
     ''' </summary>
-    Friend Shared Function WaitFor(ByVal condition As Func(Of Boolean)) As Boolean
-        Dim deadline As Date = Now.AddSeconds(10)
+    Friend Shared Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 10) As Boolean
+        Dim deadline As Date = Now.AddSeconds(seconds)
         While Not condition()
             If Now > deadline Then
                 Return False
