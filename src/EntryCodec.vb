@@ -23,8 +23,9 @@ Friend Module EntryCodec
     Friend agl As New Dictionary(Of Integer, List(Of Integer))
     ''' <summary>
     ''' Slab to the structures found in it: FILE and INDX records (Offset = sector in the slab)
-    ''' and pointers (Offset = the pointed block in volume sectors). Key 0 of the command-line
-    ''' check holds its all-signatures rule.
+    ''' and pointers (Offset = the pointed block in volume sectors), and the name rules whose
+    ''' signatures lie at their file's data (Offset = its first byte's sector start, in bytes).
+    ''' Key 0 of the command-line check holds its all-signatures rule.
     ''' </summary>
     Friend agj As New Dictionary(Of Integer, List(Of Fingerprints.Fingerprint))
 

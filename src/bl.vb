@@ -58,6 +58,8 @@ Friend Module bl
             If CancelState.bhz Then Return
             FindLayout()
             If CancelState.bhz Then Return
+            MatchSignatures()
+            If CancelState.bhz Then Return
             If DataCache.DataDirectory <> String.Empty Then
                 DataCache.SaveDataset()
             End If
@@ -116,6 +118,70 @@ Friend Module bl
     End Function
 
     ''' <summary>
+    ''' The name of the file whose FILE record starts at p, when its unnamed $DATA attribute is
+    ''' resident, with content set to the byte of the slab where that data starts; Nothing for a
+    ''' record without both.
+    ''' </summary>
+    Private Function ResidentFileName(ByVal data As Byte(), ByVal p As Integer, ByRef content As Integer) As String
+        Dim name As String = Nothing
+        content = -1
+        Dim last As Integer = Math.Min(p + 1024, data.Length)
+        Dim a As Integer = p + BitConverter.ToUInt16(data, p + 20)
+        Do While a > p AndAlso a + 24 <= last
+            Dim length As Integer = BitConverter.ToInt32(data, a + 4)
+            If BitConverter.ToUInt32(data, a) = &HFFFFFFFFUI OrElse length < 24 OrElse a + length > last Then Exit Do
+            ' Only resident attributes: their content starts at the offset held at 20.
+            Dim start As Integer = a + BitConverter.ToUInt16(data, a + 20)
+            If data(a + 8) = 0 AndAlso start <= a + length Then
+                If BitConverter.ToUInt32(data, a) = &H30UI AndAlso start + 66 <= last AndAlso data(start + 65) <> 2 Then
+                    ' $FILE_NAME: the length in characters at 64, the UTF-16 name at 66; a DOS
+                    ' short name (namespace 2) is passed over.
+                    If start + 66 + 2 * data(start + 64) <= last Then name = Text.Encoding.Unicode.GetString(data, start + 66, 2 * data(start + 64))
+                ElseIf BitConverter.ToUInt32(data, a) = &H80UI AndAlso data(a + 9) = 0 Then
+                    content = start
+                End If
+            End If
+            a += length
+        Loop
+        If content < 0 OrElse String.IsNullOrEmpty(name) Then Return Nothing
+        Return name
+    End Function
+
+    ''' <summary>
+    ''' Tries the rules the file names gave (FileSignatures.FindSignatures) on the slabs that hold
+    ''' them: BuildSignatureTables takes the signatures the rules name, FindMatches finds them in
+    ''' the slab, and a rule none of whose signatures lies at its file's data is dropped. Rules
+    ''' exist only when signatures are loaded; without them the names only count their unknown
+    ''' extensions, which ReportStatistics logs.
+    ''' </summary>
+    Private Sub MatchSignatures()
+        FileSignatures.ReportStatistics()
+        Dim slabs As New List(Of Integer)
+        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.agj
+            If pair.Value.Exists(Function(f) TypeOf f Is FileSignatures.NameSignatureRule) Then slabs.Add(pair.Key)
+        Next
+        If slabs.Count = 0 Then Return
+        FileSignatures.BuildSignatureTables()
+        Dim buffer As Byte() = BufferPool.aln()
+        Try
+            For i As Integer = 0 To slabs.Count - 1
+                If CancelState.bhz Then Return
+                Dim disk As Integer
+                Dim slot As Long
+                Bits.Unpack(slabs(i), disk, slot)
+                EntryCodec.ago(disk).ReadBytes(slot * SlabSectors + FirstSlabSector, SlabSectors, buffer)
+                Dim scan As New EntryCodec.ScanBuffer()
+                scan.ahl = buffer
+                scan.ahm = FileSignatures.FindMatches(buffer)
+                EntryCodec.agj(slabs(i)).RemoveAll(Function(f) TypeOf f Is FileSignatures.NameSignatureRule AndAlso Not f.Match(scan, CInt(f.Offset)))
+                ProgressReporter.qe(3, 0, 0.5 * (i + 1) / slabs.Count)
+            Next
+        Finally
+            BufferPool.alo(buffer)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Records the structures that start on a sector of the slab; returns how many it found.
     ''' </summary>
     Private Function ScanSlab(ByVal slab As Integer, ByVal data As Byte()) As Long
@@ -132,7 +198,17 @@ Friend Module bl
                 record.Offset = sector
                 record.Checksum = BitConverter.ToUInt32(data, p + 44)
                 record.LastSectionIndex = BitConverter.ToUInt16(data, p + 6) - 1
-                If record.Match(scan, p) Then found.Add(record)
+                If record.Match(scan, p) Then
+                    found.Add(record)
+                    ' A small file's data lies in its record: the rules its name gives are tried
+                    ' on this slab once every record is read (MatchSignatures).
+                    Dim content As Integer
+                    Dim name As String = ResidentFileName(data, p, content)
+                    If name IsNot Nothing Then
+                        Dim rules As List(Of Fingerprints.Fingerprint) = FileSignatures.FindSignatures(name, content - content Mod 512)
+                        If rules IsNot Nothing Then found.AddRange(rules)
+                    End If
+                End If
             ElseIf IsText(data, p, "INDX") Then
                 Dim entry As Long = BitConverter.ToUInt32(data, p + 24) + 24L
                 If entry <= 512 Then
@@ -264,6 +340,41 @@ Friend Module bl
         Next
     End Sub
 
+    ''' <summary>
+    ''' Gives a slab's parity place one more vote where EntropyAnalyzer finds the slab's parity
+    ''' units (its highest-entropy stripes) at that place's column for its width, as Find Disks
+    ''' takes a disk for a column. Only a slab with more than one place can gain from the vote, so
+    ''' only those are read again, each disk's once for all their widths.
+    ''' </summary>
+    Private Sub ConfirmParityColumns(ByVal places As Dictionary(Of Integer, Dictionary(Of Long, Long)))
+        For disk As Integer = 0 To EntryCodec.agp - 1
+            Dim slots As New List(Of Long)
+            Dim widths As New List(Of Integer)
+            For Each pair As KeyValuePair(Of Integer, Dictionary(Of Long, Long)) In places
+                Dim owner As Integer
+                Dim slot As Long
+                Bits.Unpack(pair.Key, owner, slot)
+                For Each packed As Long In pair.Value.Keys
+                    If owner = disk AndAlso pair.Value.Count > 1 AndAlso PackedFields.GetKind(packed) = LayoutTypes.BoundKind.Parity Then
+                        If Not slots.Contains(slot) Then slots.Add(slot)
+                        If Not widths.Contains(CInt(PackedFields.GetLowNibble(packed))) Then widths.Add(CInt(PackedFields.GetLowNibble(packed)))
+                    End If
+                Next
+            Next
+            If slots.Count = 0 Then Continue For
+            EntropyAnalyzer.AnalyzeAll(New List(Of Sources.Context) From {EntryCodec.ago(disk)}, slots, widths)
+            If CancelState.bhz Then Return
+            For Each slot As Long In slots
+                Dim votes As Dictionary(Of Long, Long) = places(Bits.aoq(disk, slot))
+                For Each packed As Long In New List(Of Long)(votes.Keys)
+                    If PackedFields.GetKind(packed) = LayoutTypes.BoundKind.Parity AndAlso EntropyAnalyzer.GetCachedSplit(EntryCodec.ago(disk), slot, CInt(PackedFields.GetLowNibble(packed))) = PackedFields.GetSignedNibble(packed) Then
+                        votes(packed) += 1
+                    End If
+                Next
+            Next
+        Next
+    End Sub
+
     Private Sub FindLayout()
         EntryCodec.agm.Clear()
         EntryCodec.agl.Clear()
@@ -376,6 +487,8 @@ Friend Module bl
             Next
             chains.Add(best)
         Next
+        ConfirmParityColumns(places)
+        If CancelState.bhz Then Return
         For Each pair As KeyValuePair(Of Integer, Dictionary(Of Long, Long)) In places
             Dim most As Long = 0
             For Each candidate As KeyValuePair(Of Long, Long) In pair.Value

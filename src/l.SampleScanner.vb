@@ -20,7 +20,8 @@ Friend Module EntropyAnalyzer
         Try
             SyncLock MFTMap
                 If MFTMap.ContainsKey(job.Source) Then
-                    If MFTMap(job.Source).ContainsKey(job.Offset) Then
+                    ' Only a block size already measured at this offset is skipped.
+                    If MFTMap(job.Source).ContainsKey(job.Offset) AndAlso MFTMap(job.Source)(job.Offset)(job.BlockSize) <> Int32.MinValue Then
                         Return
                     End If
                 End If
@@ -90,7 +91,7 @@ Friend Module EntropyAnalyzer
                     MFTMap.Add(job.Source, New Dictionary(Of Int64, Int32())())
                 End If
                 If Not MFTMap(job.Source).ContainsKey(job.Offset) Then
-                    MFTMap(job.Source).Add(job.Offset, New Int32(0 To 8) {})
+                    MFTMap(job.Source).Add(job.Offset, New Int32(0 To 8) {Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue})
                 End If
                 If highestEntropyIndex >= 0 Then
                     MFTMap(job.Source)(job.Offset)(job.BlockSize) = job.BlockSize - 1 - highestEntropyIndex
