@@ -100,13 +100,19 @@ Public Class DeepScanTests
         End Using
     End Function
 
-    Friend Shared Sub WaitForEngine()
-        Dim deadline As Date = Now.AddMinutes(3)
-        While Not bl.xt() AndAlso Now < deadline
-            Threading.Thread.Sleep(50)
-        End While
-        Assert.True(bl.xt())
-    End Sub
+    ''' <summary>
+    ''' Runs Deep Scan's work in the window past both gates: the licence check and the signature
+    ''' download, whose loaded flag is set as after a successful download.
+    ''' </summary>
+    Private Shared Function RunBehindTheGates(ByVal window As MainWnd, ByVal folder As String) As List(Of String)
+        Dim loaded As FieldInfo = GetType(MainWnd).Assembly.GetType("StorageSpacesRecovery.FileSignatures").GetField("loaded", BindingFlags.NonPublic Or BindingFlags.Static)
+        loaded.SetValue(Nothing, True)
+        Try
+            Return RunWithFolder(window, "RunDeepScan", folder)
+        Finally
+            loaded.SetValue(Nothing, False)
+        End Try
+    End Function
 
     <Fact>
     Public Sub TheDeepScanFindsAParitySpaceWithoutMetadataAndListsItOnTheVolumesPage()
@@ -116,26 +122,23 @@ Public Class DeepScanTests
                 images.WipeHeader(disk)
             Next
             StartState(images)
-            DataCache.DataDirectory = data.Folder
-            DataCache.SaveDataset()
-            bl.xu()
-            WaitForEngine()
-
-            Dim frame As LayoutXml.Frame = ClusterBuilder.Results.Single()
-            Assert.Equal(LayoutTypes.BoundKind.Parity, frame.GetMode())
-            Assert.Equal(3, frame.GetWidth())
-            For Each record As KeyValuePair(Of Long, Long) In written
-                Dim block As SectorModule.Sector = Nothing
-                Assert.True(frame.TryGetBlock(record.Key, block))
-                Assert.Equal(FileRecord(record.Value), block.Bytes)
-            Next
-            Dim p1, p2, p3 As Integer
-            ProgressReporter.qd(p1, p2, p3)
-            Assert.Equal({ProgressReporter.qb, ProgressReporter.qb, ProgressReporter.qb}, {p1, p2, p3})
-
             Dim window As MainWnd = LoadedWindow()
             Try
-                GetType(MainWnd).GetMethod("ShowStoragePoolInfoTree", Hidden).Invoke(window, Nothing)
+                Assert.Empty(RunBehindTheGates(window, data.Folder))
+                Assert.True(File.Exists(Path.Combine(data.Folder, "deepscan.dat")))
+
+                Dim frame As LayoutXml.Frame = ClusterBuilder.Results.Single()
+                Assert.Equal(LayoutTypes.BoundKind.Parity, frame.GetMode())
+                Assert.Equal(3, frame.GetWidth())
+                For Each record As KeyValuePair(Of Long, Long) In written
+                    Dim block As SectorModule.Sector = Nothing
+                    Assert.True(frame.TryGetBlock(record.Key, block))
+                    Assert.Equal(FileRecord(record.Value), block.Bytes)
+                Next
+                For Each label As Label In {window.LabelP1, window.LabelP2, window.LabelP3}
+                    Assert.EndsWith(" - done", label.Text)
+                Next
+
                 Assert.Same(window.TabVolumes, window.MainPages.TabPages(0))
                 Dim row As ListViewItem = window.ListViewVolumes.Items.Cast(Of ListViewItem)().Single()
                 Assert.Equal(LayoutXml.ModeName(LayoutTypes.BoundKind.Parity), row.SubItems(1).Text)
@@ -149,20 +152,30 @@ Public Class DeepScanTests
     End Sub
 
     <Fact>
-    Public Sub StopEndsTheDeepScanWithoutVolumes()
-        Using images As New PoolImages(3, 6)
+    Public Sub StopEndsTheDeepScanAndReturnsToThePoolsPage()
+        Using images As New PoolImages(3, 6), data As New PoolImages(0)
             WriteVolume(images, LayoutTypes.BoundKind.Parity, {0, 1, 2}, 0, 2, 16)
             StartState(images)
-            DataCache.DataDirectory = String.Empty
-            Try
-                bl.xu()
-                CancelState.bhz = True
-                WaitForEngine()
-                Assert.Empty(ClusterBuilder.Results)
-                Assert.InRange(bl.Scanned.Count, 0, 17)
-            Finally
-                CancelState.bhz = False
-            End Try
+            Dim window As MainWnd = LoadedWindow()
+            Using stopper As New Timer() With {.Interval = 100}
+                ' Stop is pressed once the engine runs, as the user does on the progress page.
+                AddHandler stopper.Tick, Sub()
+                                             If Not bl.xt() AndAlso window.BtnStop.Enabled Then window.BtnStop.PerformClick()
+                                         End Sub
+                stopper.Start()
+                Try
+                    Assert.Empty(RunBehindTheGates(window, data.Folder))
+                    Assert.True(CancelState.bhz)
+                    Assert.Empty(ClusterBuilder.Results)
+                    Assert.InRange(bl.Scanned.Count, 0, 17)
+                    Assert.Same(window.TabSpacedb, window.MainPages.TabPages(0))
+                    Assert.True(window.BtnDeepScan.Enabled)
+                Finally
+                    CancelState.bhz = False
+                    window.Dispose()
+                    Launcher._mainWindow = Nothing
+                End Try
+            End Using
         End Using
     End Sub
 
