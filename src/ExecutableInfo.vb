@@ -37,12 +37,7 @@ Namespace ExecutableInfo
 
         Friend Sub New(ByVal driveLetter As String)
             m_letter = driveLetter
-            m_hGroupHandle = NativeMethods.CreateFile(DisplayPath, &H80000000, 3, IntPtr.Zero, 3, 0, IntPtr.Zero)
-            If m_hGroupHandle = UInteger.MaxValue Then
-                Throw New Exception("Unable to open " & DisplayPath)
-            End If
-            m_groupDescription = "Volume: " & DisplayPath
-            Identify()
+            OpenDevice(DisplayPath, "Volume: ")
             xy = New VolumeBacking(Me)
         End Sub
 

@@ -11,12 +11,7 @@ Namespace PathSources
 
         Friend Sub New(ByVal driveNumber As String)
             m_driveNumber = driveNumber
-            m_hGroupHandle = NativeMethods.CreateFile(GetDisplayName, &H80000000, 3, IntPtr.Zero, 3, 0, IntPtr.Zero)
-            If m_hGroupHandle = UInteger.MaxValue Then
-                Throw New Exception("Unable to open " & GetDisplayName)
-            End If
-            m_groupDescription = "Drive: " & GetDisplayName
-            Identify()
+            OpenDevice(GetDisplayName, "Drive: ")
         End Sub
 
         ''' <summary>

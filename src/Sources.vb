@@ -46,6 +46,19 @@ Namespace Global.Sources
         Private ReadOnly m_readLock As New Object()
 
         ''' <summary>
+        ''' Opens a device read-only, names it with the prefix and reads its size; throws when it
+        ''' cannot be opened.
+        ''' </summary>
+        Protected Sub OpenDevice(ByVal devicePath As String, ByVal prefix As String)
+            m_hGroupHandle = StorageSpacesRecovery.NativeMethods.CreateFile(devicePath, &H80000000, 3, IntPtr.Zero, 3, 0, IntPtr.Zero)
+            If m_hGroupHandle = UInteger.MaxValue Then
+                Throw New Exception("Unable to open " & devicePath)
+            End If
+            m_groupDescription = prefix & devicePath
+            Identify()
+        End Sub
+
+        ''' <summary>
         ''' Reads the size of the opened source.
         ''' </summary>
         Protected Sub Identify()
