@@ -90,10 +90,7 @@ Friend Module bl
         Try
             For i As Integer = 0 To slabs.Count - 1
                 If CancelState.bhz Then Return
-                Dim disk As Integer
-                Dim slot As Long
-                Bits.Unpack(slabs(i), disk, slot)
-                EntryCodec.ago(disk).ReadBytes(slot * SlabSectors + FirstSlabSector, SlabSectors, buffer)
+                ReadSlab(slabs(i), buffer)
                 Scanned(slabs(i)) = ScanSlab(slabs(i), buffer)
                 ProgressReporter.qe(1, 0, (i + 1) / slabs.Count)
             Next
@@ -101,6 +98,16 @@ Friend Module bl
             BufferPool.alo(buffer)
         End Try
         ProgressReporter.qe(1, 0, 1)
+    End Sub
+
+    ''' <summary>
+    ''' Reads the whole slab (a Bits entry: disk index in ago and slot) into buffer.
+    ''' </summary>
+    Private Sub ReadSlab(ByVal slab As Integer, ByVal buffer As Byte())
+        Dim disk As Integer
+        Dim slot As Long
+        Bits.Unpack(slab, disk, slot)
+        EntryCodec.ago(disk).ReadBytes(slot * SlabSectors + FirstSlabSector, SlabSectors, buffer)
     End Sub
 
     Private Function IsZero(ByVal data As Byte(), ByVal start As Integer) As Boolean
@@ -166,10 +173,7 @@ Friend Module bl
         Try
             For i As Integer = 0 To slabs.Count - 1
                 If CancelState.bhz Then Return
-                Dim disk As Integer
-                Dim slot As Long
-                Bits.Unpack(slabs(i), disk, slot)
-                EntryCodec.ago(disk).ReadBytes(slot * SlabSectors + FirstSlabSector, SlabSectors, buffer)
+                ReadSlab(slabs(i), buffer)
                 Dim scan As New EntryCodec.ScanBuffer()
                 scan.ahl = buffer
                 scan.ahm = FileSignatures.FindMatches(buffer)
