@@ -53,8 +53,13 @@ Friend MustInherit Class DiskHandle
       Return 4294967296L * highPart + lowPart
    End Function
 
+   ''' <summary>
+   ''' Moves to offset and sets the end of the file there, so the file grows to offset and
+   ''' GetPosition, which reads the file's size, returns it.
+   ''' </summary>
    Protected Sub SeekAndSync(ByVal offset As Long)
       SeekTo(offset)
+      NativeMethods.SetEndOfFile(_handle)
       NativeMethods.FlushFileBuffers(_handle)
    End Sub
 
@@ -86,5 +91,7 @@ Friend MustInherit Class DiskHandle
    Protected Sub Close()
       NativeMethods.CloseHandle(_handle)
       _handle = UInteger.MaxValue
+      Marshal.FreeHGlobal(_buffer)
+      _buffer = IntPtr.Zero
    End Sub
 End Class

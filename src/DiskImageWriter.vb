@@ -81,7 +81,7 @@ Friend NotInheritable Class DiskImageWriter
         If totalSectors >= 66059280 Then
             sectorsPerTrack = 255
             heads = 16
-            cylinderTimesHeads = CLng(totalSectors / sectorsPerTrack)
+            cylinderTimesHeads = totalSectors \ sectorsPerTrack
         Else
             sectorsPerTrack = 17
             cylinderTimesHeads = totalSectors \ sectorsPerTrack

@@ -4,7 +4,8 @@ Imports System.Runtime.InteropServices
 ''' <summary>
 ''' Stand-in for the Windows kernel32 file calls, which this machine lacks. It keeps Win32's
 ''' conventions (an all-ones handle on failure, 64-bit positions split into halves handed back by
-''' reference, a seek past the end grown into the file by the next flush) over managed streams.
+''' reference, a seek past the end that grows the file only by a write or SetEndOfFile) over managed
+''' streams.
 ''' A device name \\.\PhysicalDriveN maps to the file PhysicalDriveN in the folder named by the
 ''' environment variable STORAGE_SPACES_DRIVES; any other device name fails to open.
 ''' </summary>
@@ -161,18 +162,24 @@ Friend Module NativeMethods
         End Try
     End Function
 
-    ''' <summary>
-    ''' Flushes the file; a pointer left past the end grows the file to it.
-    ''' </summary>
     Friend Function FlushFileBuffers(ByVal handle As UInteger) As Boolean
         Dim stream As FileStream = GetStream(handle)
         If stream Is Nothing Then
             Return False
         End If
-        If stream.CanWrite AndAlso stream.Position > stream.Length Then
-            stream.SetLength(stream.Position)
-        End If
         stream.Flush()
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Makes the file end at the file pointer, growing or cutting it.
+    ''' </summary>
+    Friend Function SetEndOfFile(ByVal handle As UInteger) As Boolean
+        Dim stream As FileStream = GetStream(handle)
+        If stream Is Nothing OrElse Not stream.CanWrite Then
+            Return False
+        End If
+        stream.SetLength(stream.Position)
         Return True
     End Function
 
