@@ -105,6 +105,7 @@ Friend Module PersistentStore
         Try
 
             Dim bindFormatter As New BinaryFormatter
+            bindFormatter.Binder = New StoreBinder
             Using bindToken As New FileStream(filePath, FileMode.Open)
                 Using bindString As New MemoryStream
                     Dim bindData(0 To bindToken.Length - 1) As Byte
@@ -121,6 +122,23 @@ Friend Module PersistentStore
         Catch
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Lets a settings file hold only the settings list and plain values, so no other type is
+    ''' created from it
+    ''' </summary>
+    ''' <remarks>Any other type throws, and LoadStoreFile leaves the list unchanged</remarks>
+    Private NotInheritable Class StoreBinder
+        Inherits System.Runtime.Serialization.SerializationBinder
+
+        Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+            Dim found As Type = Type.GetType(typeName)
+            If found Is GetType(SortedList) OrElse found Is GetType(Comparer) OrElse found Is GetType(Globalization.CompareInfo) OrElse found Is GetType(String) OrElse (found IsNot Nothing AndAlso found.IsPrimitive) Then
+                Return found
+            End If
+            Throw New System.Runtime.Serialization.SerializationException(typeName)
+        End Function
+    End Class
 
     ''' <summary>
     ''' Set up the settings lists and load them from file
@@ -186,6 +204,8 @@ Friend Module PersistentStore
     ''' </summary>
     ''' <remarks></remarks>
     Friend Sub SaveAll()
+        ' Settings that were not loaded from the files must not replace them
+        If _nonPersistent Then Return
         SyncLock _syncRoot
             SaveStoreFile(StoreScope.HKEY_CURRENT_USER, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & StringTable.bhh(-1707697108))
             SaveStoreFile(StoreScope.HKEY_LOCAL_MACHINE, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & StringTable.bhh(-1707697108))
