@@ -164,11 +164,13 @@ Partial Friend Module CombinationSearch
             Dim firstPiece As Sources.Context = Nothing
             Dim secondPiece As Sources.Context = Nothing
             Dim checkedCount As Long = 0
-            Dim totalCount As Long = _disks.Count * (_disks.Count - 1) \ 2
-            ' Tries each unordered pair of disks once, so 5 disks give 5 * 4 \ 2 = 10 pairs. Only
+            Dim totalCount As Long = _disks.Count * (_disks.Count - 1)
+            ' Tries each ordered pair of disks, since the overlap check reads the first disk at
+            ' firstOffset and the second at secondOffset, so 5 disks give 5 * 4 = 20 pairs. Only
             ' the first disk of a matching pair is recorded.
             For first As Integer = 0 To _disks.Count - 1
-                For second As Integer = first + 1 To _disks.Count - 1
+                For second As Integer = 0 To _disks.Count - 1
+                    If second = first Then Continue For
                     If CancelState.bhz Then
                         Return False
                     End If

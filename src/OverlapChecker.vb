@@ -1,8 +1,8 @@
 Module OverlapChecker
 
     ''' <summary>
-    ''' Extents that have already produced a match. Any later check involving them returns False at
-    ''' once.
+    ''' Extents already found alike but nearly empty. Any later check involving them returns False
+    ''' at once.
     ''' </summary>
     Private _checkedExtents As New Dictionary(Of Sources.Context, BufferUtil.ItemSet(Of Integer))
 
@@ -11,8 +11,9 @@ Module OverlapChecker
     End Function
 
     ''' <summary>
-    ''' Compares two extents, one differing byte position per sector. It returns True only from the
-    ''' nonEmpty branch. A match is recorded but returns False.
+    ''' Compares two extents, one differing byte position per sector. Alike extents that hold data
+    ''' are a match and return True; alike extents that are nearly empty are skipped, recorded so
+    ''' neither is compared again, and return False.
     ''' </summary>
     Friend Function CheckDiskOverlap(ByVal first As Sources.Context, ByVal firstExtent As Integer, ByVal second As Sources.Context, ByVal secondExtent As Integer) As Boolean
 
@@ -87,12 +88,12 @@ Module OverlapChecker
 
         ' 8388608 is 16 bytes per sector over 524,288 sectors.
         If nonEmpty > 8388608 Then
-            message = message & " - Skipping empty extents"
+            message = message & " + match"
             DebugLog.LogLine(message)
             Return True
         End If
 
-        message = message & " + match"
+        message = message & " - Skipping empty extents"
         DebugLog.LogLine(message)
 
         ' Both extents are marked so neither is compared again.

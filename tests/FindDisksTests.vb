@@ -36,6 +36,20 @@ Public Class FindDisksTests
     End Function
 
     ''' <summary>
+    ''' A slab of mirror data: every 256 KiB unit holds the bytes 1 to 251 over and over.
+    ''' </summary>
+    Private Shared Function MirrorSlab() As Byte()
+        Dim slab(1024 * Unit - 1) As Byte
+        For i As Integer = 0 To Unit - 1
+            slab(i) = CByte(i Mod 251 + 1)
+        Next
+        For index As Integer = 1 To 1023
+            Buffer.BlockCopy(slab, 0, slab, index * Unit, Unit)
+        Next
+        Return slab
+    End Function
+
+    ''' <summary>
     ''' Names the images as the drives the program lists, opens the window, checks every drive and
     ''' scans them.
     ''' </summary>
@@ -113,13 +127,7 @@ Public Class FindDisksTests
             images.AddPool("Mirror pool", 1, "Mirror space")
             images.WriteMetadata()
             images.WipeHeader(1)
-            Dim slab(1024 * Unit - 1) As Byte
-            For i As Integer = 0 To Unit - 1
-                slab(i) = CByte(i Mod 251 + 1)
-            Next
-            For index As Integer = 1 To 1023
-                Buffer.BlockCopy(slab, 0, slab, index * Unit, Unit)
-            Next
+            Dim slab As Byte() = MirrorSlab()
             images.Write(0, PoolImages.DiskSector(0, 0), slab)
             images.Write(1, PoolImages.DiskSector(0, 0), slab)
 
@@ -128,6 +136,34 @@ Public Class FindDisksTests
             Assert.Contains("Checking partition layout: 1, 2", LogLines(window))
             Assert.Same(EntryCodec.ago(1), CType(space._children(1), LayoutXml.Segment)._source)
             Assert.Equal(LayoutXml.Redundancy.Healthy, space.AssessRedundancy())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FindDisksFindsAMirrorCopyOnALaterDiskThanItsOtherCopy()
+        ' Both copies of the second pair of a four-column mirror lack their header. Member 2, the
+        ' copy to locate, lies on disk 3 at slab r, after its other copy (member 3) on disk 2 at
+        ' slab r + 1.
+        Using images As New PoolImages(4, 3)
+            images.AddPoolName("Mirror pool")
+            For member As Integer = 0 To 3
+                images.AddMember(member, {0, 1, 3, 2}(member))
+            Next
+            images.AddSpaceName(1, "Mirror space")
+            Dim slab As Byte() = MirrorSlab()
+            For row As Integer = 0 To 1
+                For column As Integer = 0 To 3
+                    images.AddExtent(1, row * 2, column, column, row + If(column = 3, 1, 0))
+                Next
+                images.Write(3, PoolImages.DiskSector(row, 0), slab)
+                images.Write(2, PoolImages.DiskSector(row + 1, 0), slab)
+            Next
+            images.WriteMetadata(0, 1)
+
+            Dim window As MainWnd = ScanInWindow(images)
+            Dim space As LayoutXml.Frame = SearchBehindTheGate(window, "Mirror space")
+            Assert.Equal("Disks located: 1", LogLines(window).Last())
+            Assert.Same(EntryCodec.ago(3), CType(space._children(2), LayoutXml.Segment)._source)
         End Using
     End Sub
 
