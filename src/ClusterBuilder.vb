@@ -426,11 +426,12 @@ Module ClusterBuilder
                 source_composite_slab_id = BatchCodec.aam(.SourceNode).abn
                 ' The inferred state comes from the source slab and the link. Its value is source
                 ' value plus link value. Kind, slot and low nibble are copied from the source. Its
-                ' signed nibble is (source nibble + link nibble) Mod source low nibble. Example:
-                ' nibbles 3 and 2 with low nibble 4 give 1. A zero low nibble throws
-                ' DivideByZeroException, and a negative sum stays negative under VB Mod: -3 Mod 4
-                ' = -3.
-                s.abn = PackedFields.Pack(PackedFields.GetSignedValue(source_composite_slab_id) + PackedFields.GetSignedValue(.Tier), PackedFields.GetKind(source_composite_slab_id), PackedFields.GetSlot(source_composite_slab_id), (PackedFields.GetSignedNibble(source_composite_slab_id) + PackedFields.GetSignedNibble(.Tier)) Mod PackedFields.GetLowNibble(source_composite_slab_id), PackedFields.GetLowNibble(source_composite_slab_id))
+                ' signed nibble is (source nibble + link nibble) wrapped into 0 to source low
+                ' nibble - 1. Example: nibbles 3 and 2 with low nibble 4 give 1. VB Mod keeps the
+                ' sign of a negative sum (-3 Mod 4 = -3), so the low nibble is added and Mod taken
+                ' again: nibbles 0 and -3 with low nibble 4 give 1. A zero low nibble throws
+                ' DivideByZeroException.
+                s.abn = PackedFields.Pack(PackedFields.GetSignedValue(source_composite_slab_id) + PackedFields.GetSignedValue(.Tier), PackedFields.GetKind(source_composite_slab_id), PackedFields.GetSlot(source_composite_slab_id), ((PackedFields.GetSignedNibble(source_composite_slab_id) + PackedFields.GetSignedNibble(.Tier)) Mod PackedFields.GetLowNibble(source_composite_slab_id) + PackedFields.GetLowNibble(source_composite_slab_id)) Mod PackedFields.GetLowNibble(source_composite_slab_id), PackedFields.GetLowNibble(source_composite_slab_id))
                 ' The new slab gets a single vote back to its source, so indentify_slab_pools will
                 ' pair them.
                 s.abo.Add(.SourceNode, .Score)
@@ -653,6 +654,8 @@ Module ClusterBuilder
     End Sub
     Friend Sub RunClustering()
 
+        ' The pools of an earlier run must not stay ahead of this run's holding list.
+        slabs_attributed_to_pools.Clear()
         Dim start_time As DateTime = Now
         ' Transitive votes are added before slabs with abn -1 are removed, so those slabs can
         ' still relay votes at this point.

@@ -174,6 +174,7 @@ Friend Module FileSignatures
                         End If
                     Else
                         If co Mod 512 <> sig.FixedOffset Then Continue For
+                        If co + sig.Mask.Length > data.Length Then Continue For
                         Dim match As Boolean = True
                         For j As Integer = 0 To (sig.Sig.Length - 1)
                             Dim b12 As Byte = data(co + j) And sig.Mask(j)
@@ -212,6 +213,7 @@ Friend Module FileSignatures
                             End If
                         Else
                             If co Mod 512 <> sig.FixedOffset Then Continue For
+                            If co + sig.Mask.Length > data.Length Then Continue For
                             Dim match As Boolean = True
                             For j As Integer = 0 To (sig.Sig.Length - 1)
                                 Dim b12 As Byte = data(co + j) And sig.Mask(j)
@@ -340,6 +342,7 @@ Friend Module FileSignatures
             AddSignature(nameList(i), utf8Mask, utf8Sig, AnyOffset, FixedOffset, MaxSearchLen)
             AddSignature(nameList(i), wideMask, wideSig, AnyOffset, FixedOffset, MaxSearchLen)
             AddSignature(nameList(i), bomMask, bomSig, AnyOffset, FixedOffset, MaxSearchLen)
+            AddSignature(nameList(i), bigEndianMask, bigEndianSig, AnyOffset, FixedOffset, MaxSearchLen)
         Next
     End Sub
 
@@ -518,7 +521,11 @@ Friend Module FileSignatures
         End Try
         Try
             For Each f As System.IO.FileInfo In folder.GetFiles()
-                If f.Length > 10 Then CheckFile(f)
+                Try
+                    If f.Length > 10 Then CheckFile(f)
+                Catch ex As System.Exception
+
+                End Try
             Next
         Catch ex As System.Exception
 
@@ -537,8 +544,11 @@ Friend Module FileSignatures
         End If
         Dim stream As System.IO.FileStream = fi.OpenRead()
         Dim buffer((1024 * 1024)) As Byte
-        stream.Read(buffer, 0, CInt(Math.Min(fi.Length, buffer.Length)))
-        stream.Close()
+        Try
+            stream.Read(buffer, 0, CInt(Math.Min(fi.Length, buffer.Length)))
+        Finally
+            stream.Close()
+        End Try
         Dim scan As New EntryCodec.ScanBuffer
         scan.ahm = FindMatches(buffer)
         Dim matched As Boolean = False

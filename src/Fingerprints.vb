@@ -142,7 +142,7 @@ Module Fingerprints
             Dim lsn As Long = BitConverter.ToInt64(data, position + 16)
             ' The dword at offset 24 is relative to offset 24. A field of 40 gives 64, and
             ' anything past 512 is rejected.
-            Dim entryOffset As UInteger = CUInt(BitConverter.ToUInt32(data, position + 24) + 24L)
+            Dim entryOffset As Long = BitConverter.ToUInt32(data, position + 24) + 24L
             If entryOffset > 512 Then Return False
 
             Dim allocated As Integer = BitConverter.ToInt32(data, position + 28)

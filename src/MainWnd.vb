@@ -197,6 +197,8 @@ Public Class MainWnd
     End Sub
 
     Private Sub ShowStoragePoolInfoTree()
+        ' Only this scan's volumes are listed.
+        ListViewVolumes.Items.Clear()
         Dim iPool As Integer
         For iPool = 0 To ClusterBuilder.Results.Count - 1
             Dim oListItem As New ListViewItem()
@@ -356,6 +358,10 @@ Public Class MainWnd
     End Sub
 
     Private Sub ResetProgress()
+        ' Each run times its phases from its own start.
+        dtP1Start = Nothing
+        dtP2Start = Nothing
+        dtP3Start = Nothing
         LabelP1.Visible = True
         ' Labels for phases 2 and 3 appear once ShowRemainingTime sees nonzero progress for them.
         LabelP2.Visible = False
@@ -629,6 +635,7 @@ Public Class MainWnd
         ShowInTabPage(TabDeepScanProgress)
         BtnStop.Enabled = True
 
+        ResetProgress()
         bl.xu()
         ' Extra ticks before and after the loop show the starting and final values regardless of
         ' the 250 ms timer interval.
@@ -677,6 +684,7 @@ Public Class MainWnd
 
         MessageBox.Show(Me, "The deep scan data has been loaded.", "Deep" & ChrW(13) & ChrW(10) & "Scan", MessageBoxButtons.OK, MessageBoxIcon.Information)
         ' Loaded data still goes through RunDeepScan, which asks for an empty output folder.
+        CancelState.bhz = False
         RunDeepScan()
     End Sub
 

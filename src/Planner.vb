@@ -37,8 +37,10 @@ Module Planner
         period = key \ 16L And 15L
         offset = key \ 256L
     End Sub
-    Sub AddSample(ByVal offset As Int64, ByVal period As Int64, ByVal kind As LayoutTypes.BoundKind)
-        sampleCounter.RecordKey(EncodeKey(offset, period, kind))
+    Sub AddSample(ByVal offset As Int64, ByVal period As Int64, ByVal kind As LayoutTypes.BoundKind, Optional ByVal count As Int64 = 1)
+        For i As Int64 = 1 To count
+            sampleCounter.RecordKey(EncodeKey(offset, period, kind))
+        Next
     End Sub
 
     ''' <summary>
@@ -391,14 +393,14 @@ Module Planner
 
                 ' Positions before the offset produce no sample.
                 If candidateSector >= 0 Then
-                    AddSample(candidateSector, m, LayoutTypes.BoundKind.Simple)
+                    AddSample(candidateSector, m, LayoutTypes.BoundKind.Simple, hits)
                 End If
             Next
 
         Next
 
         For m As Long = 3 To 8
-            For ctr As Long = 2 To m - 1
+            For ctr As Long = 0 To m - 1
                 Dim blockID As Long = sector \ 512
                 Dim sectorID As Long = sector Mod 512
                 Dim oneCounter As Long = 0
@@ -417,7 +419,7 @@ Module Planner
                     Dim candidateSector As Long = index Mod 524288 - offset
 
                     If candidateSector >= 0 Then
-                        AddSample(candidateSector, m, LayoutTypes.BoundKind.Parity)
+                        AddSample(candidateSector, m, LayoutTypes.BoundKind.Parity, hits)
                     End If
                 End If
 

@@ -181,7 +181,7 @@ Module RecoveryScanner
 
             Next
 
-        Catch ex As System.IndexOutOfRangeException
+        Catch ex As System.ArgumentException
 
         End Try
 

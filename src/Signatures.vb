@@ -319,6 +319,8 @@ Module Signatures
                 Return Nothing
             Catch ex As ArithmeticException
                 Return Nothing
+            Catch ex As ArgumentException
+                Return Nothing
             End Try
         End Function
 

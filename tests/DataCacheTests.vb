@@ -63,4 +63,28 @@ Public Class DataCacheTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub LoadAfterAStoppedScanScansOnAndListsTheVolumes()
+        Using images As New PoolImages(3, 6), saved As New PoolImages(0), output As New PoolImages(0)
+            DeepScanTests.WriteVolume(images, LayoutTypes.BoundKind.Parity, {0, 1, 2}, 0, 2, 16)
+            DeepScanTests.StartState(images)
+            Dim window As MainWnd = DeepScanTests.LoadedWindow()
+            Try
+                Assert.Empty(DeepScanTests.RunBehindTheGates(window, "RunDeepScan", saved.Folder))
+                DeepScanTests.StartState(images)
+                ' Stop leaves the scan cancelled until the next scan starts.
+                CancelState.bhz = True
+
+                Dim seen As List(Of String) = DeepScanTests.RunBehindTheGates(window, "LoadtoolStripMenuItem_Click", saved.Folder, output.Folder)
+                Assert.EndsWith(": The deep scan data has been loaded.", seen.Single())
+                Assert.Same(window.TabVolumes, window.MainPages.TabPages(0))
+                Assert.Same(ClusterBuilder.Results.Single(), window.ListViewVolumes.Items.Cast(Of ListViewItem)().Single().Tag)
+            Finally
+                CancelState.bhz = False
+                window.Dispose()
+                Launcher._mainWindow = Nothing
+            End Try
+        End Using
+    End Sub
+
 End Class

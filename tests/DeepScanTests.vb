@@ -74,18 +74,30 @@ Public Class DeepScanTests
     End Function
 
     ''' <summary>
-    ''' Runs a private handler of the window whose folder dialog is answered OK on folder; returns
-    ''' the message boxes it showed.
+    ''' Runs a private handler of the window whose folder dialogs are answered OK, on the first
+    ''' folder until a message box is answered and on the next one after it; returns the message
+    ''' boxes it showed.
     ''' </summary>
-    Friend Shared Function RunWithFolder(ByVal window As MainWnd, ByVal handler As String, ByVal folder As String) As List(Of String)
-        window.FolderBrowserDeepScan.SelectedPath = folder
+    Friend Shared Function RunWithFolder(ByVal window As MainWnd, ByVal handler As String, ByVal ParamArray folders As String()) As List(Of String)
+        Dim pending As New Queue(Of String)(folders)
+        window.FolderBrowserDeepScan.SelectedPath = pending.Dequeue()
         Dim shown As New List(Of Form)
+        Dim seen As Integer = 0
         Using clicker As New Timer() With {.Interval = 250}, answerer As New DialogAnswerer()
-            ' The dialog is answered on the tick after the one that first sees it, once it has
+            answerer.Answering = Sub()
+                                     If pending.Count > 0 Then window.FolderBrowserDeepScan.SelectedPath = pending.Dequeue()
+                                 End Sub
+            ' A dialog is answered on the tick after the one that first sees it, once it has
             ' settled on the folder.
             AddHandler clicker.Tick, Sub()
                                          For Each dialog As Form In Application.OpenForms.Cast(Of Form)().Where(Function(f) f.Visible AndAlso f.Text = "Browse For Folder").ToList()
-                                             If shown.Contains(dialog) Then dialog.AcceptButton.PerformClick() Else shown.Add(dialog)
+                                             If Not shown.Contains(dialog) Then
+                                                 shown.Add(dialog)
+                                                 seen += 1
+                                             Else
+                                                 shown.Remove(dialog)
+                                                 dialog.AcceptButton.PerformClick()
+                                             End If
                                          Next
                                      End Sub
             clicker.Start()
@@ -94,25 +106,79 @@ Public Class DeepScanTests
             ' ends at once, and is run again.
             For attempt As Integer = 1 To 3
                 GetType(MainWnd).GetMethod(handler, Hidden).Invoke(window, parameters)
-                If shown.Count > 0 Then Exit For
+                If seen > 0 Then Exit For
             Next
             Return answerer.Seen
         End Using
     End Function
 
     ''' <summary>
-    ''' Runs Deep Scan's work in the window past both gates: the licence check and the signature
-    ''' download, whose loaded flag is set as after a successful download.
+    ''' Runs Deep Scan's work (RunDeepScan, or the handler of Load... that leads to it) in the
+    ''' window past both gates: the licence check and the signature download, whose loaded flag is
+    ''' set as after a successful download.
     ''' </summary>
-    Private Shared Function RunBehindTheGates(ByVal window As MainWnd, ByVal folder As String) As List(Of String)
+    Friend Shared Function RunBehindTheGates(ByVal window As MainWnd, ByVal handler As String, ByVal ParamArray folders As String()) As List(Of String)
         Dim loaded As FieldInfo = GetType(MainWnd).Assembly.GetType("StorageSpacesRecovery.FileSignatures").GetField("loaded", BindingFlags.NonPublic Or BindingFlags.Static)
         loaded.SetValue(Nothing, True)
         Try
-            Return RunWithFolder(window, "RunDeepScan", folder)
+            Return RunWithFolder(window, handler, folders)
         Finally
             loaded.SetValue(Nothing, False)
         End Try
     End Function
+
+    Private Shared ReadOnly SignatureModule As Type = GetType(MainWnd).Assembly.GetType("StorageSpacesRecovery.FileSignatures")
+
+    ''' <summary>
+    ''' Adds a file signature of these bytes, every mask bit set, at a fixed offset in the sector,
+    ''' as the loaded definitions do; returns its index.
+    ''' </summary>
+    Private Shared Function AddFixedSignature(ByVal offset As Integer, ByVal bytes As Byte()) As Integer
+        Dim mask As Byte() = bytes.Select(Function(b) CByte(255)).ToArray()
+        SignatureModule.GetMethod("AddSignature", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {StringTable.bhh(-1707699622), mask, bytes, False, offset, 512})
+        Return SignatureModule.GetField("signatures", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Count - 1
+    End Function
+
+    ''' <summary>
+    ''' A signature of two and one of three leading bytes at offset 509: each is found in the
+    ''' first sector, and its first three bytes at the end of the last sector, where it would run
+    ''' past the buffer, are skipped.
+    ''' </summary>
+    <Fact>
+    Public Sub FixedOffsetSignaturesRunningPastTheBufferAreNotFound()
+        Dim bytes As Byte()() = {New Byte() {&H12, &H34, 0, &H56}, New Byte() {&HAB, &HCD, &HEF, 1}}
+        Dim rule As New FileSignatures.NameSignatureRule() With {.SignatureIndices = bytes.Select(Function(sig) AddFixedSignature(509, sig)).ToList()}
+        EntryCodec.agj.Clear()
+        EntryCodec.agj.Add(0, New List(Of Fingerprints.Fingerprint) From {rule})
+        Try
+            FileSignatures.BuildSignatureTables()
+            For i As Integer = 0 To bytes.Length - 1
+                Dim data(1023) As Byte
+                bytes(i).CopyTo(data, 509)
+                Array.Copy(bytes(i), 0, data, 1021, 3)
+                Dim found As BufferUtil.ItemSet(Of Integer) = FileSignatures.FindMatches(data)(rule.SignatureIndices(i))
+                Assert.True(found.pr(0) And found.ps() = 1)
+            Next
+        Finally
+            EntryCodec.agj.Clear()
+            For Each name As String In {"signatures", "signaturesByName", "twoByteSignatures", "threeByteSignatures"}
+                SignatureModule.GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
+            Next
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A segment block (tag 18538067, size 1024) in the last sector of a 262144-byte buffer, as
+    ''' at the end of a slab, whose first child (114D9B74, size 1024) runs past it is no header.
+    ''' </summary>
+    <Fact>
+    Public Sub ASegmentWhoseFirstChildRunsPastTheBufferIsNoHeader()
+        Dim data(262143) As Byte
+        Dim p As Integer = data.Length - 512
+        Dim block As Byte() = {&H18, &H53, &H80, &H67, &H44, 0, &H11, &H4D, &H9B, &H74, &H44, 0}
+        block.CopyTo(data, p)
+        Assert.Null(Signatures.TaggedBlockSignature.ParseBlocks(data, p))
+    End Sub
 
     <Fact>
     Public Sub TheDeepScanFindsAParitySpaceWithoutMetadataAndListsItOnTheVolumesPage()
@@ -124,7 +190,7 @@ Public Class DeepScanTests
             StartState(images)
             Dim window As MainWnd = LoadedWindow()
             Try
-                Assert.Empty(RunBehindTheGates(window, data.Folder))
+                Assert.Empty(RunBehindTheGates(window, "RunDeepScan", data.Folder))
                 Assert.True(File.Exists(Path.Combine(data.Folder, "deepscan.dat")))
 
                 Dim frame As LayoutXml.Frame = ClusterBuilder.Results.Single()
@@ -152,6 +218,25 @@ Public Class DeepScanTests
     End Sub
 
     <Fact>
+    Public Sub ThePlanForAParityVolumeNamesNoOtherLayout()
+        ' The records the parity test writes, fed to Planner as the scan's layout phase feeds it.
+        Planner.ResetIndexes()
+        Planner.SimpleCandidates.Clear()
+        Planner.ParityCandidates.Clear()
+        For row As Integer = 0 To 5
+            For unit As Integer = 0 To 2
+                Dim v As Long = (row * 2048L + unit) * 512 + 16
+                Dim r As Long, column As Integer, sector As Long
+                bl.Place(v, LayoutTypes.BoundKind.Parity, 3, r, column, sector)
+                Planner.AddSecondaryEntry(EntryCodec.NtfsFsStartType.Mft, (v - 16) \ 2, 0, sector)
+                Planner.AddPrimaryEntry(EntryCodec.NtfsFsStartType.Mft, (v - 16) \ 2, 0, v)
+            Next
+        Next
+        Planner.RunAnalysis()
+        Assert.Empty(Planner.SimpleCandidates.Concat(Planner.ParityCandidates).Where(Function(c) c.Kind <> LayoutTypes.BoundKind.Parity OrElse c.Period <> 3))
+    End Sub
+
+    <Fact>
     Public Sub StopEndsTheDeepScanAndReturnsToThePoolsPage()
         Using images As New PoolImages(3, 6), data As New PoolImages(0)
             WriteVolume(images, LayoutTypes.BoundKind.Parity, {0, 1, 2}, 0, 2, 16)
@@ -164,7 +249,7 @@ Public Class DeepScanTests
                                          End Sub
                 stopper.Start()
                 Try
-                    Assert.Empty(RunBehindTheGates(window, data.Folder))
+                    Assert.Empty(RunBehindTheGates(window, "RunDeepScan", data.Folder))
                     Assert.True(CancelState.bhz)
                     Assert.Empty(ClusterBuilder.Results)
                     Assert.InRange(bl.Scanned.Count, 0, 17)

@@ -11,6 +11,8 @@ Friend NotInheritable Class DialogAnswerer
     Private WithEvents _timer As New Timer()
     Private ReadOnly _answers As Queue(Of String)
     Friend ReadOnly Seen As New List(Of String)
+    ''' <summary>Runs before each message box is answered, when set.</summary>
+    Friend Answering As Action
 
     Friend Sub New(ByVal ParamArray answers As String())
         _answers = New Queue(Of String)(answers)
@@ -26,6 +28,7 @@ Friend NotInheritable Class DialogAnswerer
             Dim flags As BindingFlags = BindingFlags.NonPublic Or BindingFlags.Instance
             Seen.Add(form.Text & ": " & CStr(form.GetType().GetField("msgbox_text", flags).GetValue(form)))
             Dim buttons As Button() = CType(form.GetType().GetField("buttons", flags).GetValue(form), Button())
+            If Answering IsNot Nothing Then Answering()
             Dim wanted As String = If(_answers.Count > 0, _answers.Dequeue(), Nothing)
             For Each button As Button In buttons
                 If button IsNot Nothing AndAlso (wanted Is Nothing OrElse button.Text.Replace("&", "") = wanted) Then

@@ -48,10 +48,12 @@ Friend NotInheritable Class PoolImages
     End Function
 
     ''' <summary>
-    ''' A name: a big-endian count one above the length, then UTF-16BE units.
+    ''' A name: a big-endian count one above the length, then UTF-16BE units. A count with missing
+    ''' units added runs past the units written.
     ''' </summary>
-    Private Shared Function Name(ByVal value As String) As Byte()
-        Dim bytes As New List(Of Byte) From {CByte((value.Length + 1) >> 8), CByte((value.Length + 1) And 255)}
+    Private Shared Function Name(ByVal value As String, Optional ByVal missing As Integer = 0) As Byte()
+        Dim count As Integer = value.Length + 1 + missing
+        Dim bytes As New List(Of Byte) From {CByte(count >> 8), CByte(count And 255)}
         bytes.AddRange(System.Text.Encoding.BigEndianUnicode.GetBytes(value))
         Return bytes.ToArray()
     End Function
@@ -74,8 +76,8 @@ Friend NotInheritable Class PoolImages
         AddRecord(2, VarInt(index), VarInt(0), DiskGuids(disk).ToByteArray())
     End Sub
 
-    Friend Sub AddSpaceName(ByVal space As Integer, ByVal text As String)
-        AddRecord(3, VarInt(space), VarInt(0), New Byte(15) {}, Name(text))
+    Friend Sub AddSpaceName(ByVal space As Integer, ByVal text As String, Optional ByVal missing As Integer = 0)
+        AddRecord(3, VarInt(space), VarInt(0), New Byte(15) {}, Name(text, missing))
     End Sub
 
     ''' <summary>

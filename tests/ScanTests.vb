@@ -164,6 +164,23 @@ Public Class ScanTests
     End Sub
 
     <Fact>
+    Public Sub ASpaceNameWhoseCountRunsPastItsRecordGivesTheUnitsItHolds()
+        Using images As New PoolImages(1)
+            images.AddPoolName("Pool")
+            images.AddMember(0, 0)
+            images.AddSpaceName(5, "Cut short", 40)
+            images.AddExtent(5, 0, 0, 0, 0)
+            images.AddExtent(5, 1, 0, 0, 1)
+            images.WriteMetadata()
+            Try
+                Assert.Equal(SpaceRow("Cut short", LayoutTypes.BoundKind.Simple, 2 * PoolImages.SlabSectors * 512, "OK"), Scan(images.Paths(0)).Last())
+            Finally
+                CloseWindow()
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ADiskWithoutMetadataGivesTheThreeNothingFoundRows()
         Using images As New PoolImages(0)
             Dim empty As String = Path.Combine(images.Folder, "empty.img")
