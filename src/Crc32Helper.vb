@@ -31,7 +31,7 @@ Module Crc32Helper
 
       Protected Overrides Sub HashCore(ByVal array As Byte(), ByVal ibStart As Integer, ByVal cbSize As Integer)
          For i As Integer = 0 To cbSize - 1
-            Dim index As Integer = (_crc And 255) Xor array(i)
+            Dim index As Integer = (_crc And 255) Xor array(ibStart + i)
             ' Integer has no logical shift. The mask clears the sign-extended top byte, making
             ' this an unsigned right shift by 8.
             _crc = ((_crc And &HFFFFFF00) \ 256) And &HFFFFFF

@@ -3,7 +3,7 @@ Module ExtentHelper
 
    Friend NotInheritable Class ExtentMapper
       Friend Function AddExtent(ByVal start As Long, ByVal extents As SortedDictionary(Of Long, ImageParser.SymbolEntry), ByVal count As Integer, ByRef used As BufferUtil.ItemSet(Of Long)) As Boolean
-         extents(0L) = New ImageParser.SymbolEntry With {.Start = start, .[End] = -1L}
+         extents(start) = New ImageParser.SymbolEntry With {.Start = start, .[End] = -1L}
          Return False
       End Function
 

@@ -624,6 +624,7 @@ Friend Module LayoutXml
             text &= _gap.ToString & StringTable.bhh(-1707684775)
             text &= _mode.ToString & StringTable.bhh(-1707684775)
             text &= GetPlacement().ToString & StringTable.bhh(-1707684775)
+            text &= _extended.ToString & StringTable.bhh(-1707684775)
             text &= MyBase.Signature
             Return text
         End Function

@@ -83,6 +83,7 @@ Friend Module ObjectCache
                 Catch ex As Exception
 
                     _disabled = True
+                    _queue.Clear()
                     _blocks.Clear()
                     Return
 

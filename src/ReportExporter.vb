@@ -46,13 +46,13 @@ Module ReportExporter
       End If
       Dim request As String = StringUtils.AppendSeparatorIfMissing(xmlInstallDir) & outfilePath
 
-      Dim writer As XmlWriter = XmlWriter.Create(request, XmlSettings)
-      writer.WriteStartDocument()
-      ' The comment lands after the XML declaration and before the root element.
-      WriteHeaderComment(writer)
-      cast.WriteXml(writer)
-      writer.WriteEndDocument()
-      writer.Close()
+      Using writer As XmlWriter = XmlWriter.Create(request, XmlSettings)
+         writer.WriteStartDocument()
+         ' The comment lands after the XML declaration and before the root element.
+         WriteHeaderComment(writer)
+         cast.WriteXml(writer)
+         writer.WriteEndDocument()
+      End Using
       ' Quoting keeps a path with spaces as one argument. The helper is not awaited, so True means
       ' it was launched, not that it finished.
       Process.Start(jsonInstallDir, ChrW(34) & request & ChrW(34))
