@@ -118,7 +118,7 @@ Public Class DeepScanTests
     ''' set as after a successful download.
     ''' </summary>
     Friend Shared Function RunBehindTheGates(ByVal window As MainWnd, ByVal handler As String, ByVal ParamArray folders As String()) As List(Of String)
-        Dim loaded As FieldInfo = GetType(MainWnd).Assembly.GetType("StorageSpacesRecovery.FileSignatures").GetField("loaded", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim loaded As FieldInfo = GetType(FileSignatures).GetField("loaded", BindingFlags.NonPublic Or BindingFlags.Static)
         loaded.SetValue(Nothing, True)
         Try
             Return RunWithFolder(window, handler, folders)
@@ -127,16 +127,14 @@ Public Class DeepScanTests
         End Try
     End Function
 
-    Private Shared ReadOnly SignatureModule As Type = GetType(MainWnd).Assembly.GetType("StorageSpacesRecovery.FileSignatures")
-
     ''' <summary>
     ''' Adds a file signature of these bytes, every mask bit set, at a fixed offset in the sector,
     ''' as the loaded definitions do; returns its index.
     ''' </summary>
     Private Shared Function AddFixedSignature(ByVal offset As Integer, ByVal bytes As Byte()) As Integer
         Dim mask As Byte() = bytes.Select(Function(b) CByte(255)).ToArray()
-        SignatureModule.GetMethod("AddSignature", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {StringTable.bhh(-1707699622), mask, bytes, False, offset, 512})
-        Return SignatureModule.GetField("signatures", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Count - 1
+        GetType(FileSignatures).GetMethod("AddSignature", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {StringTable.bhh(-1707699622), mask, bytes, False, offset, 512})
+        Return GetType(FileSignatures).GetField("signatures", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Count - 1
     End Function
 
     ''' <summary>
@@ -162,7 +160,7 @@ Public Class DeepScanTests
         Finally
             EntryCodec.agj.Clear()
             For Each name As String In {"signatures", "signaturesByName", "twoByteSignatures", "threeByteSignatures"}
-                SignatureModule.GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
+                GetType(FileSignatures).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
             Next
         End Try
     End Sub
