@@ -366,13 +366,13 @@ Friend Module LayoutXml
     End Function
 
     Friend Function LoadTree(path As String) As Node
-        Dim parser As New XmlDocument()
+        Dim document As New XmlDocument()
         ' With no resolver, external DTDs and entities are not fetched during Load.
-        parser.XmlResolver = Nothing
-        parser.Load(path)
+        document.XmlResolver = Nothing
+        document.Load(path)
 
-        For i As Integer = 0 To parser.ChildNodes.Count - 1
-            Dim n As XmlNode = parser.ChildNodes(i)
+        For i As Integer = 0 To document.ChildNodes.Count - 1
+            Dim n As XmlNode = document.ChildNodes(i)
             DebugLog.LogFormat(StringTable.bhh(-1707686033), n.Name, n.ChildNodes.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             If Not n.Attributes Is Nothing Then
@@ -383,9 +383,9 @@ Friend Module LayoutXml
 
             ' The first top-level node that parses into a layout wins; nodes that give Nothing are
             ' passed over, and Nothing is returned if none parses.
-            Dim x As Node = ParseNode(n)
-            If Not x Is Nothing Then
-                Return x
+            Dim root As Node = ParseNode(n)
+            If Not root Is Nothing Then
+                Return root
             End If
         Next
         Return Nothing
