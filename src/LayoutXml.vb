@@ -1403,13 +1403,13 @@ Friend Module LayoutXml
     Friend Class Shuffle : Inherits Node
 
         Private _chunk As Int64 = 1
-        Private _groupCount As Int64 = 1
+        Private _setSize As Int64 = 1
         Private _repeat As Int64 = 1
         Private _skew As Int64 = 0
 
         Private _preferred As New Dictionary(Of Integer, Integer)
 
-        Public Sub New(ByVal chunk As Int64, ByVal groups As Int64, ByVal repeat As Int64, ByVal skew As Int64)
+        Public Sub New(ByVal chunk As Int64, ByVal setSize As Int64, ByVal repeat As Int64, ByVal skew As Int64)
             If chunk <= 0 Then
                 chunk = 1
             End If
@@ -1418,7 +1418,7 @@ Friend Module LayoutXml
             Trace.Assert(skew = 0)
             _repeat = repeat
             _skew = skew
-            _groupCount = groups
+            _setSize = setSize
             _chunk = chunk
         End Sub
 
@@ -1427,7 +1427,7 @@ Friend Module LayoutXml
         End Function
 
         Friend Function GetGroups() As Int64
-            Return _groupCount
+            Return _setSize
         End Function
 
         Friend Function GetRepeat() As Int64
