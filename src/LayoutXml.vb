@@ -42,8 +42,7 @@ Friend Module LayoutXml
             ' Extended rows advance two positions per row, then move one column toward the
             ' neighbour parity column. Example: count 5, basis 0, shift 1, row 1 gives (0 + 2) Mod
             ' 5 = 2, then 3.
-            Dim doubled As Int64 = (row * 2)
-            slot = (basis + (shift * doubled)) Mod count
+            slot = (basis + (shift * (row * 2))) Mod count
 
             If shift = 1 Then
                 slot += 1
@@ -427,8 +426,7 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Describe() As String
-            Dim pattern As String = StringTable.bhh(-1707684904)
-            Return String.Format(pattern, _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap, _side.ToString, _extended)
+            Return String.Format(StringTable.bhh(-1707684904), _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap, _side.ToString, _extended)
         End Function
 
         Friend Function GetPlacement() As PlacementSide
@@ -1717,8 +1715,7 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Function Describe() As String
-            Dim pattern As String = StringTable.bhh(-1707685375)
-            Return String.Format(pattern, _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap)
+            Return String.Format(StringTable.bhh(-1707685375), _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap)
         End Function
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
