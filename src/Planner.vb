@@ -53,61 +53,61 @@ Module Planner
         ' collect all sectors with value > 2 * average value
 
         Trace.Assert(sampleCounter.Counts.Count > 0)
-        Dim average As Double = 0
+        Dim total As Double = 0
 
         DebugLog.LogLine(StringTable.GetString(-1707699719))
         For Each kvp As KeyValuePair(Of Long, Long) In sampleCounter.Counts
             DebugLog.LogFormat(StringTable.GetString(-1707699959), kvp.Key, kvp.Value)
-            average += kvp.Value
+            total += kvp.Value
         Next
         DebugLog.LogLine(StringTable.GetString(-1707699905))
         ' winners maps period, then kind, then offset to score.
         Dim winners As New Dictionary(Of Integer, Dictionary(Of LayoutTypes.BoundKind, SortedDictionary(Of Long, Long)))
-        Dim adjacents As New Dictionary(Of Integer, Dictionary(Of LayoutTypes.BoundKind, Long))
-        Dim adjacentCount As New Dictionary(Of Integer, Dictionary(Of LayoutTypes.BoundKind, Long))
+        Dim groupTotals As New Dictionary(Of Integer, Dictionary(Of LayoutTypes.BoundKind, Long))
+        Dim groupCounts As New Dictionary(Of Integer, Dictionary(Of LayoutTypes.BoundKind, Long))
 
-        Dim containerIndex As Long
-        Dim stripeIndex As Long
-        Dim location As LayoutTypes.BoundKind
+        Dim sampleOffset As Long
+        Dim samplePeriod As Long
+        Dim sampleKind As LayoutTypes.BoundKind
 
         ' First pass: total and count per period and kind, giving each group's mean.
         For Each kvp As KeyValuePair(Of Long, Long) In sampleCounter.Counts
-            DecodeKey(kvp.Key, containerIndex, stripeIndex, location)
-            If Not adjacents.ContainsKey(stripeIndex) Then
-                adjacents.Add(stripeIndex, New Dictionary(Of LayoutTypes.BoundKind, Long))
+            DecodeKey(kvp.Key, sampleOffset, samplePeriod, sampleKind)
+            If Not groupTotals.ContainsKey(samplePeriod) Then
+                groupTotals.Add(samplePeriod, New Dictionary(Of LayoutTypes.BoundKind, Long))
             End If
-            If Not adjacentCount.ContainsKey(stripeIndex) Then
-                adjacentCount.Add(stripeIndex, New Dictionary(Of LayoutTypes.BoundKind, Long))
+            If Not groupCounts.ContainsKey(samplePeriod) Then
+                groupCounts.Add(samplePeriod, New Dictionary(Of LayoutTypes.BoundKind, Long))
             End If
-            Dim locAdjVal As Long = 0
-            Dim locAdjCnt As Long = 0
-            adjacents(stripeIndex).TryGetValue(location, locAdjVal)
-            adjacentCount(stripeIndex).TryGetValue(location, locAdjCnt)
-            locAdjCnt = locAdjCnt + 1
-            locAdjVal = locAdjVal + kvp.Value
-            adjacents(stripeIndex)(location) = locAdjVal
-            adjacentCount(stripeIndex)(location) = locAdjCnt
+            Dim groupTotal As Long = 0
+            Dim groupCount As Long = 0
+            groupTotals(samplePeriod).TryGetValue(sampleKind, groupTotal)
+            groupCounts(samplePeriod).TryGetValue(sampleKind, groupCount)
+            groupCount = groupCount + 1
+            groupTotal = groupTotal + kvp.Value
+            groupTotals(samplePeriod)(sampleKind) = groupTotal
+            groupCounts(samplePeriod)(sampleKind) = groupCount
         Next
         For Each kvp As KeyValuePair(Of Long, Long) In sampleCounter.Counts
-            Dim curCon, curStripe As Long
-            Dim curLoc As LayoutTypes.BoundKind
-            DecodeKey(kvp.Key, curCon, curStripe, curLoc)
-            Dim containerAvg As Double = adjacents(curStripe)(curLoc) / adjacentCount(curStripe)(curLoc)
+            Dim offset, period As Long
+            Dim kind As LayoutTypes.BoundKind
+            DecodeKey(kvp.Key, offset, period, kind)
+            Dim groupMean As Double = groupTotals(period)(kind) / groupCounts(period)(kind)
             ' Only offsets reaching twice their group mean are kept, scored by the excess. For
             ' example, a mean of 10 and a count of 27 store 7. A count of exactly twice the mean
             ' stores 0.
-            If kvp.Value < 2 * containerAvg Then
+            If kvp.Value < 2 * groupMean Then
             Else
                 ' in case there is a group set reserve space for it
-                If Not winners.ContainsKey(curStripe) Then
-                    winners.Add(curStripe, New Dictionary(Of LayoutTypes.BoundKind, SortedDictionary(Of Long, Long)))
+                If Not winners.ContainsKey(period) Then
+                    winners.Add(period, New Dictionary(Of LayoutTypes.BoundKind, SortedDictionary(Of Long, Long)))
                 End If
-                If Not winners(curStripe).ContainsKey(curLoc) Then
-                    winners(curStripe).Add(curLoc, New SortedDictionary(Of Long, Long))
+                If Not winners(period).ContainsKey(kind) Then
+                    winners(period).Add(kind, New SortedDictionary(Of Long, Long))
                 End If
-                Dim fixedValue As Int64 = kvp.Value - 2 * containerAvg
-                fixedValue = Math.Max(fixedValue, 0)
-                winners(curStripe)(curLoc).Add(curCon, fixedValue)
+                Dim score As Int64 = kvp.Value - 2 * groupMean
+                score = Math.Max(score, 0)
+                winners(period)(kind).Add(offset, score)
             End If
         Next
 
@@ -116,28 +116,28 @@ Module Planner
         ' An offset whose neighbours 512 on both sides score at least as high is not a peak and is
         ' dropped. Removal waits for the queue because a dictionary can't change while it is
         ' enumerated.
-        For Each ctl1 As Integer In winners.Keys
-            For Each ctl2 As LayoutTypes.BoundKind In winners(ctl1).Keys
-                For Each lsi1 As Long In winners(ctl1)(ctl2).Keys
-                    If winners(ctl1)(ctl2).ContainsKey(lsi1 + 512) AndAlso winners(ctl1)(ctl2).ContainsKey(lsi1 - 512) Then
+        For Each period As Integer In winners.Keys
+            For Each kind As LayoutTypes.BoundKind In winners(period).Keys
+                For Each offset As Long In winners(period)(kind).Keys
+                    If winners(period)(kind).ContainsKey(offset + 512) AndAlso winners(period)(kind).ContainsKey(offset - 512) Then
                         ' found higher value around in both directions
-                        If winners(ctl1)(ctl2)(lsi1 + 512) >= winners(ctl1)(ctl2)(lsi1) AndAlso winners(ctl1)(ctl2)(lsi1 - 512) >= winners(ctl1)(ctl2)(lsi1) Then
-                            removeQueue.Enqueue(lsi1)
+                        If winners(period)(kind)(offset + 512) >= winners(period)(kind)(offset) AndAlso winners(period)(kind)(offset - 512) >= winners(period)(kind)(offset) Then
+                            removeQueue.Enqueue(offset)
                         End If
                     End If
                 Next
                 Do While removeQueue.Count > 0
-                    winners(ctl1)(ctl2).Remove(removeQueue.Dequeue)
+                    winners(period)(kind).Remove(removeQueue.Dequeue)
                 Loop
             Next
         Next
 
         ' remove all but one sector to avoid conflicting results within same container sector group
         ' trying to remove all but best member
-        For Each ctl1 As Integer In winners.Keys
-            For Each ctl2 As LayoutTypes.BoundKind In winners(ctl1).Keys
+        For Each period As Integer In winners.Keys
+            For Each kind As LayoutTypes.BoundKind In winners(period).Keys
                 Dim groupChecked As New BufferUtil.ItemSet(Of Long)
-                Dim sortedSector As SortedDictionary(Of Long, Long) = winners(ctl1)(ctl2)
+                Dim sortedSector As SortedDictionary(Of Long, Long) = winners(period)(kind)
                 ' Repeatedly takes the highest-scoring unchosen offset. It then absorbs the
                 ' unbroken run of positive neighbours at 512 spacing on each side into that
                 ' offset's score and removes them. For example, 1024:5, 1536:9, 2048:3 become
@@ -179,9 +179,9 @@ Module Planner
 
         'stripeidx, location, value
         Dim sortedWinners As New Dictionary(Of Long, Long)
-        For Each ctl1 As Integer In winners.Keys
-            For Each ctl2 As LayoutTypes.BoundKind In winners(ctl1).Keys
-                Dim theseWinners As SortedDictionary(Of Long, Long) = winners(ctl1)(ctl2)
+        For Each period As Integer In winners.Keys
+            For Each kind As LayoutTypes.BoundKind In winners(period).Keys
+                Dim theseWinners As SortedDictionary(Of Long, Long) = winners(period)(kind)
                 ' Score becomes the key here, so equal scores collapse. Because offsets are
                 ' visited in ascending order, the largest offset with that score is the one kept.
                 Dim swappedWinners As New SortedDictionary(Of Long, Long)
@@ -197,7 +197,7 @@ Module Planner
                     If sortedKeys.Length > counter Then ' found one more winner
 
                         Dim topValue As Long = sortedKeys(UBound(sortedKeys) - counter)
-                        Dim winnerKey As Int64 = EncodeKey(swappedWinners(topValue), ctl1, ctl2)
+                        Dim winnerKey As Int64 = EncodeKey(swappedWinners(topValue), period, kind)
                         sortedWinners.Add(winnerKey, topValue)
                     End If
                 Next
@@ -205,27 +205,27 @@ Module Planner
         Next
 
         ' sort by biggest winners to find winner distance (aka container size currently configured winner size)
-        Dim lastValues(sortedWinners.Count - 1) As Long
-        sortedWinners.Values.CopyTo(lastValues, 0)
+        Dim winnerScores(sortedWinners.Count - 1) As Long
+        sortedWinners.Values.CopyTo(winnerScores, 0)
 
-        Array.Sort(lastValues)
+        Array.Sort(winnerScores)
         ' Cut-off is the sixth-highest score overall. With five winners or fewer it stays -1, so
         ' nothing is removed. Scores tied with the cut-off survive.
-        Dim lowerLastValues As Long = -1
-        If lastValues.Length > 5 Then
-            lowerLastValues = lastValues(UBound(lastValues) - 5)
+        Dim cutOff As Long = -1
+        If winnerScores.Length > 5 Then
+            cutOff = winnerScores(UBound(winnerScores) - 5)
         End If
 
         Dim removeIndexes As New Queue(Of Long)
 
         ' remove all connected too small to be real
         For Each kvp As KeyValuePair(Of Long, Long) In sortedWinners
-            If kvp.Value < lowerLastValues Then
-                Dim locCont, locStripe As Int64
-                Dim locLoc As LayoutTypes.BoundKind
-                DecodeKey(kvp.Key, locCont, locStripe, locLoc)
+            If kvp.Value < cutOff Then
+                Dim offset, period As Int64
+                Dim kind As LayoutTypes.BoundKind
+                DecodeKey(kvp.Key, offset, period, kind)
                 ' Offset 264192 is never removed by the cut-off.
-                If locCont <> 264192 Then
+                If offset <> 264192 Then
                     removeIndexes.Enqueue(kvp.Key)
                 End If
             End If
@@ -239,14 +239,14 @@ Module Planner
         ' Missing ones are queued because sortedWinners is being enumerated. The queue is empty at
         ' this point.
         For Each kvp As KeyValuePair(Of Long, Long) In sortedWinners
-            Dim locCont, locStripe As Int64
-            Dim locLoc As LayoutTypes.BoundKind
-            DecodeKey(kvp.Key, locCont, locStripe, locLoc)
-            If locCont <> 264192 Then
+            Dim offset, period As Int64
+            Dim kind As LayoutTypes.BoundKind
+            DecodeKey(kvp.Key, offset, period, kind)
+            If offset <> 264192 Then
                 'add winner
-                Dim enqueue As Int64 = EncodeKey(264192, locStripe, locLoc)
-                If Not sortedWinners.ContainsKey(enqueue) Then
-                    removeIndexes.Enqueue(enqueue)
+                Dim missingKey As Int64 = EncodeKey(264192, period, kind)
+                If Not sortedWinners.ContainsKey(missingKey) Then
+                    removeIndexes.Enqueue(missingKey)
                 End If
             End If
         Next
@@ -262,17 +262,17 @@ Module Planner
         Next
 
         DebugLog.LogLine(StringTable.GetString(-1707692397))
-        Dim locContainer As Long
-        Dim locIndex As Long
-        Dim locLocation As LayoutTypes.BoundKind
+        Dim winnerOffset As Long
+        Dim winnerPeriod As Long
+        Dim winnerKind As LayoutTypes.BoundKind
         ' Kinds other than Simple and Parity are dropped. The lists are appended to, not cleared,
         ' so candidates from earlier runs remain.
         For Each kvp As KeyValuePair(Of Long, Long) In sortedWinners
-            DecodeKey(kvp.Key, locContainer, locIndex, locLocation)
-            If locLocation = LayoutTypes.BoundKind.Simple Then
-                SimpleCandidates.Add(New Candidate With {.Offset = locContainer, .Period = locIndex, .Kind = locLocation, .Score = kvp.Value})
-            ElseIf locLocation = LayoutTypes.BoundKind.Parity Then
-                ParityCandidates.Add(New Candidate With {.Offset = locContainer, .Period = locIndex, .Kind = locLocation, .Score = kvp.Value})
+            DecodeKey(kvp.Key, winnerOffset, winnerPeriod, winnerKind)
+            If winnerKind = LayoutTypes.BoundKind.Simple Then
+                SimpleCandidates.Add(New Candidate With {.Offset = winnerOffset, .Period = winnerPeriod, .Kind = winnerKind, .Score = kvp.Value})
+            ElseIf winnerKind = LayoutTypes.BoundKind.Parity Then
+                ParityCandidates.Add(New Candidate With {.Offset = winnerOffset, .Period = winnerPeriod, .Kind = winnerKind, .Score = kvp.Value})
             End If
         Next
     End Sub
@@ -284,22 +284,22 @@ Module Planner
     ''' place, in its original order.
     ''' </summary>
     Private Sub FilterCandidates(ByVal candidates As List(Of Candidate), ByVal stride As Long)
-        Dim build As New BufferUtil.ItemSet(Of Integer)
-        For i1 As Integer = 0 To candidates.Count - 1
-            For i2 As Integer = 0 To candidates.Count - 1
-                If i1 <> i2 Then
-                    Dim a1 As Candidate = candidates(i1)
-                    Dim a2 As Candidate = candidates(i2)
-                    If a1.Period = a2.Period Then
-                        Dim indexDiff As Int64 = Math.Abs(a1.Offset - a2.Offset)
+        Dim dropped As New BufferUtil.ItemSet(Of Integer)
+        For i As Integer = 0 To candidates.Count - 1
+            For j As Integer = 0 To candidates.Count - 1
+                If i <> j Then
+                    Dim first As Candidate = candidates(i)
+                    Dim second As Candidate = candidates(j)
+                    If first.Period = second.Period Then
+                        Dim indexDiff As Int64 = Math.Abs(first.Offset - second.Offset)
                         If indexDiff Mod stride = 0 Then
                             indexDiff = indexDiff \ stride
-                            If indexDiff < a1.Period Then ' found a winner (probably)
-                                If a1.Score < a2.Score Then
-                                    build.pq(i1)
+                            If indexDiff < first.Period Then ' found a winner (probably)
+                                If first.Score < second.Score Then
+                                    dropped.pq(i)
                                 End If
-                                If a2.Score < a1.Score Then
-                                    build.pq(i2)
+                                If second.Score < first.Score Then
+                                    dropped.pq(j)
                                 End If
                             End If
                         End If
@@ -307,15 +307,15 @@ Module Planner
                 End If
             Next
         Next
-        Dim build2 As New List(Of Candidate)
-        For l1 As Integer = 0 To candidates.Count - 1
-            If Not build.pr(l1) Then
-                DebugLog.LogFormat(StringTable.GetString(-1707692357), candidates(l1).Offset, candidates(l1).Period, candidates(l1).Kind, candidates(l1).Score)
-                build2.Add(candidates(l1))
+        Dim kept As New List(Of Candidate)
+        For i As Integer = 0 To candidates.Count - 1
+            If Not dropped.pr(i) Then
+                DebugLog.LogFormat(StringTable.GetString(-1707692357), candidates(i).Offset, candidates(i).Period, candidates(i).Kind, candidates(i).Score)
+                kept.Add(candidates(i))
             End If
         Next
         candidates.Clear()
-        candidates.AddRange(build2)
+        candidates.AddRange(kept)
     End Sub
 
 
@@ -335,9 +335,9 @@ Module Planner
     Sub ResetIndexes()
         primaryEntries.Clear()
         secondaryEntries.Clear()
-        For Each nfst As EntryCodec.NtfsFsStartType In [Enum].GetValues(GetType(EntryCodec.NtfsFsStartType))
-            primaryEntries.Add(nfst, New Dictionary(Of Long, Dictionary(Of Long, List(Of Long))))
-            secondaryEntries.Add(nfst, New Dictionary(Of Long, Dictionary(Of Long, List(Of Long))))
+        For Each startType As EntryCodec.NtfsFsStartType In [Enum].GetValues(GetType(EntryCodec.NtfsFsStartType))
+            primaryEntries.Add(startType, New Dictionary(Of Long, Dictionary(Of Long, List(Of Long))))
+            secondaryEntries.Add(startType, New Dictionary(Of Long, Dictionary(Of Long, List(Of Long))))
         Next
     End Sub
 
@@ -388,7 +388,7 @@ Module Planner
                 Dim sectorID As Long = sector Mod 512
                 ' For example, sector 1030 is block 2, byte sector 6. With m 2 and ctr 1 this
                 ' gives (2*2 + 1)*512 + 6 = 2566.
-                Dim index As Long = ((CType(blockID, Long) * m + ctr) * 512 + sectorID)
+                Dim index As Long = ((blockID * m + ctr) * 512 + sectorID)
                 Dim candidateSector As Long = index Mod 524288 - offset
 
                 ' Positions before the offset produce no sample.
@@ -403,19 +403,19 @@ Module Planner
             For ctr As Long = 0 To m - 1
                 Dim blockID As Long = sector \ 512
                 Dim sectorID As Long = sector Mod 512
-                Dim oneCounter As Long = 0
+                Dim dataColumn As Long = 0
                 ' The parity position rotates by block. For example, with m 3 and block 1 it is (2
                 ' + 2) Mod 3 = 1.
                 Dim parityCtr As Long = (m - 1 + blockID * (m - 1)) Mod m
                 If ctr <> parityCtr Then
-                    oneCounter = ctr - parityCtr - 1
+                    dataColumn = ctr - parityCtr - 1
                     ' VB Mod keeps the sign of the dividend, so the value is lifted to
                     ' non-negative first.
-                    Do While oneCounter < 0
-                        oneCounter += m
+                    Do While dataColumn < 0
+                        dataColumn += m
                     Loop
-                    oneCounter = oneCounter Mod m
-                    Dim index As Long = ((CType(blockID, Long) * (m - 1) + oneCounter) * 512 + sectorID)
+                    dataColumn = dataColumn Mod m
+                    Dim index As Long = ((blockID * (m - 1) + dataColumn) * 512 + sectorID)
                     Dim candidateSector As Long = index Mod 524288 - offset
 
                     If candidateSector >= 0 Then
@@ -438,23 +438,22 @@ Module Planner
         ' Only file sizes and sub-keys present in both primary and secondary entries are paired.
         ' Every primary value is tried against every secondary value, so cost grows with the
         ' product of the list sizes. Secondary values must be below 524288.
-        For Each nfst As EntryCodec.NtfsFsStartType In primaryEntries.Keys
-            DebugLog.LogFormat(StringTable.GetString(-1707692341), nfst, primaryEntries(nfst).Count)
-            For Each fileSize As Long In primaryEntries(nfst).Keys
-                Dim candidates As Dictionary(Of Long, List(Of Long)) = Nothing
-                If Not secondaryEntries(nfst).TryGetValue(fileSize, candidates) Then
+        For Each startType As EntryCodec.NtfsFsStartType In primaryEntries.Keys
+            DebugLog.LogFormat(StringTable.GetString(-1707692341), startType, primaryEntries(startType).Count)
+            For Each fileSize As Long In primaryEntries(startType).Keys
+                Dim secondaryInfo As Dictionary(Of Long, List(Of Long)) = Nothing
+                If Not secondaryEntries(startType).TryGetValue(fileSize, secondaryInfo) Then
                     Continue For
                 End If
-                Dim candidateInfo As Dictionary(Of Long, List(Of Long)) = primaryEntries(nfst)(fileSize)
-                For Each j As Long In candidateInfo.Keys
-                    Dim sCanInfo As List(Of Long) = Nothing
-                    If Not candidates.TryGetValue(j, sCanInfo) Then
+                Dim primaryInfo As Dictionary(Of Long, List(Of Long)) = primaryEntries(startType)(fileSize)
+                For Each subKey As Long In primaryInfo.Keys
+                    Dim secondaryValues As List(Of Long) = Nothing
+                    If Not secondaryInfo.TryGetValue(subKey, secondaryValues) Then
                         Continue For
                     End If
-                    Dim sInfo As List(Of Long) = candidateInfo(j)
-                    For Each s As Long In sInfo
-                        For Each sCan As Long In sCanInfo
-                            CollectSamples(s, sCan, 1)
+                    For Each offset As Long In primaryInfo(subKey)
+                        For Each sector As Long In secondaryValues
+                            CollectSamples(offset, sector, 1)
                         Next
                     Next
                 Next
@@ -462,12 +461,12 @@ Module Planner
         Next
         DebugLog.LogFormat(StringTable.GetString(-1707692302), (Now.Subtract(before).TotalSeconds))
         before = Now
-        For Each containerInfo As Long In hitCounts.Keys
+        For Each container As Long In hitCounts.Keys
             ' For example, container 3 is treated as offset 96.
-            Dim containerCount As Long = containerInfo * 32
+            Dim containerOffset As Long = container * 32
 
-            For Each mInfo As Long In hitCounts(containerInfo).Keys
-                CollectSamples(containerCount, mInfo, hitCounts(containerInfo)(mInfo))
+            For Each sector As Long In hitCounts(container).Keys
+                CollectSamples(containerOffset, sector, hitCounts(container)(sector))
             Next
         Next
         DebugLog.LogFormat(StringTable.GetString(-1707692529), (Now.Subtract(before).TotalSeconds))
