@@ -80,25 +80,25 @@ Module ClusterBuilder
 
             Dim round_trip_tester_pool_start_has_changed_unique As Int64
             Dim round_trip_tester_pool_end_has_changed_unique As Int64
-            Dim round_trip_tester_pool_owning_pool_first_set_slab_has_changed As Int32
+            Dim round_trip_tester_owning_pool_first_set_slab_has_changed_unique As Int32
 
             With BatchCodec.aam(round_trip_tester_slab_index)
 
                 PackedFields.Unpack(.abn, round_trip_tester_youngest, round_trip_tester_youngest_position, round_trip_tester_pool_start_has_changed, round_trip_tester_pool_end_has_changed, round_trip_tester_owning_pool_first_set_slab_has_changed)
 
-                For Each round_trip_tester_match_id_match_position As Int32 In .abo.Keys
+                For Each round_trip_tester_match_slab_index As Int32 In .abo.Keys
 
-                    If Not BatchCodec.aam.ContainsKey(round_trip_tester_match_id_match_position) Then
+                    If Not BatchCodec.aam.ContainsKey(round_trip_tester_match_slab_index) Then
 
-                        slabs_to_put_back_on_to_try_match_again.Enqueue(round_trip_tester_match_id_match_position)
+                        slabs_to_put_back_on_to_try_match_again.Enqueue(round_trip_tester_match_slab_index)
 
                     Else
 
                         PackedFields.Unpack(.abn, round_trip_tester_youngest, round_trip_tester_youngest_position, round_trip_tester_pool_start_has_changed, round_trip_tester_pool_end_has_changed, round_trip_tester_owning_pool_first_set_slab_has_changed)
 
-                        With BatchCodec.aam(round_trip_tester_match_id_match_position)
+                        With BatchCodec.aam(round_trip_tester_match_slab_index)
 
-                            PackedFields.Unpack(.abn, round_trip_tester_youngest_unique, round_trip_tester_youngest_position_unique, round_trip_tester_pool_start_has_changed_unique, round_trip_tester_pool_end_has_changed_unique, round_trip_tester_pool_owning_pool_first_set_slab_has_changed)
+                            PackedFields.Unpack(.abn, round_trip_tester_youngest_unique, round_trip_tester_youngest_position_unique, round_trip_tester_pool_start_has_changed_unique, round_trip_tester_pool_end_has_changed_unique, round_trip_tester_owning_pool_first_set_slab_has_changed_unique)
 
                             ' An Unknown position on either side counts as agreement.
                             If round_trip_tester_youngest_position_unique = LayoutTypes.BoundKind.Unknown Or round_trip_tester_youngest_position = LayoutTypes.BoundKind.Unknown Then
@@ -108,7 +108,7 @@ Module ClusterBuilder
                             Dim changed As Boolean = False
                             Dim store_string As String = String.Empty
 
-                            If round_trip_tester_slab_index = round_trip_tester_match_id_match_position Then
+                            If round_trip_tester_slab_index = round_trip_tester_match_slab_index Then
                                 store_string &= String.Format(StringTable.bhh(-1707682034))
                                 changed = True
                             End If
@@ -116,8 +116,8 @@ Module ClusterBuilder
                                 store_string &= String.Format(StringTable.bhh(-1707681985), round_trip_tester_pool_start_has_changed_unique, round_trip_tester_pool_start_has_changed)
                                 changed = True
                             End If
-                            If round_trip_tester_pool_owning_pool_first_set_slab_has_changed <> round_trip_tester_owning_pool_first_set_slab_has_changed Then
-                                store_string &= String.Format(StringTable.bhh(-1707682011), round_trip_tester_pool_owning_pool_first_set_slab_has_changed, round_trip_tester_owning_pool_first_set_slab_has_changed)
+                            If round_trip_tester_owning_pool_first_set_slab_has_changed_unique <> round_trip_tester_owning_pool_first_set_slab_has_changed Then
+                                store_string &= String.Format(StringTable.bhh(-1707682011), round_trip_tester_owning_pool_first_set_slab_has_changed_unique, round_trip_tester_owning_pool_first_set_slab_has_changed)
                                 changed = True
                             End If
                             If round_trip_tester_youngest_position_unique <> round_trip_tester_youngest_position Then
@@ -126,7 +126,7 @@ Module ClusterBuilder
                             End If
 
                             If changed Then
-                                slabs_to_put_back_on_to_try_match_again.Enqueue(round_trip_tester_match_id_match_position)
+                                slabs_to_put_back_on_to_try_match_again.Enqueue(round_trip_tester_match_slab_index)
                                 DebugLog.LogLine(store_string)
                             End If
 
@@ -219,11 +219,11 @@ Module ClusterBuilder
 
         For Each slab_index In BatchCodec.aaq.Keys
 
-            For Each slab_2_index In BatchCodec.aaq.Item(slab_index).Keys
+            For Each packed_link_value In BatchCodec.aaq.Item(slab_index).Keys
 
-                For Each match_disk_match_direction In BatchCodec.aaq.Item(slab_index).Item(slab_2_index).Keys
+                For Each match_disk_match_direction In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Keys
 
-                    For Each slab_with_pool_start_has_changed In BatchCodec.aaq.Item(slab_index).Item(slab_2_index).Item(match_disk_match_direction)
+                    For Each target_slab_votes In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Item(match_disk_match_direction)
 
                         Dim s As String = String.Empty
 
@@ -237,7 +237,7 @@ Module ClusterBuilder
 
                         ' Each end of the link is labelled by whether that slab has metadata.
                         If BatchCodec.aam.ContainsKey(slab_index) Then match_2_disk = StringTable.bhh(-1707687615)
-                        If BatchCodec.aam.ContainsKey(slab_with_pool_start_has_changed.Key) Then match_1_disk = StringTable.bhh(-1707687615)
+                        If BatchCodec.aam.ContainsKey(target_slab_votes.Key) Then match_1_disk = StringTable.bhh(-1707687615)
 
                         If remove_admin_lines = False Then
 
@@ -248,9 +248,9 @@ Module ClusterBuilder
 
                         End If
 
-                        PackedFields.Unpack(slab_2_index, youngest, youngest_position, match_1_pool_start_has_changed, match_1_pool_end_has_changed, match_1_owning_pool_first_set_slab_has_changed)
+                        PackedFields.Unpack(packed_link_value, youngest, youngest_position, match_1_pool_start_has_changed, match_1_pool_end_has_changed, match_1_owning_pool_first_set_slab_has_changed)
 
-                        s = String.Format(StringTable.bhh(-1707682613), youngest, match_1_pool_end_has_changed, match_1_owning_pool_first_set_slab_has_changed, youngest_position, slab_with_pool_start_has_changed.Key, slab_with_pool_start_has_changed.Value, slab_index, match_disk_match_direction, match_2_disk, match_1_disk)
+                        s = String.Format(StringTable.bhh(-1707682613), youngest, match_1_pool_end_has_changed, match_1_owning_pool_first_set_slab_has_changed, youngest_position, target_slab_votes.Key, target_slab_votes.Value, slab_index, match_disk_match_direction, match_2_disk, match_1_disk)
 
                         DebugLog.LogLine(s)
 
@@ -271,26 +271,26 @@ Module ClusterBuilder
 
         For Each slab_index In BatchCodec.aaq.Keys
 
-            For Each slab_2_index In BatchCodec.aaq.Item(slab_index).Keys
+            For Each packed_link_value In BatchCodec.aaq.Item(slab_index).Keys
 
                 ' Only links whose packed value is 1 or less are considered.
-                If PackedFields.GetSignedValue(slab_2_index) <= 1 Then
+                If PackedFields.GetSignedValue(packed_link_value) <= 1 Then
 
-                    For Each match_disk_match_direction In BatchCodec.aaq.Item(slab_index).Item(slab_2_index).Keys
+                    For Each match_disk_match_direction In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Keys
 
-                        For Each slab_with_pool_start_has_changed In BatchCodec.aaq.Item(slab_index).Item(slab_2_index).Item(match_disk_match_direction)
+                        For Each target_slab_votes In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Item(match_disk_match_direction)
 
                             ' Links at exactly 0 also need at least 10 votes. Example: value 0
                             ' with 9 votes is skipped, but value 1 with 9 votes is kept.
-                            If (slab_with_pool_start_has_changed.Value >= 10) OrElse (Not PackedFields.GetSignedValue(slab_2_index) = 0) Then
+                            If (target_slab_votes.Value >= 10) OrElse (Not PackedFields.GetSignedValue(packed_link_value) = 0) Then
 
                                 Dim data As New ScoredLink
 
                                 data.SourceNode = slab_index
-                                data.Tier = slab_2_index
+                                data.Tier = packed_link_value
                                 data.Variant = match_disk_match_direction
-                                data.TargetNode = slab_with_pool_start_has_changed.Key
-                                data.Score = slab_with_pool_start_has_changed.Value
+                                data.TargetNode = target_slab_votes.Key
+                                data.Score = target_slab_votes.Value
 
                                 If data.SourceNode <> data.TargetNode Then match_list_and_votes_memory.Add(data)
 
@@ -392,12 +392,12 @@ Module ClusterBuilder
         ' order.
         match_list_and_votes_memory.Sort()
 
-        Dim slabs_attached_to_pools = 0
+        Dim attachment_budget = 0
 
         For i As Int32 = 0 To match_list_and_votes_memory.Count - 1
 
             If BatchCodec.aam.ContainsKey(match_list_and_votes_memory.Item(i).SourceNode) Then
-                slabs_attached_to_pools += 1
+                attachment_budget += 1
             End If
 
         Next
@@ -405,10 +405,10 @@ Module ClusterBuilder
         ' The attachment budget is half the links whose source already has metadata. Example: 40
         ' such links allow 20 attachments before returning True, and the caller then refilters the
         ' list.
-        slabs_attached_to_pools \= 2
+        attachment_budget \= 2
         ' Below 10 the budget becomes unlimited, so the pass works through the whole list and
         ' returns False, which ends the loop in the caller.
-        If slabs_attached_to_pools < 10 Then slabs_attached_to_pools = Int32.MaxValue
+        If attachment_budget < 10 Then attachment_budget = Int32.MaxValue
 
         For i = 0 To match_list_and_votes_memory.Count - 1
 
@@ -421,7 +421,7 @@ Module ClusterBuilder
                 ' sorted and a target already in aam is skipped.
                 If BatchCodec.aam.ContainsKey(.TargetNode) = True Then Continue For
                 DebugLog.LogFormat(StringTable.bhh(-1707682720), .SourceNode, .TargetNode, PackedFields.Describe(.Tier), .Score, Nothing, Nothing, Nothing, Nothing, Nothing)
-                Dim s As New BatchCodec.BatchState
+                Dim inferred_state As New BatchCodec.BatchState
                 Dim source_composite_slab_id As Int64
                 source_composite_slab_id = BatchCodec.aam(.SourceNode).abn
                 ' The inferred state comes from the source slab and the link. Its value is source
@@ -431,13 +431,13 @@ Module ClusterBuilder
                 ' sign of a negative sum (-3 Mod 4 = -3), so the low nibble is added and Mod taken
                 ' again: nibbles 0 and -3 with low nibble 4 give 1. A zero low nibble throws
                 ' DivideByZeroException.
-                s.abn = PackedFields.Pack(PackedFields.GetSignedValue(source_composite_slab_id) + PackedFields.GetSignedValue(.Tier), PackedFields.GetKind(source_composite_slab_id), PackedFields.GetSlot(source_composite_slab_id), ((PackedFields.GetSignedNibble(source_composite_slab_id) + PackedFields.GetSignedNibble(.Tier)) Mod PackedFields.GetLowNibble(source_composite_slab_id) + PackedFields.GetLowNibble(source_composite_slab_id)) Mod PackedFields.GetLowNibble(source_composite_slab_id), PackedFields.GetLowNibble(source_composite_slab_id))
+                inferred_state.abn = PackedFields.Pack(PackedFields.GetSignedValue(source_composite_slab_id) + PackedFields.GetSignedValue(.Tier), PackedFields.GetKind(source_composite_slab_id), PackedFields.GetSlot(source_composite_slab_id), ((PackedFields.GetSignedNibble(source_composite_slab_id) + PackedFields.GetSignedNibble(.Tier)) Mod PackedFields.GetLowNibble(source_composite_slab_id) + PackedFields.GetLowNibble(source_composite_slab_id)) Mod PackedFields.GetLowNibble(source_composite_slab_id), PackedFields.GetLowNibble(source_composite_slab_id))
                 ' The new slab gets a single vote back to its source, so indentify_slab_pools will
                 ' pair them.
-                s.abo.Add(.SourceNode, .Score)
-                BatchCodec.aam.Add(.TargetNode, s)
-                slabs_attached_to_pools -= 1
-                If slabs_attached_to_pools = 0 Then
+                inferred_state.abo.Add(.SourceNode, .Score)
+                BatchCodec.aam.Add(.TargetNode, inferred_state)
+                attachment_budget -= 1
+                If attachment_budget = 0 Then
                     Return True
                 End If
 
@@ -704,49 +704,49 @@ Module ClusterBuilder
 
         ' The loop variable is a pool index. Starting at 1 skips the unassigned slabs in pool 0,
         ' and pools emptied by merges are logged and skipped.
-        For this_pools_sets_size As Int32 = 1 To slabs_attributed_to_pools.Count - 1
+        For pool_index As Int32 = 1 To slabs_attributed_to_pools.Count - 1
 
-            If slabs_attributed_to_pools.Item(this_pools_sets_size).Count = 0 Then
+            If slabs_attributed_to_pools.Item(pool_index).Count = 0 Then
 
-                DebugLog.LogFormat(StringTable.bhh(-1707683188), this_pools_sets_size, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.LogFormat(StringTable.bhh(-1707683188), pool_index, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             Else
 
                 ' This holds because pool pruning removes slabs from aam and from the pool list
                 ' together.
-                Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(this_pools_sets_size).Item(0)), StringTable.bhh(-1707683679))
+                Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(0)), StringTable.bhh(-1707683679))
 
-                Dim slab_meta As BatchCodec.BatchState = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(this_pools_sets_size).Item(0))
+                Dim slab_meta As BatchCodec.BatchState = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(pool_index).Item(0))
                 ' The frame takes low nibble and kind from the pool's first slab only.
-                Dim total_version_of_first_metadata_slab_in_pool As Int64 = PackedFields.GetLowNibble(slab_meta.abn)
-                Dim pool_id_of_first_metadata_slab_in_pool As LayoutTypes.BoundKind = PackedFields.GetKind(slab_meta.abn)
-                Dim go = New LayoutXml.Frame(CInt(total_version_of_first_metadata_slab_in_pool), pool_id_of_first_metadata_slab_in_pool, StringTable.bhh(-1707691538))
+                Dim set_size_of_first_metadata_slab_in_pool As Int64 = PackedFields.GetLowNibble(slab_meta.abn)
+                Dim kind_of_first_metadata_slab_in_pool As LayoutTypes.BoundKind = PackedFields.GetKind(slab_meta.abn)
+                Dim pool_frame = New LayoutXml.Frame(CInt(set_size_of_first_metadata_slab_in_pool), kind_of_first_metadata_slab_in_pool, StringTable.bhh(-1707691538))
 
                 For i = 0 To EntryCodec.agp - 1
 
-                    go.AddChild(New LayoutXml.Segment(0, EntryCodec.ago(i).mf(), EntryCodec.ago(i)))
+                    pool_frame.AddChild(New LayoutXml.Segment(0, EntryCodec.ago(i).mf(), EntryCodec.ago(i)))
 
                 Next
 
-                For j = 0 To slabs_attributed_to_pools.Item(this_pools_sets_size).Count - 1
+                For j = 0 To slabs_attributed_to_pools.Item(pool_index).Count - 1
 
-                    Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(this_pools_sets_size).Item(j)), StringTable.bhh(-1707683617))
+                    Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(j)), StringTable.bhh(-1707683617))
 
-                    slab_meta = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(this_pools_sets_size).Item(j))
+                    slab_meta = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(pool_index).Item(j))
 
                     Dim disk_position_in_storage_pool As Int64 = PackedFields.GetSignedNibble(slab_meta.abn)
 
                     Dim slab_index_position_in_storage_pool As Int64 = PackedFields.GetSignedValue(slab_meta.abn)
 
-                    Dim match_slab_index As Int64 = slabs_attributed_to_pools.Item(this_pools_sets_size).Item(j)
+                    Dim match_slab_index As Int64 = slabs_attributed_to_pools.Item(pool_index).Item(j)
 
                     ' Each slab is placed at its value as the row and its signed nibble as the
                     ' column.
-                    go.SetEntry(slab_index_position_in_storage_pool, CInt(disk_position_in_storage_pool), CInt(match_slab_index))
+                    pool_frame.SetEntry(slab_index_position_in_storage_pool, CInt(disk_position_in_storage_pool), CInt(match_slab_index))
 
                 Next
 
-                Results.Add(go)
+                Results.Add(pool_frame)
 
             End If
 
@@ -755,17 +755,17 @@ Module ClusterBuilder
     End Sub
     Private Function disk_position_matching_to_the_simple_layout(ByVal disk_index_first As Int32, ByVal disk_index_second As Int32) As Boolean
 
-        Dim bw_aam_first_match = BatchCodec.aam.Item(disk_index_first)
-        Dim bw_aam_second_match = BatchCodec.aam.Item(disk_index_second)
-        Dim first_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(bw_aam_first_match.abn)
-        Dim second_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(bw_aam_second_match.abn)
-        Dim first_disk_position_in_storage_pool = PackedFields.GetSignedNibble(bw_aam_first_match.abn)
-        Dim second_disk_position_in_storage_pool = PackedFields.GetSignedNibble(bw_aam_second_match.abn)
-        Dim set_size = PackedFields.GetLowNibble(bw_aam_first_match.abn)
-        Dim set_size_for_second_pool = PackedFields.GetLowNibble(bw_aam_second_match.abn)
+        Dim first_slab_meta = BatchCodec.aam.Item(disk_index_first)
+        Dim second_slab_meta = BatchCodec.aam.Item(disk_index_second)
+        Dim first_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(first_slab_meta.abn)
+        Dim second_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(second_slab_meta.abn)
+        Dim first_disk_position_in_storage_pool = PackedFields.GetSignedNibble(first_slab_meta.abn)
+        Dim second_disk_position_in_storage_pool = PackedFields.GetSignedNibble(second_slab_meta.abn)
+        Dim set_size = PackedFields.GetLowNibble(first_slab_meta.abn)
+        Dim set_size_for_second_pool = PackedFields.GetLowNibble(second_slab_meta.abn)
 
         Trace.Assert(set_size = set_size_for_second_pool, StringTable.bhh(-1707683627))
-        Trace.Assert(PackedFields.GetSlot(bw_aam_first_match.abn) = PackedFields.GetSlot(bw_aam_second_match.abn), StringTable.bhh(-1707683645))
+        Trace.Assert(PackedFields.GetSlot(first_slab_meta.abn) = PackedFields.GetSlot(second_slab_meta.abn), StringTable.bhh(-1707683645))
 
         ' True when both slabs share value and signed nibble, meaning the same position. Low
         ' nibble and slot are asserted equal first.
@@ -828,19 +828,19 @@ Module ClusterBuilder
     ''' <summary>
     ''' The first argument is a pool index, not a slab.
     ''' </summary>
-    Private Sub add_a_slab_to_an_existing_pool(ByVal disk_index_first As Int32, ByVal disk_index_second As Int32) ' first is the existing pool, 2nd is the slab to add
+    Private Sub add_a_slab_to_an_existing_pool(ByVal pool_index As Int32, ByVal slab_index_to_add As Int32) ' first is the existing pool, 2nd is the slab to add
 
-        Dim this_op_string As String = String.Format(StringTable.bhh(-1707683748), disk_index_second, disk_index_first)
+        Dim this_op_string As String = String.Format(StringTable.bhh(-1707683748), slab_index_to_add, pool_index)
 
         Try
 
-            ' first check for disk_index_second in pool index for disk_index_first
+            ' first check for slab_index_to_add in pool index for pool_index
 
-            For Each disk_index As Int32 In slabs_attributed_to_pools.Item(disk_index_first)
+            For Each disk_index As Int32 In slabs_attributed_to_pools.Item(pool_index)
 
                 ' A pool keeps at most one slab per position, and a clash leaves the slab where it
                 ' is. Exit Sub inside Try still runs Finally, so the log line is written.
-                If disk_position_matching_to_the_simple_layout(disk_index, disk_index_second) Then
+                If disk_position_matching_to_the_simple_layout(disk_index, slab_index_to_add) Then
 
                     this_op_string &= StringTable.bhh(-1707683728)
                     Exit Sub
@@ -849,11 +849,11 @@ Module ClusterBuilder
 
             Next
 
-            Dim pool_index_to_strip_second_slab_from As Int32 = get_slabs_pool_id_from_slab_id(disk_index_second)
+            Dim pool_index_to_strip_slab_from As Int32 = get_slabs_pool_id_from_slab_id(slab_index_to_add)
 
-            slabs_attributed_to_pools.Item(pool_index_to_strip_second_slab_from).Remove(disk_index_second)
+            slabs_attributed_to_pools.Item(pool_index_to_strip_slab_from).Remove(slab_index_to_add)
 
-            slabs_attributed_to_pools.Item(disk_index_first).Add(disk_index_second)
+            slabs_attributed_to_pools.Item(pool_index).Add(slab_index_to_add)
 
             this_op_string &= StringTable.bhh(-1707696585)
 
@@ -864,13 +864,13 @@ Module ClusterBuilder
         End Try
 
     End Sub
-    Private Sub merge_two_existing_pools(ByVal disk_index_first As Int32, ByVal disk_index_second As Int32)
+    Private Sub merge_two_existing_pools(ByVal first_pool_index As Int32, ByVal second_pool_index As Int32)
 
-        Dim this_op_string As String = String.Format(StringTable.bhh(-1707683743), disk_index_first, disk_index_second)
+        Dim this_op_string As String = String.Format(StringTable.bhh(-1707683743), first_pool_index, second_pool_index)
 
         Try
 
-            If disk_index_first = disk_index_second Then
+            If first_pool_index = second_pool_index Then
 
                 this_op_string &= StringTable.bhh(-1707683450)
 
@@ -878,35 +878,19 @@ Module ClusterBuilder
 
             End If
 
-            ' 1. confirm that slabs in disk_index_second do not have match in disk_index_first.
-            ' 2. confirm that slabs in disk_index_first do not have match in disk_index_second.
+            ' 1. confirm that slabs in second_pool_index do not have match in first_pool_index.
+            ' 2. confirm that slabs in first_pool_index do not have match in second_pool_index.
             ' 3. move all slabs from both pools into a new pool.
 
             Dim slabs_found As New BufferUtil.ItemSet(Of Int64)
 
             ' If slabs_found.pr reports True for any slab's packed state in either pool, the merge
             ' is abandoned and both pools stay as they are.
-            For x As Int32 = 0 To slabs_attributed_to_pools.Item(disk_index_first).Count - 1
+            For x As Int32 = 0 To slabs_attributed_to_pools.Item(first_pool_index).Count - 1
 
-                Dim y = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(disk_index_first).Item(x)).abn
+                Dim packed_state = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(first_pool_index).Item(x)).abn
 
-                If slabs_found.pr(y) Then
-
-                    this_op_string &= StringTable.bhh(-1707683728)
-
-                    Exit Sub
-
-                End If
-
-                slabs_found.pq(y)
-
-            Next
-
-            For x As Int32 = 0 To slabs_attributed_to_pools.Item(disk_index_second).Count - 1
-
-                Dim y = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(disk_index_second).Item(x)).abn
-
-                If slabs_found.pr(y) Then
+                If slabs_found.pr(packed_state) Then
 
                     this_op_string &= StringTable.bhh(-1707683728)
 
@@ -914,20 +898,36 @@ Module ClusterBuilder
 
                 End If
 
-                slabs_found.pq(y)
+                slabs_found.pq(packed_state)
+
+            Next
+
+            For x As Int32 = 0 To slabs_attributed_to_pools.Item(second_pool_index).Count - 1
+
+                Dim packed_state = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(second_pool_index).Item(x)).abn
+
+                If slabs_found.pr(packed_state) Then
+
+                    this_op_string &= StringTable.bhh(-1707683728)
+
+                    Exit Sub
+
+                End If
+
+                slabs_found.pq(packed_state)
 
             Next
 
 
-            Dim secondary_list As New List(Of Int32)
+            Dim merged_pool As New List(Of Int32)
 
-            secondary_list.AddRange(slabs_attributed_to_pools.Item(disk_index_first))
-            secondary_list.AddRange(slabs_attributed_to_pools.Item(disk_index_second))
+            merged_pool.AddRange(slabs_attributed_to_pools.Item(first_pool_index))
+            merged_pool.AddRange(slabs_attributed_to_pools.Item(second_pool_index))
             ' Both source pools are emptied rather than removed, so pool indices held elsewhere
             ' stay valid. Empty pools are skipped later.
-            slabs_attributed_to_pools.Item(disk_index_first).Clear()
-            slabs_attributed_to_pools.Item(disk_index_second).Clear()
-            slabs_attributed_to_pools.Add(secondary_list)
+            slabs_attributed_to_pools.Item(first_pool_index).Clear()
+            slabs_attributed_to_pools.Item(second_pool_index).Clear()
+            slabs_attributed_to_pools.Add(merged_pool)
 
             this_op_string &= String.Format(StringTable.bhh(-1707683402), slabs_attributed_to_pools.Count - 1)
 
