@@ -432,7 +432,7 @@ Module ClusterBuilder
                 ' again: nibbles 0 and -3 with low nibble 4 give 1. A zero low nibble throws
                 ' DivideByZeroException.
                 inferred_state.abn = PackedFields.Pack(PackedFields.GetSignedValue(source_composite_slab_id) + PackedFields.GetSignedValue(.Tier), PackedFields.GetKind(source_composite_slab_id), PackedFields.GetSlot(source_composite_slab_id), ((PackedFields.GetSignedNibble(source_composite_slab_id) + PackedFields.GetSignedNibble(.Tier)) Mod PackedFields.GetLowNibble(source_composite_slab_id) + PackedFields.GetLowNibble(source_composite_slab_id)) Mod PackedFields.GetLowNibble(source_composite_slab_id), PackedFields.GetLowNibble(source_composite_slab_id))
-                ' The new slab gets a single vote back to its source, so indentify_slab_pools will
+                ' The new slab gets a single vote back to its source, so identify_slab_pools will
                 ' pair them.
                 inferred_state.abo.Add(.SourceNode, .Score)
                 BatchCodec.aam.Add(.TargetNode, inferred_state)
@@ -464,7 +464,7 @@ Module ClusterBuilder
         Loop While match_list_contains_new_metadataless_matched_pools
 
     End Sub
-    Private Sub indentify_slab_pools()
+    Private Sub identify_slab_pools()
 
         ' Index 0 holds slabs not yet in any pool, and real pools start at 1. The pool list must
         ' be empty on entry for this list to land at index 0.
@@ -675,14 +675,14 @@ Module ClusterBuilder
         DebugLog.LogFormat(StringTable.bhh(-1707682864), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
-        indentify_slab_pools()
+        identify_slab_pools()
         DebugLog.LogFormat(StringTable.bhh(-1707682841), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         ' Slabs of dropped pools leave aam here, so they cannot act as sources when inference runs
         ' again.
         remove_pools_that_have_less_than_6_elements()
-        ' Emptied so the next indentify_slab_pools call puts its holding list at index 0.
+        ' Emptied so the next identify_slab_pools call puts its holding list at index 0.
         slabs_attributed_to_pools.Clear()
         DebugLog.LogFormat(StringTable.bhh(-1707683068), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
@@ -695,7 +695,7 @@ Module ClusterBuilder
         DebugLog.LogFormat(StringTable.bhh(-1707682947), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
-        indentify_slab_pools()
+        identify_slab_pools()
         DebugLog.LogFormat(StringTable.bhh(-1707683700), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
