@@ -205,17 +205,17 @@ Public Class MainWnd
             oListItem.Text = CStr(iPool + 1)
             oListItem.SubItems.Add(ClusterBuilder.Results(iPool).GetModeName())
 
-            Dim iNumberOfNotMirrored As Integer = 0
-            Dim iMirrorCount As Integer
+            Dim iRowsPresent As Integer = 0
+            Dim iRow As Integer
             ' Counts how many of the keys 0 through 5 are present in _groups; four or more selects
             ' the first label.
-            For iMirrorCount = 0 To 5
-                If ClusterBuilder.Results(iPool)._groups.ContainsKey(iMirrorCount) Then
-                    iNumberOfNotMirrored += 1
+            For iRow = 0 To 5
+                If ClusterBuilder.Results(iPool)._groups.ContainsKey(iRow) Then
+                    iRowsPresent += 1
                 End If
             Next
 
-            If iNumberOfNotMirrored > 3 Then
+            If iRowsPresent > 3 Then
                 oListItem.SubItems.Add("Redundancy: at least 5 copies")
             Else
                 oListItem.SubItems.Add("Redundancy: at most 4 copies")
@@ -388,7 +388,7 @@ Public Class MainWnd
     End Sub
 
     Private Function ConfirmRedundancy() As Boolean
-        Dim oFrame As LayoutXml.Frame = GetMenuStripItemTabSpaceDb()
+        Dim oFrame As LayoutXml.Frame = GetSelectedFrame()
         ' The dialog appears only for insufficient redundancy, because AndAlso short-circuits.
         If oFrame.AssessRedundancy() = LayoutXml.Redundancy.Partial AndAlso MessageBox.Show(Me, "The redundancy of this volume is insufficient. Continue anyway?", "Warning", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation) = DialogResult.No Then
             Return False
@@ -400,7 +400,7 @@ Public Class MainWnd
         If Not ConfirmRedundancy() Then
             Return
         End If
-        Dim oFrame As LayoutXml.Frame = GetMenuStripItemTabSpaceDb()
+        Dim oFrame As LayoutXml.Frame = GetSelectedFrame()
         Dim strFileName As String = oFrame.GetLabel() + ".xml"
         ' An empty or "Unnamed" label falls back to a name built from the mode.
         If strFileName = ".xml" Or strFileName = "Unnamed.xml" Then
@@ -514,7 +514,7 @@ Public Class MainWnd
         If Not ConfirmRedundancy() Then
             Return
         End If
-        Dim oFrame As LayoutXml.Frame = GetMenuStripItemTabSpaceDb()
+        Dim oFrame As LayoutXml.Frame = GetSelectedFrame()
         Dim strFileName As String = GetSaveFileName("raw image", "img")
         ' GetSaveFileName returns an empty string when the dialog is cancelled.
         If strFileName = String.Empty Then
@@ -544,7 +544,7 @@ Public Class MainWnd
         If Not ConfirmRedundancy() Then
             Return
         End If
-        Dim oFrame As LayoutXml.Frame = GetMenuStripItemTabSpaceDb()
+        Dim oFrame As LayoutXml.Frame = GetSelectedFrame()
         Dim strVhdFileName As String = GetSaveFileName("VHD", "vhd")
         If strVhdFileName = String.Empty Then
             Return
@@ -561,7 +561,7 @@ Public Class MainWnd
         If Not ConfirmRedundancy() Then
             Return
         End If
-        Dim oFrame As LayoutXml.Frame = GetMenuStripItemTabSpaceDb()
+        Dim oFrame As LayoutXml.Frame = GetSelectedFrame()
         Dim strVhdxFileName As String = GetSaveFileName("VHDX", "vhdx")
         If strVhdxFileName = String.Empty Then
             Return
@@ -578,7 +578,7 @@ Public Class MainWnd
     ''' page is shown with an item selected, and throws otherwise. Callers depend on the buttons
     ''' being enabled only when a tagged item is selected.
     ''' </summary>
-    Private Function GetMenuStripItemTabSpaceDb() As LayoutXml.Frame
+    Private Function GetSelectedFrame() As LayoutXml.Frame
         Dim oSelectedTab As TabPage = MainPages.SelectedTab
         If oSelectedTab Is TabSpacedb Then
             Return CType(ListViewPools.SelectedItems(0).Tag, LayoutXml.Frame)
@@ -593,7 +593,7 @@ Public Class MainWnd
         If Not ConfirmRedundancy() Then
             Return
         End If
-        Dim oFrame As LayoutXml.Frame = GetMenuStripItemTabSpaceDb()
+        Dim oFrame As LayoutXml.Frame = GetSelectedFrame()
         ReportExporter.ExportConfig(oFrame, Me)
     End Sub
 
