@@ -69,9 +69,8 @@ Public Class MainWnd
             ByVal e As System.Windows.Forms.ItemCheckedEventArgs) _
             Handles ListViewDisks.ItemChecked
 
-        Dim iNumChecked As Integer = ListViewDisks.CheckedIndices.Count
         ' btnStart_Click asserts that at least one disk is checked.
-        BtnStart.Enabled = iNumChecked > 0
+        BtnStart.Enabled = ListViewDisks.CheckedIndices.Count > 0
 
     End Sub
 
@@ -277,8 +276,7 @@ Public Class MainWnd
         Dim arFileNames As String() = OpenFileDialogImage.FileNames
         Dim iIndex As Integer
         For iIndex = 0 To arFileNames.Length - 1
-            Dim strImageName As String = arFileNames(iIndex)
-            AddDiskImages(strImageName)
+            AddDiskImages(arFileNames(iIndex))
         Next
     End Sub
 
@@ -309,8 +307,7 @@ Public Class MainWnd
                         If (iPProgress / ProgressReporter.qb) > 0.05 Then
                             If iPProgress <> iPBeforeDone Then
                                 ' Anything done yet?
-                                Dim dtNow As DateTime = Now
-                                Dim dtElapsed As TimeSpan = dtNow.Subtract(dtPStart)
+                                Dim dtElapsed As TimeSpan = Now.Subtract(dtPStart)
                                 Dim dElapsedSeconds As Double = dtElapsed.TotalSeconds
                                 ' Remaining time is elapsed time per unit since the baseline,
                                 ' multiplied by the units left. Example with qb of 1000: baseline
@@ -467,8 +464,7 @@ Public Class MainWnd
             LabelFindDisksProgress.Text = String.Format("Step {0}, progress {1}", CombinationSearch.StepCount, CombinationSearch.ProgressCount)
             While CombinationSearch.Messages.Count > 0
                 Dim strMessage As String = CombinationSearch.Messages.Dequeue()
-                Dim dtNow As DateTime = Now
-                Dim oItem As New ListViewItem(dtNow.ToString("HH:mm:ss"))
+                Dim oItem As New ListViewItem(Now.ToString("HH:mm:ss"))
                 oItem.SubItems.Add(strMessage)
                 ListViewFindDisksLog.Items.Add(oItem)
             End While
@@ -804,9 +800,7 @@ Public Class MainWnd
         End Sub
 
         Public Function Compare(ByVal x As Object, ByVal y As Object) As Integer Implements IComparer.Compare
-            Dim iResult As Integer = 0
-            iResult = String.Compare(CType(x, ListViewItem).SubItems(iColumn).Text, CType(y, ListViewItem).SubItems(iColumn).Text)
-            Return -iResult
+            Return -String.Compare(CType(x, ListViewItem).SubItems(iColumn).Text, CType(y, ListViewItem).SubItems(iColumn).Text)
         End Function
     End Class
 
