@@ -14,8 +14,8 @@ Module Launcher
 
         AppConfig.asr(True)
 
-        Dim deviceCount As Integer = DeviceProbe.alp()
-        AppConfig.atj(deviceCount.ToString)
+        Dim majorVersion As Integer = DeviceProbe.alp()
+        AppConfig.atj(majorVersion.ToString)
         AppConfig.aul()
 
         My.Forms.SplashScreen.TopMost = True
