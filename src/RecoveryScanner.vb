@@ -89,13 +89,9 @@ Module RecoveryScanner
 
         ' The same Guid(Byte()) conversion is used for type 2 records, so the strings match as
         ' dictionary keys.
-        Dim currentGuid As Guid = New Guid(poolGuidBytes)
-        Dim tempGuid As System.Guid = currentGuid
-        Dim poolId As String = tempGuid.ToString
+        Dim poolId As String = New Guid(poolGuidBytes).ToString
 
-        tempGuid = New Guid(diskGuidBytes)
-        currentGuid = tempGuid
-        Dim diskId As String = currentGuid.ToString
+        Dim diskId As String = New Guid(diskGuidBytes).ToString
 
 
         DebugLog.LogFormat(StringTable.bhh(-1707676128), disk.ju, diskId, poolId)
