@@ -39,24 +39,24 @@ Module RecoveryScanner
 
         Friend _blockSpan As Long
         Friend _groupKey As Long
-        Friend _lastBlock As Long
+        Friend _column As Long
         Friend _targetId As Long
-        Friend _stripeIndex As Long
+        Friend _diskSlab As Long
         Friend _offset As Long
 
         Public Overrides Function ToString() As String
-            Return String.Format("Phys: {0} Extent off: {1} Pool off: {2} Vdisk: {5} Vdisk off: {3} Plex: {4}", _blockSpan, _groupKey, _offset, _targetId, _stripeIndex, _lastBlock)
+            Return String.Format("Phys: {0} Extent off: {1} Pool off: {2} Vdisk: {5} Vdisk off: {3} Plex: {4}", _blockSpan, _groupKey, _offset, _targetId, _diskSlab, _column)
         End Function
 
         ''' <summary>
-        ''' Orders by _offset, then by _lastBlock. ScanDisk relies on this so that extents sharing
-        ''' an offset are adjacent and the last one in each run has the highest _lastBlock.
+        ''' Orders by _offset, then by _column. ScanDisk relies on this so that extents sharing
+        ''' an offset are adjacent and the last one in each run has the highest _column.
         ''' </summary>
         Public Function CompareTo(ByVal other As ExtentRecord) As Integer Implements System.IComparable(Of ExtentRecord).CompareTo
             If _offset > other._offset Then Return 1
             If _offset < other._offset Then Return -1
-            If _lastBlock > other._lastBlock Then Return 1
-            If _lastBlock < other._lastBlock Then Return -1
+            If _column > other._column Then Return 1
+            If _column < other._column Then Return -1
             Return 0
         End Function
 
@@ -330,8 +330,8 @@ Module RecoveryScanner
 
                             End While
 
-                            ' Fields 2-7 map to span, group key, offset, last block, target and
-                            ' stripe index.
+                            ' Fields 2-7 map to span, group key, offset, column, target and
+                            ' disk slab.
                             Trace.Assert(values.Count = 8, StringTable.bhh(-1707675829))
                             Trace.Assert(values(0) = 0, StringTable.bhh(-1707675839))
 
@@ -339,9 +339,9 @@ Module RecoveryScanner
 
                             extent._blockSpan = values(2)
                             extent._groupKey = values(3)
-                            extent._lastBlock = values(5)
+                            extent._column = values(5)
                             extent._targetId = values(6)
-                            extent._stripeIndex = values(7)
+                            extent._diskSlab = values(7)
                             extent._offset = values(4)
 
                             DebugLog.LogFormat(StringTable.bhh(-1707675777), recordId, extent.ToString)
@@ -374,25 +374,25 @@ Module RecoveryScanner
             'Now, we want to calculate the total range of data present for this plex.
             Dim counter As New FrequencyCounter(Of Int64)(String.Empty, 0, 0)
             Dim lastOffset As Int64 = -1
-            Dim lastBlock As Int64 = -1
+            Dim lastColumn As Int64 = -1
 
             For index As Integer = 0 To group._extentsByKey(groupKey).Count - 1
 
                 Dim extent As ExtentRecord = group._extentsByKey(groupKey).Item(index)
                 DebugLog.LogLine(extent.ToString)
 
-                ' Records lastBlock+1 of the final extent in each offset run. Example: offset 0
-                ' with last blocks 0, 1, 2 records 3. GetTopKey is then used as the column count.
+                ' Records lastColumn+1 of the final extent in each offset run. Example: offset 0
+                ' with columns 0, 1, 2 records 3. GetTopKey is then used as the column count.
                 If extent._offset <> lastOffset Then
-                    If lastBlock >= 0 Then counter.RecordKey(lastBlock + 1)
+                    If lastColumn >= 0 Then counter.RecordKey(lastColumn + 1)
                     lastOffset = extent._offset
                 End If
 
-                lastBlock = extent._lastBlock
+                lastColumn = extent._column
 
             Next
 
-            If lastBlock >= 0 Then counter.RecordKey(lastBlock + 1)
+            If lastColumn >= 0 Then counter.RecordKey(lastColumn + 1)
 
             DebugLog.LogFormat(StringTable.bhh(-1707676458), groupKey, counter.GetTopKey)
 
@@ -489,9 +489,9 @@ Module RecoveryScanner
 
                     ' Changes the stored record in place, so running this loop twice would shift
                     ' the index twice.
-                    extent._stripeIndex = extent._stripeIndex + 2
+                    extent._diskSlab = extent._diskSlab + 2
 
-                    If extent._stripeIndex >= 0 Then
+                    If extent._diskSlab >= 0 Then
                         If rowOffset >= 0 Then
 
                             Dim childIndex As Integer = 0
@@ -530,7 +530,7 @@ Module RecoveryScanner
                             Dim entryIndex As Integer
 
                             If childIndex >= 0 Then
-                                entryIndex = Bits.aoq(childIndex, extent._stripeIndex)
+                                entryIndex = Bits.aoq(childIndex, extent._diskSlab)
                             Else
                                 entryIndex = -1
                             End If
@@ -538,7 +538,7 @@ Module RecoveryScanner
                             ' An extent fills _blockSpan consecutive rows with consecutive entry
                             ' indexes.
                             For k As Integer = 0 To extent._blockSpan - 1
-                                frame.SetEntry(rowOffset + k, extent._lastBlock, entryIndex + k)
+                                frame.SetEntry(rowOffset + k, extent._column, entryIndex + k)
                             Next
 
                         End If
