@@ -6,97 +6,97 @@ Friend Module EntropyAnalyzer
     ''' <summary>
     ''' Results per source and offset, indexed by block size
     ''' </summary>
-    Private MFTMap As Dictionary(Of Context, Dictionary(Of Int64, Int32())) = New Dictionary(Of Context, Dictionary(Of Int64, Int32()))
+    Private _splits As Dictionary(Of Context, Dictionary(Of Int64, Int32())) = New Dictionary(Of Context, Dictionary(Of Int64, Int32()))
 
     ''' <summary>
     ''' Measure the byte entropy of each block position for one block size and store the result
     ''' </summary>
     ''' <param name="job"></param>
     ''' <remarks></remarks>
-    Private Sub GenerateMFTMapValue(ByVal job As AnalysisJob)
+    Private Sub AnalyzeBlockSize(ByVal job As AnalysisJob)
 
-        Const gatherEvery As Long = 262144
+        Const fragmentSize As Long = 262144
 
         Try
-            SyncLock MFTMap
-                If MFTMap.ContainsKey(job.Source) Then
+            SyncLock _splits
+                If _splits.ContainsKey(job.Source) Then
                     ' Only a block size already measured at this offset is skipped.
-                    If MFTMap(job.Source).ContainsKey(job.Offset) AndAlso MFTMap(job.Source)(job.Offset)(job.BlockSize) <> Int32.MinValue Then
+                    If _splits(job.Source).ContainsKey(job.Offset) AndAlso _splits(job.Source)(job.Offset)(job.BlockSize) <> Int32.MinValue Then
                         Return
                     End If
                 End If
             End SyncLock
 
             ' stays set while only zero bytes have been seen
-            Dim MFTAssumedEnded As Boolean = True
+            Dim onlyZeros As Boolean = True
 
             ' sorted by block position
-            Dim gatherClusters As SortedList(Of Int32, Double) = New SortedList(Of Int32, Double)
+            Dim entropies As SortedList(Of Int32, Double) = New SortedList(Of Int32, Double)
 
-            For runningHint As Int32 = 0 To job.BlockSize - 1
+            For blockPosition As Int32 = 0 To job.BlockSize - 1
                 Dim counters(0 To 255) As Long
                 Dim countSum As Int32 = 0
-                For fragmentNumber As Int32 = runningHint * gatherEvery To 1023 * gatherEvery Step job.BlockSize * gatherEvery
+                For fragmentStart As Int32 = blockPosition * fragmentSize To 1023 * fragmentSize Step job.BlockSize * fragmentSize
                     If CancelState.bhz Then Return
-                    For [cByte] As Int32 = fragmentNumber To fragmentNumber + gatherEvery - 1
-                        Dim testByte As Byte = job.Data([cByte])
+                    For byteIndex As Int32 = fragmentStart To fragmentStart + fragmentSize - 1
+                        Dim testByte As Byte = job.Data(byteIndex)
                         countSum += 1
                         counters(testByte) += 1
                         If testByte <> 0 Then
-                            MFTAssumedEnded = False
+                            onlyZeros = False
                         End If
                     Next
                 Next
 
                 ' stop scanning at the first empty area
-                If MFTAssumedEnded Then Exit For
+                If onlyZeros Then Exit For
 
                 ' Shannon entropy over the byte histogram
-                Dim sigmaCounters As Double = 0
-                For localOrdinal As Int32 = LBound(counters) To UBound(counters)
-                    Dim casePercentFill As Double = counters(localOrdinal) / countSum
-                    If casePercentFill = 0.0 Then Continue For
-                    sigmaCounters -= (casePercentFill * Math.Log(casePercentFill, 2))
+                Dim entropy As Double = 0
+                For byteValue As Int32 = LBound(counters) To UBound(counters)
+                    Dim probability As Double = counters(byteValue) / countSum
+                    If probability = 0.0 Then Continue For
+                    entropy -= (probability * Math.Log(probability, 2))
                 Next
 
-                gatherClusters.Add(runningHint, sigmaCounters)
+                entropies.Add(blockPosition, entropy)
             Next
 
             ' find the block position with the highest entropy
             Dim highestEntropyIndex As Int32 = -1
-            Dim averageSigmaCounters As Double = 0.0
+            Dim averageEntropy As Double = 0.0
             Dim highestEntropy As Double = -1.0
 
-            If Not MFTAssumedEnded Then
-                For Each gcl As KeyValuePair(Of Int32, Double) In gatherClusters
-                    averageSigmaCounters += gcl.Value
+            If Not onlyZeros Then
+                For Each entry As KeyValuePair(Of Int32, Double) In entropies
+                    averageEntropy += entry.Value
 
-                    If gcl.Value > highestEntropy Then
-                        highestEntropy = gcl.Value
-                        highestEntropyIndex = gcl.Key
+                    If entry.Value > highestEntropy Then
+                        highestEntropy = entry.Value
+                        highestEntropyIndex = entry.Key
                     End If
                 Next
-                averageSigmaCounters /= gatherClusters.Count
+                averageEntropy /= entropies.Count
             End If
 
             ' log the entropy values
-            Dim counterArrayContents As String = String.Empty
-            For Each gatherClusterCounter As KeyValuePair(Of Int32, Double) In gatherClusters
-                counterArrayContents = counterArrayContents & StringTable.bhh(-1707699112) & gatherClusterCounter.Value.ToString(StringTable.bhh(-1707684215))
+            Dim entropyText As String = String.Empty
+            For Each entry As KeyValuePair(Of Int32, Double) In entropies
+                entropyText = entropyText & StringTable.bhh(-1707699112) & entry.Value.ToString(StringTable.bhh(-1707684215))
             Next
-            DebugLog.LogFormat(StringTable.bhh(-1707683372), job.Source.DisplayPath, job.Offset, job.BlockSize, highestEntropyIndex, highestEntropy, counterArrayContents, Nothing, Nothing, Nothing)
+            DebugLog.LogFormat(StringTable.bhh(-1707683372), job.Source.DisplayPath, job.Offset, job.BlockSize, highestEntropyIndex, highestEntropy, entropyText, Nothing, Nothing, Nothing)
 
-            SyncLock MFTMap
-                If Not MFTMap.ContainsKey(job.Source) Then
-                    MFTMap.Add(job.Source, New Dictionary(Of Int64, Int32())())
+            SyncLock _splits
+                If Not _splits.ContainsKey(job.Source) Then
+                    _splits.Add(job.Source, New Dictionary(Of Int64, Int32())())
                 End If
-                If Not MFTMap(job.Source).ContainsKey(job.Offset) Then
-                    MFTMap(job.Source).Add(job.Offset, New Int32(0 To 8) {Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue})
+                If Not _splits(job.Source).ContainsKey(job.Offset) Then
+                    _splits(job.Source).Add(job.Offset, New Int32(0 To 8) {Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue, Int32.MinValue})
                 End If
                 If highestEntropyIndex >= 0 Then
-                    MFTMap(job.Source)(job.Offset)(job.BlockSize) = job.BlockSize - 1 - highestEntropyIndex
+                    _splits(job.Source)(job.Offset)(job.BlockSize) = job.BlockSize - 1 - highestEntropyIndex
                 Else
-                    MFTMap(job.Source)(job.Offset)(job.BlockSize) = -1
+                    _splits(job.Source)(job.Offset)(job.BlockSize) = -1
                 End If
             End SyncLock
 
@@ -111,24 +111,24 @@ Friend Module EntropyAnalyzer
     ''' </summary>
     ''' <param name="batch"></param>
     ''' <remarks></remarks>
-    Private Sub MakeMFTMap(ByVal batch As BatchJob)
+    Private Sub AnalyzeSource(ByVal batch As BatchJob)
 
         Dim buffer As Byte() = BufferPool.aln()
 
-        For Each hint As Long In batch.Offsets
-            Dim readPosition As Long = hint * 524288 + 264192
+        For Each offset As Long In batch.Offsets
+            Dim readPosition As Long = offset * 524288 + 264192
             batch.Source.ReadBytes(readPosition, 524288, buffer)
 
             ' one job per block size, all sharing the buffer
             Dim jobs As List(Of AnalysisJob) = New List(Of AnalysisJob)
-            For Each period As Int32 In batch.BlockSizes
+            For Each blockSize As Int32 In batch.BlockSizes
                 Dim job As AnalysisJob = New AnalysisJob
                 job.Source = batch.Source
                 job.Data = buffer
-                job.Offset = hint
-                job.BlockSize = period
+                job.Offset = offset
+                job.BlockSize = blockSize
                 jobs.Add(job)
-                ThreadPool.QueueUserWorkItem(AddressOf GenerateMFTMapValue, job)
+                ThreadPool.QueueUserWorkItem(AddressOf AnalyzeBlockSize, job)
             Next
 
             For Each pending As AnalysisJob In jobs
@@ -159,7 +159,7 @@ Friend Module EntropyAnalyzer
             batch.BlockSizes = blockSizes
 
             batches.Add(batch)
-            ThreadPool.QueueUserWorkItem(AddressOf MakeMFTMap, batch)
+            ThreadPool.QueueUserWorkItem(AddressOf AnalyzeSource, batch)
 
         Next
 
@@ -174,15 +174,15 @@ Friend Module EntropyAnalyzer
     ''' </summary>
     ''' <param name="device"></param>
     ''' <param name="position"></param>
-    ''' <param name="period"></param>
+    ''' <param name="blockSize"></param>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Function GetCachedSplit(ByVal device As Context, ByVal position As Int64, ByVal period As Int32) As Int32
-        Trace.Assert(period > 2)
-        Trace.Assert(period < 9)
-        Trace.Assert(MFTMap.ContainsKey(device), StringTable.bhh(-1707700469))
-        Trace.Assert(MFTMap(device).ContainsKey(position), StringTable.bhh(-1707700505))
-        Return MFTMap(device)(position)(period)
+    Friend Function GetCachedSplit(ByVal device As Context, ByVal position As Int64, ByVal blockSize As Int32) As Int32
+        Trace.Assert(blockSize > 2)
+        Trace.Assert(blockSize < 9)
+        Trace.Assert(_splits.ContainsKey(device), StringTable.bhh(-1707700469))
+        Trace.Assert(_splits(device).ContainsKey(position), StringTable.bhh(-1707700505))
+        Return _splits(device)(position)(blockSize)
     End Function
 
     ''' <summary>
