@@ -19,16 +19,15 @@ Friend Module SlotRegistry
         End If
 
         ' try to open a source for every slot number
-        Dim cmfPosition As Int32
-        Dim cmfSeg As PathSources.FileDataSource
-        For cmfPosition = 0 To 255
-            Dim currentSignature As String = cmfPosition.ToString
+        Dim slot As Int32
+        Dim source As PathSources.FileDataSource
+        For slot = 0 To 255
             Try
                 AppHost.ProcessEvents()
-                cmfSeg = New PathSources.FileDataSource(currentSignature)
-                _slots.Add(cmfPosition, cmfSeg)
+                source = New PathSources.FileDataSource(slot.ToString)
+                _slots.Add(slot, source)
                 AppHost.ProcessEvents()
-            Catch ex1 As Exception
+            Catch ex As Exception
                 ' skip on exception
             End Try
         Next
@@ -45,25 +44,25 @@ Friend Module SlotRegistry
 
         _slots.Clear()
 
-        Dim uncmf As Queue(Of ListViewItem) = New Queue(Of ListViewItem)
-        Dim cmfLVI As ListViewItem
-        Dim nonMFTImageCount As Int32 = -100
-        For Each cmfLVI In view.Items
+        Dim discarded As Queue(Of ListViewItem) = New Queue(Of ListViewItem)
+        Dim item As ListViewItem
+        Dim imageSlot As Int32 = -100
+        For Each item In view.Items
 
-            If TypeOf cmfLVI.Tag Is FileSourceDisk Then
-                _slots.Add(nonMFTImageCount, DirectCast(cmfLVI.Tag, Context))
-                nonMFTImageCount -= 1
+            If TypeOf item.Tag Is FileSourceDisk Then
+                _slots.Add(imageSlot, DirectCast(item.Tag, Context))
+                imageSlot -= 1
             Else
-                uncmf.Enqueue(cmfLVI)
+                discarded.Enqueue(item)
             End If
 
         Next
 
         ' dispose and remove all items that were not kept
-        While uncmf.Count > 0
-            Dim cmfQueueItem As ListViewItem = uncmf.Dequeue
-            DirectCast(cmfQueueItem.Tag, Context).Dispose()
-            view.Items.Remove(cmfQueueItem)
+        While discarded.Count > 0
+            Dim discardedItem As ListViewItem = discarded.Dequeue
+            DirectCast(discardedItem.Tag, Context).Dispose()
+            view.Items.Remove(discardedItem)
         End While
 
     End Sub
