@@ -39,7 +39,7 @@ Friend Module FileSignatures
         Friend Function MatchesAt(ByVal data As Byte(), _
                                   ByVal offset As Integer) As Boolean
             Dim i As Integer
-            Dim lastj As Integer
+            Dim searchLength As Integer
             Dim b As Byte
             If Me.AnyOffset = False Then
                 If offset + Me.Mask.Length + Me.FixedOffset > data.Length Then Return False
@@ -49,13 +49,13 @@ Friend Module FileSignatures
                 Next
                 Return True
             End If
-            lastj = data.Length - Me.Mask.Length - offset
-            If lastj > Me.MaxSearchLen Then lastj = Me.MaxSearchLen
-            If lastj < 0 Then Return False
-            Dim x0 As Byte = Me.Sig(0)
-            For j As Integer = offset To (offset + lastj) - 1
+            searchLength = data.Length - Me.Mask.Length - offset
+            If searchLength > Me.MaxSearchLen Then searchLength = Me.MaxSearchLen
+            If searchLength < 0 Then Return False
+            Dim firstByte As Byte = Me.Sig(0)
+            For j As Integer = offset To (offset + searchLength) - 1
 
-                If data(j) <> x0 Then Continue For
+                If data(j) <> firstByte Then Continue For
                 Dim ok As Boolean = True
                 For i = 0 To Me.Mask.Length - 1
                     b = data(j + i) And Me.Mask(i)
@@ -99,10 +99,10 @@ Friend Module FileSignatures
                 firstThirdPairs(i1, i2) = False
             Next
         Next
-        For Each p As Integer In EntryCodec.agj.Keys
-            For Each fs As Fingerprints.Fingerprint In EntryCodec.agj(p)
-                If TypeOf fs Is NameSignatureRule Then
-                    Dim rule As NameSignatureRule = fs
+        For Each slab As Integer In EntryCodec.agj.Keys
+            For Each fingerprint As Fingerprints.Fingerprint In EntryCodec.agj(slab)
+                If TypeOf fingerprint Is NameSignatureRule Then
+                    Dim rule As NameSignatureRule = fingerprint
                     For j As Integer = 0 To (rule.SignatureIndices.Count - 1)
                         used(rule.SignatureIndices(j)) = True
                     Next
@@ -143,48 +143,48 @@ Friend Module FileSignatures
     End Sub
 
     Friend Function FindMatches(ByVal data As Byte()) As List(Of BufferUtil.ItemSet(Of Integer))
-        Dim r As New List(Of BufferUtil.ItemSet(Of Integer))(signatures.Count)
+        Dim matches As New List(Of BufferUtil.ItemSet(Of Integer))(signatures.Count)
         For i As Integer = 0 To (signatures.Count - 1)
-            r.Add(New BufferUtil.ItemSet(Of Integer))
+            matches.Add(New BufferUtil.ItemSet(Of Integer))
         Next
         Dim hitCount As Integer = 0
-        For co As Integer = 0 To (data.Length - 3)
-            Dim b0 As Byte = data(co)
-            Dim b1 As Byte = data(co + 1)
-            Dim b2 As Byte = data(co + 2)
+        For position As Integer = 0 To (data.Length - 3)
+            Dim b0 As Byte = data(position)
+            Dim b1 As Byte = data(position + 1)
+            Dim b2 As Byte = data(position + 2)
             If twoByteStarts(b0, b1) Then
                 hitCount = hitCount + 1
-                For idxsig As Integer = 0 To (twoByteSignatures.Count - 1)
-                    Dim ik As Integer = twoByteSignatures(idxsig)
-                    Dim sig As SimpleFileSignature = signatures(ik)
+                For k As Integer = 0 To (twoByteSignatures.Count - 1)
+                    Dim index As Integer = twoByteSignatures(k)
+                    Dim sig As SimpleFileSignature = signatures(index)
                     If sig.AnyOffset Then
-                        If co + sig.Mask.Length > data.Length Then Continue For
+                        If position + sig.Mask.Length > data.Length Then Continue For
                         Dim match As Boolean = True
                         For j As Integer = 0 To (sig.Mask.Length - 1)
-                            Dim b12 As Byte = data(co + j) And sig.Mask(j)
-                            If b12 <> sig.Sig(j) Then
+                            Dim masked As Byte = data(position + j) And sig.Mask(j)
+                            If masked <> sig.Sig(j) Then
                                 match = False
                                 Exit For
                             End If
                         Next
                         If match Then
-                            For j3 As Integer = 0 To (sig.MaxSearchLen - 1) Step 512
-                                r(ik).pq(co - (co Mod 512) - j3)
+                            For distance As Integer = 0 To (sig.MaxSearchLen - 1) Step 512
+                                matches(index).pq(position - (position Mod 512) - distance)
                             Next
                         End If
                     Else
-                        If co Mod 512 <> sig.FixedOffset Then Continue For
-                        If co + sig.Mask.Length > data.Length Then Continue For
+                        If position Mod 512 <> sig.FixedOffset Then Continue For
+                        If position + sig.Mask.Length > data.Length Then Continue For
                         Dim match As Boolean = True
                         For j As Integer = 0 To (sig.Sig.Length - 1)
-                            Dim b12 As Byte = data(co + j) And sig.Mask(j)
-                            If b12 <> sig.Sig(j) Then
+                            Dim masked As Byte = data(position + j) And sig.Mask(j)
+                            If masked <> sig.Sig(j) Then
                                 match = False
                                 Exit For
                             End If
                         Next
                         If match Then
-                            r(ik).pq(co - (co Mod 512))
+                            matches(index).pq(position - (position Mod 512))
                         End If
                     End If
                     sig = Nothing
@@ -193,37 +193,37 @@ Friend Module FileSignatures
             If (firstSecondPairs(b0, b1) AndAlso secondThirdPairs(b1, b2)) AndAlso firstThirdPairs(b0, b2) Then
                 If threeByteStarts(b0, b1, b2) Then
                     hitCount = hitCount + 1
-                    For idxsig As Integer = 0 To (threeByteSignatures.Count - 1)
-                        Dim ik As Integer = threeByteSignatures(idxsig)
-                        Dim sig As SimpleFileSignature = signatures(ik)
+                    For k As Integer = 0 To (threeByteSignatures.Count - 1)
+                        Dim index As Integer = threeByteSignatures(k)
+                        Dim sig As SimpleFileSignature = signatures(index)
                         If sig.AnyOffset Then
-                            If co + sig.Mask.Length > data.Length Then Continue For
+                            If position + sig.Mask.Length > data.Length Then Continue For
                             Dim match As Boolean = True
                             For j As Integer = 0 To (sig.Mask.Length - 1)
-                                Dim b12 As Byte = data(co + j) And sig.Mask(j)
-                                If b12 <> sig.Sig(j) Then
+                                Dim masked As Byte = data(position + j) And sig.Mask(j)
+                                If masked <> sig.Sig(j) Then
                                     match = False
                                     Exit For
                                 End If
                             Next
                             If match Then
-                                For j3 As Integer = 0 To (sig.MaxSearchLen - 1) Step 512
-                                    r(ik).pq(co - (co Mod 512) - j3)
+                                For distance As Integer = 0 To (sig.MaxSearchLen - 1) Step 512
+                                    matches(index).pq(position - (position Mod 512) - distance)
                                 Next
                             End If
                         Else
-                            If co Mod 512 <> sig.FixedOffset Then Continue For
-                            If co + sig.Mask.Length > data.Length Then Continue For
+                            If position Mod 512 <> sig.FixedOffset Then Continue For
+                            If position + sig.Mask.Length > data.Length Then Continue For
                             Dim match As Boolean = True
                             For j As Integer = 0 To (sig.Sig.Length - 1)
-                                Dim b12 As Byte = data(co + j) And sig.Mask(j)
-                                If b12 <> sig.Sig(j) Then
+                                Dim masked As Byte = data(position + j) And sig.Mask(j)
+                                If masked <> sig.Sig(j) Then
                                     match = False
                                     Exit For
                                 End If
                             Next
                             If match Then
-                                r(ik).pq(co - (co Mod 512))
+                                matches(index).pq(position - (position Mod 512))
                             End If
                         End If
                         sig = Nothing
@@ -232,9 +232,9 @@ Friend Module FileSignatures
             End If
         Next
         For i As Integer = 0 To (signatures.Count - 1)
-            If r(i).ps = 0 Then r(i) = Nothing
+            If matches(i).ps = 0 Then matches(i) = Nothing
         Next
-        Return r
+        Return matches
     End Function
 
     Private Sub AddSignature(ByVal name As String, _
@@ -363,9 +363,9 @@ Friend Module FileSignatures
         FileName = FileName.ToLower()
         Dim r As List(Of Fingerprints.Fingerprint) = FindByName(FileName, segment)
         If r Is Nothing = False Then Return r
-        Dim ipt As Integer = FileName.LastIndexOf(StringTable.bhh(-1707699622))
-        If ipt > 0 Then
-            Dim extension As String = FileName.Substring(ipt)
+        Dim dot As Integer = FileName.LastIndexOf(StringTable.bhh(-1707699622))
+        If dot > 0 Then
+            Dim extension As String = FileName.Substring(dot)
             Return FindByExtension(extension, segment)
         End If
         Return Nothing
@@ -399,9 +399,9 @@ Friend Module FileSignatures
     Friend Function IsExcluded(ByVal FileName As String) As Boolean
         FileName = FileName.ToLower
         If excludedNames.pr(FileName) Then Return False
-        Dim ipt As Integer = FileName.LastIndexOf(StringTable.bhh(-1707699622))
-        If ipt > 0 Then
-            Dim extension As String = FileName.Substring(ipt)
+        Dim dot As Integer = FileName.LastIndexOf(StringTable.bhh(-1707699622))
+        If dot > 0 Then
+            Dim extension As String = FileName.Substring(dot)
             Return (excludedNames.pr(extension) = False)
         Else
             Return False
@@ -589,9 +589,9 @@ Friend Module FileSignatures
         DebugLog.LogLine(report)
     End Sub
 
-    Private Sub ProcessCommand(ByVal cms As List(Of String))
-        Dim parts() As String = Split(cms(0), StringTable.bhh(-1707699112))
-        Dim argument As String = cms(0)
+    Private Sub ProcessCommand(ByVal lines As List(Of String))
+        Dim parts() As String = Split(lines(0), StringTable.bhh(-1707699112))
+        Dim argument As String = lines(0)
         Dim separatorPos As Integer = argument.IndexOf(StringTable.bhh(-1707699112))
         Trace.Assert(separatorPos > 0)
         argument = argument.Remove(0, separatorPos + 1).Trim()
@@ -602,19 +602,19 @@ Friend Module FileSignatures
         Loop While argument.Length <> previousLength
         Dim command As String = parts(0).ToUpper
         If command = StringTable.bhh(-1707700199) Then
-            Trace.Assert((cms.Count = 1))
+            Trace.Assert((lines.Count = 1))
             For i As Integer = 1 To (parts.Length - 1)
                 AddExclusion(parts(i).ToLower())
                 Continue For
             Next
         ElseIf command = StringTable.bhh(-1707700203) Then
-            If cms.Count = 3 Then cms.Add(StringTable.bhh(-1707700469))
-            If cms.Count = 4 Then cms.Add(StringTable.bhh(-1707700222))
-            Trace.Assert(cms.Count = 5)
-            Dim maskText As String = cms(1)
-            Dim sigText As String = cms(2)
-            Dim offset As Integer = CInt(cms(3))
-            Dim maxLen As Integer = CInt(cms(4))
+            If lines.Count = 3 Then lines.Add(StringTable.bhh(-1707700469))
+            If lines.Count = 4 Then lines.Add(StringTable.bhh(-1707700222))
+            Trace.Assert(lines.Count = 5)
+            Dim maskText As String = lines(1)
+            Dim sigText As String = lines(2)
+            Dim offset As Integer = CInt(lines(3))
+            Dim maxLen As Integer = CInt(lines(4))
             Dim anyOffset As Boolean = False
             If offset < 0 Then
                 anyOffset = True
@@ -622,11 +622,11 @@ Friend Module FileSignatures
             End If
             AddHexSignature(argument, maskText, sigText, anyOffset, offset, maxLen)
         ElseIf command = StringTable.bhh(-1707700168) Then
-            If cms.Count = 2 Then cms.Add(StringTable.bhh(-1707700469))
-            If cms.Count = 3 Then cms.Add(StringTable.bhh(-1707700222))
-            Dim text As String = cms(1)
-            Dim offset As Integer = CInt(cms(2))
-            Dim maxLen As Integer = CInt(cms(3))
+            If lines.Count = 2 Then lines.Add(StringTable.bhh(-1707700469))
+            If lines.Count = 3 Then lines.Add(StringTable.bhh(-1707700222))
+            Dim text As String = lines(1)
+            Dim offset As Integer = CInt(lines(2))
+            Dim maxLen As Integer = CInt(lines(3))
             Dim anyOffset As Boolean = False
             If offset < 0 Then
                 anyOffset = True
@@ -637,23 +637,23 @@ Friend Module FileSignatures
             Dim anyOffset As Boolean = False
             Dim offset As Integer = 0
             Dim maxLen As Integer = 512
-            For i As Integer = 1 To (cms.Count - 1)
-                AddTextSignature(argument, cms(i), anyOffset, offset, maxLen)
+            For i As Integer = 1 To (lines.Count - 1)
+                AddTextSignature(argument, lines(i), anyOffset, offset, maxLen)
                 Continue For
             Next
         End If
     End Sub
 
-    Private Sub ParseDefinitions(ByVal cms As List(Of String))
+    Private Sub ParseDefinitions(ByVal lines As List(Of String))
         Dim i As Integer = 0
-        Do While i < cms.Count
-            cms(i) = cms(i).Trim()
-            If cms(i) Is Nothing Then
-                cms.RemoveAt(i)
-            ElseIf cms(i).Length = 0 Then
-                cms.RemoveAt(i)
-            ElseIf Left(cms(i), 1) = StringTable.bhh(-1707700185) Then
-                cms.RemoveAt(i)
+        Do While i < lines.Count
+            lines(i) = lines(i).Trim()
+            If lines(i) Is Nothing Then
+                lines.RemoveAt(i)
+            ElseIf lines(i).Length = 0 Then
+                lines.RemoveAt(i)
+            ElseIf Left(lines(i), 1) = StringTable.bhh(-1707700185) Then
+                lines.RemoveAt(i)
             Else
                 i = (i + 1)
                 Continue Do
@@ -662,17 +662,17 @@ Friend Module FileSignatures
         Loop
         Dim index As Integer = 0
         Dim group As New List(Of String)
-        Do While index < cms.Count
-            Trace.Assert(cms(index) Is Nothing = False)
-            Trace.Assert(cms(index).Length > 0)
-            Trace.Assert(Left(cms(index), 1) <> StringTable.bhh(-1707700185))
-            Dim parts() As String = Split(cms(index), StringTable.bhh(-1707699112))
+        Do While index < lines.Count
+            Trace.Assert(lines(index) Is Nothing = False)
+            Trace.Assert(lines(index).Length > 0)
+            Trace.Assert(Left(lines(index), 1) <> StringTable.bhh(-1707700185))
+            Dim parts() As String = Split(lines(index), StringTable.bhh(-1707699112))
             Dim command As String = parts(0).ToUpper()
             If command = StringTable.bhh(-1707700199) OrElse command = StringTable.bhh(-1707700203) OrElse command = StringTable.bhh(-1707700168) OrElse command = StringTable.bhh(-1707700170) Then
                 If group.Count > 0 Then ProcessCommand(group)
                 group.Clear()
             End If
-            group.Add(cms(index))
+            group.Add(lines(index))
             index = (index + 1)
             Continue Do
         Loop
@@ -690,17 +690,16 @@ Friend Module FileSignatures
         Friend Overrides Function Match(ByVal buffer As EntryCodec.ScanBuffer, _
                                         ByVal segment As Integer) As Boolean
             For i As Integer = 0 To (Me.SignatureIndices.Count - 1)
-                Dim isg As Integer = Me.SignatureIndices(i)
-                If buffer.ahm(isg) Is Nothing = False Then
-                    If buffer.ahm(isg).pr(segment) = True Then Return True
+                Dim index As Integer = Me.SignatureIndices(i)
+                If buffer.ahm(index) Is Nothing = False Then
+                    If buffer.ahm(index).pr(segment) = True Then Return True
                 End If
             Next
             Return False
         End Function
 
         Public Overrides Function ToString() As String
-            Dim r1 As String = StringTable.bhh(-1707699549) + Me.RuleName
-            Return r1
+            Return StringTable.bhh(-1707699549) + Me.RuleName
         End Function
 
         Friend Overrides Sub Write(ByVal bw As IO.BinaryWriter)
@@ -715,10 +714,10 @@ Friend Module FileSignatures
         Friend Shared Function Read(ByVal br As IO.BinaryReader) As Fingerprints.Fingerprint
             Dim rule As New NameSignatureRule
             rule.Offset = br.ReadInt64()
-            Dim c As Integer = br.ReadInt32()
-            If c > 0 Then
-                rule.SignatureIndices = New List(Of Integer)(c)
-                For i As Integer = 0 To (c - 1)
+            Dim count As Integer = br.ReadInt32()
+            If count > 0 Then
+                rule.SignatureIndices = New List(Of Integer)(count)
+                For i As Integer = 0 To (count - 1)
                     rule.SignatureIndices.Add(br.ReadInt32())
                 Next
             Else
