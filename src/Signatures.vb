@@ -86,7 +86,7 @@ Module Signatures
         ''' <param name="bw"></param>
         Friend MustOverride Sub Write(ByVal bw As System.IO.BinaryWriter)
 
-        Friend Shared Function ParseUnknown(ByVal p As Byte(), ByVal position As Integer) As List(Of Signature)
+        Friend Shared Function ParseUnknown(ByVal buf As Byte(), ByVal position As Integer) As List(Of Signature)
             Return Nothing
         End Function
 
@@ -145,9 +145,9 @@ Module Signatures
 
             Dim padding As UInt32 = ByteSwap.SwapUInt32(BitConverter.ToUInt32(buf, position - 4))
 
-            Dim g As ZeroBlockSignature = New ZeroBlockSignature
+            Dim header As ZeroBlockSignature = New ZeroBlockSignature
             Dim list As New List(Of Signature)
-            list.Add(g)
+            list.Add(header)
             Return list
         End Function
 
@@ -175,9 +175,9 @@ Module Signatures
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Signature
-            Dim g As ZeroBlockSignature = New ZeroBlockSignature
-            g.ReadOffsetLength(br)
-            Return g
+            Dim header As ZeroBlockSignature = New ZeroBlockSignature
+            header.ReadOffsetLength(br)
+            Return header
         End Function
     End Class
 
@@ -265,11 +265,11 @@ Module Signatures
                 If total <= 1000 Then Return Nothing
                 If total > &H4000000 Then Return Nothing
 
-                Dim g As TaggedBlockSignature = New TaggedBlockSignature
-                g.totalLength = total
-                g.Offset = position
+                Dim header As TaggedBlockSignature = New TaggedBlockSignature
+                header.totalLength = total
+                header.Offset = position
                 Dim list As New List(Of Signature)
-                list.Add(g)
+                list.Add(header)
 
                 ' Only this tag is searched for child entries. Each entry found is added after the
                 ' block itself.
@@ -301,12 +301,12 @@ Module Signatures
                                                 value = 256 * value + body(CInt(i + j + sizeLength + 2))
                                             Next
                                             DebugLog.LogFormat("Seek entry {0}: {1} ({2})", valueLength, value + childPos, value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
-                                            g = New TaggedBlockSignature
-                                            g.Offset = childPos
+                                            header = New TaggedBlockSignature
+                                            header.Offset = childPos
                                             ' totalLength carries the value read here, not a
                                             ' length. It is logged as value + childPos.
-                                            g.totalLength = value
-                                            list.Add(g)
+                                            header.totalLength = value
+                                            list.Add(header)
                                         End If
                                     End If
                                 Next
@@ -350,9 +350,9 @@ Module Signatures
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Signature
-            Dim g As TaggedBlockSignature = New TaggedBlockSignature
-            g.ReadOffsetLength(br)
-            Return g
+            Dim header As TaggedBlockSignature = New TaggedBlockSignature
+            header.ReadOffsetLength(br)
+            Return header
         End Function
     End Class
 
@@ -386,11 +386,11 @@ Module Signatures
                     Return Nothing
             End Select
 
-            Dim g As RiffListSignature = New RiffListSignature
-            g.Offset = position
-            g.totalLength = length
+            Dim header As RiffListSignature = New RiffListSignature
+            header.Offset = position
+            header.totalLength = length
             Dim list As New List(Of Signature)
-            list.Add(g)
+            list.Add(header)
             Return list
         End Function
 
@@ -411,9 +411,9 @@ Module Signatures
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Signature
-            Dim g As RiffListSignature = New RiffListSignature
-            g.ReadOffsetLength(br)
-            Return g
+            Dim header As RiffListSignature = New RiffListSignature
+            header.ReadOffsetLength(br)
+            Return header
         End Function
     End Class
 
@@ -428,7 +428,7 @@ Module Signatures
         End Function
 
         Friend Shared Function ParseChunks(ByVal buf() As Byte, ByVal position As Integer) As List(Of Signature)
-            Dim x As Integer
+            Dim chunkType As Integer
 
             If position + 8 > buf.Length Then Return Nothing
 
@@ -438,8 +438,8 @@ Module Signatures
             If buf(position + 1) < AscW("0"c) Then Return Nothing
             If buf(position + 1) > AscW("9"c) Then Return Nothing
 
-            x = CInt(256L * buf(position + 2) + buf(position + 3))
-            If x <> 30562 And x <> 25699 And x <> 25698 Then Return Nothing
+            chunkType = CInt(256L * buf(position + 2) + buf(position + 3))
+            If chunkType <> 30562 And chunkType <> 25699 And chunkType <> 25698 Then Return Nothing
 
             Dim length As Long = BitConverter.ToUInt32(buf, position + 4)
             ' i think all files are aligning with 2bytes.
@@ -469,8 +469,8 @@ Module Signatures
             If buf(position + 1) < AscW("0"c) Then Return Nothing
             If buf(position + 1) > AscW("9"c) Then Return Nothing
 
-            x = CInt(256L * buf(position + 2) + buf(position + 3))
-            If x <> 30562 And x <> 25699 And x <> 25698 Then Return Nothing
+            chunkType = CInt(256L * buf(position + 2) + buf(position + 3))
+            If chunkType <> 30562 And chunkType <> 25699 And chunkType <> 25698 Then Return Nothing
 
             ' i think all files are aligning with 2bytes.
             length = BitConverter.ToUInt32(buf, position + 4)
@@ -480,12 +480,12 @@ Module Signatures
 
             If length > 1024 * 1024 Then Return Nothing
 
-            Dim g As AviChunkSignature = New AviChunkSignature
-            g.totalLength = length
+            Dim header As AviChunkSignature = New AviChunkSignature
+            header.totalLength = length
             ' The result describes the second chunk, not the one at the original position.
-            g.Offset = position
+            header.Offset = position
             Dim list As New List(Of Signature)
-            list.Add(g)
+            list.Add(header)
             Return list
         End Function
 
@@ -496,8 +496,8 @@ Module Signatures
             If buf(position + 1) < AscW("0"c) Then Return False
             If buf(position + 1) > AscW("9"c) Then Return False
 
-            Dim x As Integer = 256 * buf(position + 2) + buf(position + 3)
-            Select Case x
+            Dim chunkType As Integer = 256 * buf(position + 2) + buf(position + 3)
+            Select Case chunkType
                 Case 30562, 25699, 25698
                     Return True
             End Select
@@ -510,9 +510,9 @@ Module Signatures
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Signature
-            Dim g As AviChunkSignature = New AviChunkSignature
-            g.ReadOffsetLength(br)
-            Return g
+            Dim header As AviChunkSignature = New AviChunkSignature
+            header.ReadOffsetLength(br)
+            Return header
         End Function
     End Class
 
@@ -540,13 +540,13 @@ Module Signatures
             If namepad Mod 2 <> 0 Then namepad += 1
             If position + 6 + namepad + 4 > buf.Length Then Return Nothing
 
-            Dim g As PhotoshopSignature = New PhotoshopSignature
+            Dim header As PhotoshopSignature = New PhotoshopSignature
             ' A big-endian UInt32 size follows the name. With an empty name, namepad is 2, the
             ' size sits at position + 8, and the total is size + 12.
-            g.totalLength = CLng(ByteSwap.SwapUInt32(BitConverter.ToUInt32(buf, position + 6 + namepad))) + 6 + namepad + 4
-            g.Offset = position
+            header.totalLength = CLng(ByteSwap.SwapUInt32(BitConverter.ToUInt32(buf, position + 6 + namepad))) + 6 + namepad + 4
+            header.Offset = position
             Dim list As New List(Of Signature)
-            list.Add(g)
+            list.Add(header)
             Return list
         End Function
 
@@ -569,9 +569,9 @@ Module Signatures
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Signature
-            Dim g As PhotoshopSignature = New PhotoshopSignature
-            g.ReadOffsetLength(br)
-            Return g
+            Dim header As PhotoshopSignature = New PhotoshopSignature
+            header.ReadOffsetLength(br)
+            Return header
         End Function
     End Class
 
@@ -605,9 +605,9 @@ Module Signatures
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Signature
-            Dim g As ZipSignature = New ZipSignature
-            g.ReadOffsetLength(br)
-            Return g
+            Dim header As ZipSignature = New ZipSignature
+            header.ReadOffsetLength(br)
+            Return header
         End Function
     End Class
 End Module
