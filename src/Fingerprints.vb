@@ -4,14 +4,14 @@
 ''' </summary>
 Module Fingerprints
     Friend Function ReadFingerprint(ByVal br As System.IO.BinaryReader) As Fingerprint
-        Dim n As Integer = br.ReadInt32
-        Select Case n
+        Dim code As Integer = br.ReadInt32
+        Select Case code
             Case 293847 : Return PointerFingerprint.Read(br)
             Case 88765 : Return IndxFingerprint.Read(br)
             Case 9327847 : Return StorageSpacesRecovery.FileSignatures.NameSignatureRule.Read(br)
             Case 12344536 : Return FileRecordFingerprint.Read(br)
             Case Else
-                Throw New Exception("Couldn't get NOHeaderNOMono from " & n)
+                Throw New Exception("Couldn't get NOHeaderNOMono from " & code)
         End Select
     End Function
 
@@ -43,7 +43,7 @@ Module Fingerprints
         ''' <param name="bw"></param>
         Friend MustOverride Sub Write(ByVal bw As System.IO.BinaryWriter)
 
-        Friend Shared Function ParseList(ByVal p As Byte(), ByVal position As Integer) As List(Of Fingerprint)
+        Friend Shared Function ParseList(ByVal data As Byte(), ByVal position As Integer) As List(Of Fingerprint)
             Return Nothing
         End Function
 
@@ -112,11 +112,11 @@ Module Fingerprints
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Fingerprint
-            Dim g As FileRecordFingerprint = New FileRecordFingerprint
-            g.Offset = br.ReadInt64()
-            g.Checksum = br.ReadInt64()
-            g.LastSectionIndex = br.ReadInt64()
-            Return g
+            Dim record As FileRecordFingerprint = New FileRecordFingerprint
+            record.Offset = br.ReadInt64()
+            record.Checksum = br.ReadInt64()
+            record.LastSectionIndex = br.ReadInt64()
+            Return record
         End Function
     End Class
 
@@ -177,11 +177,11 @@ Module Fingerprints
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Fingerprint
-            Dim g As IndxFingerprint = New IndxFingerprint
-            g.Offset = br.ReadInt64()
-            g.Checkpoint = br.ReadInt64()
-            g.MaskedTag = br.ReadInt64()
-            Return g
+            Dim block As IndxFingerprint = New IndxFingerprint
+            block.Offset = br.ReadInt64()
+            block.Checkpoint = br.ReadInt64()
+            block.MaskedTag = br.ReadInt64()
+            Return block
         End Function
     End Class
 
@@ -325,9 +325,9 @@ Module Fingerprints
         End Function
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Fingerprint
-            Dim g As PointerFingerprint = New PointerFingerprint
-            g.Offset = br.ReadInt64()
-            Return g
+            Dim target As PointerFingerprint = New PointerFingerprint
+            target.Offset = br.ReadInt64()
+            Return target
         End Function
 
         Friend Overrides Sub Write(ByVal bw As System.IO.BinaryWriter)
