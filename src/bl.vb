@@ -133,22 +133,22 @@ Friend Module bl
         Dim name As String = Nothing
         content = -1
         Dim last As Integer = Math.Min(p + 1024, data.Length)
-        Dim a As Integer = p + BitConverter.ToUInt16(data, p + 20)
-        Do While a > p AndAlso a + 24 <= last
-            Dim length As Integer = BitConverter.ToInt32(data, a + 4)
-            If BitConverter.ToUInt32(data, a) = &HFFFFFFFFUI OrElse length < 24 OrElse a + length > last Then Exit Do
+        Dim attribute As Integer = p + BitConverter.ToUInt16(data, p + 20)
+        Do While attribute > p AndAlso attribute + 24 <= last
+            Dim length As Integer = BitConverter.ToInt32(data, attribute + 4)
+            If BitConverter.ToUInt32(data, attribute) = &HFFFFFFFFUI OrElse length < 24 OrElse attribute + length > last Then Exit Do
             ' Only resident attributes: their content starts at the offset held at 20.
-            Dim start As Integer = a + BitConverter.ToUInt16(data, a + 20)
-            If data(a + 8) = 0 AndAlso start <= a + length Then
-                If BitConverter.ToUInt32(data, a) = &H30UI AndAlso start + 66 <= last AndAlso data(start + 65) <> 2 Then
+            Dim start As Integer = attribute + BitConverter.ToUInt16(data, attribute + 20)
+            If data(attribute + 8) = 0 AndAlso start <= attribute + length Then
+                If BitConverter.ToUInt32(data, attribute) = &H30UI AndAlso start + 66 <= last AndAlso data(start + 65) <> 2 Then
                     ' $FILE_NAME: the length in characters at 64, the UTF-16 name at 66; a DOS
                     ' short name (namespace 2) is passed over.
                     If start + 66 + 2 * data(start + 64) <= last Then name = Text.Encoding.Unicode.GetString(data, start + 66, 2 * data(start + 64))
-                ElseIf BitConverter.ToUInt32(data, a) = &H80UI AndAlso data(a + 9) = 0 Then
+                ElseIf BitConverter.ToUInt32(data, attribute) = &H80UI AndAlso data(attribute + 9) = 0 Then
                     content = start
                 End If
             End If
-            a += length
+            attribute += length
         Loop
         If content < 0 OrElse String.IsNullOrEmpty(name) Then Return Nothing
         Return name
