@@ -10,9 +10,9 @@ Partial Friend Module CombinationSearch
             StepCount = 0
             ProgressCount = 0
         End SyncLock
-        _sources = job.Patterns
-        _frames = job.Groups
-        _columnHints = New List(Of Integer)
+        _sources = job.Disks
+        _frames = job.Frames
+        _parityWidths = New List(Of Integer)
         _located.Clear()
         _catalogs.Clear()
         _disks.Clear()
@@ -20,8 +20,8 @@ Partial Friend Module CombinationSearch
         Dim members As New List(Of Sources.Context)
         For Each frame As LayoutXml.Frame In _frames
             ' EntropyAnalyzer measures one block size per parity width.
-            If frame.GetMode() = LayoutTypes.BoundKind.Parity AndAlso Not _columnHints.Contains(frame.GetWidth()) Then
-                _columnHints.Add(frame.GetWidth())
+            If frame.GetMode() = LayoutTypes.BoundKind.Parity AndAlso Not _parityWidths.Contains(frame.GetWidth()) Then
+                _parityWidths.Add(frame.GetWidth())
             End If
             For Each child As LayoutXml.Node In frame._children
                 Dim source As Sources.Context = CType(child, LayoutXml.Segment)._source

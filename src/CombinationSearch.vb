@@ -3,7 +3,7 @@ Imports System.Threading
 Partial Friend Module CombinationSearch
     Private _sources As List(Of Sources.Context) = Nothing
     Private _frames As List(Of LayoutXml.Frame) = Nothing
-    Private _columnHints As List(Of Integer) = Nothing
+    Private _parityWidths As List(Of Integer) = Nothing
     Private _located As New Dictionary(Of String, Sources.Context)
     Private _catalogs As New List(Of Markers.DiskCatalog)
     Private _disks As New List(Of Sources.Context)
@@ -17,8 +17,6 @@ Partial Friend Module CombinationSearch
     End Sub
 
     Private Function FindLayout() As Boolean
-        Dim found As Boolean = False
-
         Dim groups As New List(Of LayoutTypes.GroupRef)
         Dim pairs As New List(Of LayoutTypes.PairRef)
 
@@ -198,8 +196,6 @@ Partial Friend Module CombinationSearch
     End Function
 
     Private Function CheckGroup(ByVal group As LayoutTypes.GroupRef, ByVal attempt As Integer) As Boolean
-        Dim found As Boolean = False
-
         Dim offsetCounts As New Dictionary(Of Long, Integer)
 
         Dim frame As LayoutXml.Frame = _frames(group.FrameIndex)
@@ -221,7 +217,7 @@ Partial Friend Module CombinationSearch
         offsetCounts.Keys.CopyTo(offsets, 0)
         ' All distinct offsets are analysed before any column asks GetCachedSplit about a disk at
         ' one of them.
-        EntropyAnalyzer.AnalyzeAll(_disks, New List(Of Long)(offsets), _columnHints)
+        EntropyAnalyzer.AnalyzeAll(_disks, New List(Of Long)(offsets), _parityWidths)
 
         If CancelState.bhz Then
             Return False
@@ -485,11 +481,11 @@ Partial Friend Module CombinationSearch
 
     End Function
 
-    Friend Sub StartSearch(ByVal patterns As List(Of Sources.Context), ByVal groups As List(Of LayoutXml.Frame))
+    Friend Sub StartSearch(ByVal disks As List(Of Sources.Context), ByVal frames As List(Of LayoutXml.Frame))
         Dim job As New SearchJob
 
-        job.Patterns = patterns
-        job.Groups = groups
+        job.Disks = disks
+        job.Frames = frames
         Dim worker As New Thread(AddressOf RunSearch)
         worker.Priority = ThreadPriority.BelowNormal
         worker.Start(job)
@@ -554,7 +550,7 @@ Partial Friend Module CombinationSearch
         Dim start As Integer = 2
         For index As Integer = start To start + groupCount - 1
             Dim parts() As String = Split(lines(index), ", ")
-            groups.Add(New LayoutTypes.GroupRef(parts(0), parts(1), parts(2), parts(3), parts(4), CBool(IIf(parts(5) = "True", True, False)), False))
+            groups.Add(New LayoutTypes.GroupRef(parts(0), parts(1), parts(2), parts(3), parts(4), parts(5) = "True", False))
         Next
         start += groupCount
         For index As Integer = start To start + pairCount - 1
@@ -564,8 +560,8 @@ Partial Friend Module CombinationSearch
     End Sub
 
     Private Class SearchJob
-        Friend Patterns As List(Of Sources.Context)
-        Friend Groups As List(Of LayoutXml.Frame)
+        Friend Disks As List(Of Sources.Context)
+        Friend Frames As List(Of LayoutXml.Frame)
     End Class
 
     Private Class SearchCandidate
