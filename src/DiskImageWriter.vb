@@ -13,12 +13,12 @@ Friend NotInheritable Class DiskImageWriter
     ' The BAT, a list of offsets.
     Private m_mapBat() As UInt32 = New UInt32() {}
 
-    Private m_vhdHeader As VolumeHeader = New VolumeHeader()
-    Private m_vhdDynHeader As BootSector = New BootSector()
+    Private m_dynamicHeader As VolumeHeader = New VolumeHeader()
+    Private m_footer As BootSector = New BootSector()
 
     Private m_virtualBlockSize As Int64
 
-    Private m_vhdBlockBuffer As Byte() = New Byte(511) {}
+    Private m_blockBitmap As Byte() = New Byte(511) {}
     Private m_vhdPage As Byte() = New Byte(2097151) {}
 
 
@@ -33,11 +33,11 @@ Friend NotInheritable Class DiskImageWriter
         MyBase.New(fileName, diskSizeIn512ByteSectors)
 
         ' WriteBlock counts this buffer in whole sectors when it skips past it.
-        Trace.Assert(Me.m_vhdBlockBuffer.Length Mod 512 = 0)
+        Trace.Assert(Me.m_blockBitmap.Length Mod 512 = 0)
 
         ' Format fields are stored big-endian. Both size fields hold the disk size in bytes.
-        Me.m_vhdDynHeader._startOffset = ByteSwap.SwapUInt64(CULng(diskSizeIn512ByteSectors * 512))
-        Me.m_vhdDynHeader._endOffset = Me.m_vhdDynHeader._startOffset
+        Me.m_footer._startOffset = ByteSwap.SwapUInt64(CULng(diskSizeIn512ByteSectors * 512))
+        Me.m_footer._endOffset = Me.m_footer._startOffset
 
         Dim sectorsPerBlock As Int64 = 4096
         ' Rounded up so that a partial last block is still mapped; 10000 sectors give 3 blocks.
@@ -46,7 +46,7 @@ Friend NotInheritable Class DiskImageWriter
             blockCount = blockCount + 1
         End If
 
-        Me.m_vhdHeader._fatSectors = ByteSwap.SwapUInt32(CUInt(blockCount))
+        Me.m_dynamicHeader._fatSectors = ByteSwap.SwapUInt32(CUInt(blockCount))
 
         ReDim Me.m_mapBat(CInt(blockCount - 1))
         ' All-ones marks a block that has not been allocated yet.
@@ -55,8 +55,8 @@ Friend NotInheritable Class DiskImageWriter
         Next
 
         ' Setting every bit in the bitmap marks all sectors of an allocated block as present.
-        For i As Integer = LBound(Me.m_vhdBlockBuffer) To UBound(Me.m_vhdBlockBuffer)
-            Me.m_vhdBlockBuffer(i) = 255
+        For i As Integer = LBound(Me.m_blockBitmap) To UBound(Me.m_blockBitmap)
+            Me.m_blockBitmap(i) = 255
         Next
 
         ' The table is padded to whole sectors so the first block starts sector-aligned. For
@@ -104,7 +104,7 @@ Friend NotInheritable Class DiskImageWriter
         Dim cylinders As Int64 = cylinderTimesHeads \ heads
         ' Packed with cylinders in the top 16 bits, then heads, then sectors per track.
         Dim geometry As UInt32 = CUInt(cylinders * 65536.0 + heads * 256 + sectorsPerTrack)
-        Me.m_vhdDynHeader._packedGeometry = ByteSwap.SwapUInt32(geometry)
+        Me.m_footer._packedGeometry = ByteSwap.SwapUInt32(geometry)
 
     End Sub
 
@@ -137,12 +137,12 @@ Friend NotInheritable Class DiskImageWriter
                 Trace.Assert(Me.GetPosition() Mod 512 = 0)
                 Me.m_mapBat(CInt(blockIndex)) = CUInt(Me.GetPosition() \ 512)
                 Me.SeekTo(Me.GetPosition())
-                Me.WriteBuffer(Me.m_vhdBlockBuffer, 0, Me.m_vhdBlockBuffer.Length)
+                Me.WriteBuffer(Me.m_blockBitmap, 0, Me.m_blockBitmap.Length)
                 Me.SeekAndSync(Me.GetPosition() + 2097152)
             End If
 
             Dim fileOffset As Int64 = Me.m_mapBat(CInt(blockIndex))
-            fileOffset = fileOffset + Me.m_vhdBlockBuffer.Length \ 512
+            fileOffset = fileOffset + Me.m_blockBitmap.Length \ 512
             fileOffset = fileOffset + sectorInBlock
             ' For example, a table entry of 4 and sector 10 in the block give (4 + 1 + 10) × 512 =
             ' 7680.
@@ -174,14 +174,14 @@ Friend NotInheritable Class DiskImageWriter
 
         ' The checksum is the complement of the byte sum taken while the checksum field is still
         ' zero. That is why the steps are serialize, checksum, then serialize again.
-        BufferUtil.StructToBytes(Me.m_vhdDynHeader, footerBytes)
-        BufferUtil.StructToBytes(Me.m_vhdHeader, headerBytes)
+        BufferUtil.StructToBytes(Me.m_footer, footerBytes)
+        BufferUtil.StructToBytes(Me.m_dynamicHeader, headerBytes)
 
-        Me.m_vhdDynHeader._headerChecksum = ByteSwap.SwapUInt32(Not Me.ChecksumHeader(footerBytes))
-        Me.m_vhdHeader._checksum = ByteSwap.SwapUInt32(Not Me.ChecksumHeader(headerBytes))
+        Me.m_footer._headerChecksum = ByteSwap.SwapUInt32(Not Me.ChecksumHeader(footerBytes))
+        Me.m_dynamicHeader._checksum = ByteSwap.SwapUInt32(Not Me.ChecksumHeader(headerBytes))
 
-        BufferUtil.StructToBytes(Me.m_vhdDynHeader, footerBytes)
-        BufferUtil.StructToBytes(Me.m_vhdHeader, headerBytes)
+        BufferUtil.StructToBytes(Me.m_footer, footerBytes)
+        BufferUtil.StructToBytes(Me.m_dynamicHeader, headerBytes)
 
         ' The footer copy, header and table are written back to back from offset 0, matching
         ' _dataOffset and _tableOffset.
