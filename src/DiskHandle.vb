@@ -34,7 +34,7 @@ Friend MustInherit Class DiskHandle
       If result <> low Then
          Throw New Exception("Unable to seek on the target disk")
       End If
-      If CLng(high) <> offset \ 4294967296L Then
+      If high <> offset \ 4294967296L Then
          Throw New Exception("Unable to seek on the target disk")
       End If
    End Sub

@@ -14,7 +14,6 @@ Partial Friend NotInheritable Class VirtualDiskImage
         MyBase.New(path, sectorCount)
         _diskSize = sectorCount * 512
         Dim blockCount As Long = CLng(Math.Ceiling(sectorCount * 512 / 2097152))
-        Dim bitmapBlockCount As Long = CLng(Math.Ceiling(blockCount / 2048))
         Dim tableEntries As Long = CLng(blockCount + Math.Floor((blockCount - 1) / 2048))
         _blockTable = New ULong(CInt(tableEntries - 1)) {}
         _tableSize = _blockTable.Length * 8
@@ -87,15 +86,15 @@ Partial Friend NotInheritable Class VirtualDiskImage
         <FieldOffset(28)>
         Private _reserved As UInteger
 
-        Friend Sub SetStatusFlags(ByVal firstFlag As Boolean, ByVal secondFlag As Boolean, ByVal thirdFlag As Boolean)
+        Friend Sub SetStatusFlags(ByVal isUser As Boolean, ByVal isVirtualDisk As Boolean, ByVal isRequired As Boolean)
             _flags = 0
-            If firstFlag Then
+            If isUser Then
                 _flags = CUInt(_flags + 1)
             End If
-            If secondFlag Then
+            If isVirtualDisk Then
                 _flags = CUInt(_flags + 2)
             End If
-            If thirdFlag Then
+            If isRequired Then
                 _flags = CUInt(_flags + 4)
             End If
         End Sub
