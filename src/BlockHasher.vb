@@ -6,12 +6,12 @@ Friend Module BlockHasher
     Private SampleBufferSize As Integer = SampleOffsets.Length * 512
 
     Private Sub HashVolume(ByVal job As HashJob)
-        Dim values As Byte() = New Byte(SampleBufferSize - 1) {}
-        Dim num As Integer = 0
+        Dim samples As Byte() = New Byte(SampleBufferSize - 1) {}
+        Dim sampleIndex As Integer = 0
 
-        While num <= SampleOffsets.Length - 1
+        While sampleIndex <= SampleOffsets.Length - 1
             ' Each offset is scaled by 2,097,152, so offset 10 reads at 20,971,520.
-            Dim mediaCoordinate As Long = SampleOffsets(num) * 2048 * 1024
+            Dim mediaCoordinate As Long = SampleOffsets(sampleIndex) * 2048 * 1024
             Dim sector As SectorModule.Sector = SectorModule.SharedSector
             job.Volume.me(mediaCoordinate, sector)
 
@@ -25,39 +25,39 @@ Friend Module BlockHasher
                 retries += 1
             End While
 
-            Array.Copy(sector.Bytes, 0, values, num * 512, 512)
-            num += 1
+            Array.Copy(sector.Bytes, 0, samples, sampleIndex * 512, 512)
+            sampleIndex += 1
         End While
 
         ' Only the low 8 bits of the CRC are kept, so each volume adds one byte and volumes can
         ' collide.
-        job.Hash = CByte(Crc32Helper.ComputeCrc32(values) And 255UL)
+        job.Hash = CByte(Crc32Helper.ComputeCrc32(samples) And 255UL)
         job.Completed.Set()
     End Sub
 
     Friend Sub ComputeAll(ByVal volumes As Sources.Context())
-        Dim workerQueues As List(Of HashJob) = New List(Of HashJob)()
-        Dim list As List(Of Byte)
-        list = New List(Of Byte)()
+        Dim jobs As List(Of HashJob) = New List(Of HashJob)()
+        Dim hashes As List(Of Byte)
+        hashes = New List(Of Byte)()
 
         For i As Integer = 0 To volumes.Length - 1
             Dim job As HashJob = New HashJob()
             job.Volume = volumes(i)
             System.Threading.ThreadPool.QueueUserWorkItem(AddressOf HashVolume, job)
-            workerQueues.Add(job)
+            jobs.Add(job)
         Next
 
-        For Each finishedJob As HashJob In workerQueues
+        For Each finishedJob As HashJob In jobs
             finishedJob.Completed.WaitOne()
-            list.Add(finishedJob.Hash)
+            hashes.Add(finishedJob.Hash)
         Next
 
         ' Sorting makes the checksum independent of volume order.
-        list.Sort()
+        hashes.Sort()
         Dim text = String.Empty
 
-        For j As Integer = 0 To list.Count - 1
-            text += list(j).ToString(StringTable.bhh(-1707696991))
+        For j As Integer = 0 To hashes.Count - 1
+            text += hashes(j).ToString(StringTable.bhh(-1707696991))
         Next
 
         ' Replaced only after every job has finished; with no volumes it becomes empty.
@@ -91,17 +91,17 @@ Friend NotInheritable Class FrequencyCounter(Of T0)
         End If
 
         callsSinceCleanup = 0
-        Dim num As Long = Counts.Keys.Count
+        Dim countBefore As Long = Counts.Keys.Count
         If Counts.Count = 0 Then
             Return 0
         End If
 
-        Dim num3 As Integer
+        Dim removed As Integer
 
         ' Keys cannot be removed while enumerating, so at most 10001 are queued per pass,
         ' repeating until a pass removes none.
         Do
-            num3 = 0
+            removed = 0
             Dim queue As Queue(Of T0) = New Queue(Of T0)()
 
             For Each key As T0 In Counts.Keys
@@ -116,14 +116,14 @@ Friend NotInheritable Class FrequencyCounter(Of T0)
 
             While queue.Count > 0
                 Counts.Remove(queue.Dequeue())
-                num3 += 1
+                removed += 1
             End While
-        Loop While num3 <> 0
+        Loop While removed <> 0
 
-        Dim num4 As Long = Counts.Keys.Count
-        ' Dividing by num is safe because an empty dictionary returned above.
-        DebugLog.LogFormat(StringTable.bhh(-1707677157), counterName, CObj(pruneCalls), CObj(num), CObj(num4), CObj(100.0# * CDbl((num - num4)) / CDbl((num))), Nothing, Nothing, Nothing, Nothing)
-        Return num4
+        Dim countAfter As Long = Counts.Keys.Count
+        ' Dividing by countBefore is safe because an empty dictionary returned above.
+        DebugLog.LogFormat(StringTable.bhh(-1707677157), counterName, pruneCalls, countBefore, countAfter, 100.0# * (countBefore - countAfter) / countBefore, Nothing, Nothing, Nothing, Nothing)
+        Return countAfter
     End Function
 
     Friend Sub RemoveKey(ByVal key As T0)
@@ -131,20 +131,20 @@ Friend NotInheritable Class FrequencyCounter(Of T0)
     End Sub
 
     Friend Sub RecordKey(ByVal key As T0)
-        Dim num As Long = 0
+        Dim count As Long = 0
 
         If Counts.ContainsKey(key) Then
-            num = Counts.Item(key)
+            count = Counts.Item(key)
         End If
 
-        num += 1
-        Counts.Item(key) = num
+        count += 1
+        Counts.Item(key) = count
 
         ' Strictly greater, so ties keep the earlier key; the top entry is never lowered by
         ' removal or pruning.
-        If num > topCount Then
+        If count > topCount Then
             topKey = key
-            topCount = num
+            topCount = count
         End If
     End Sub
 
@@ -168,7 +168,7 @@ Friend NotInheritable Class FrequencyCounter(Of T0)
     Friend Function GetSecondMostFrequentKey(ByRef frequency As Long) As T0
         Dim firstFrequency As Long
         Dim firstKey As T0 = GetMostFrequentKey(firstFrequency)
-        Dim t As T0 = Nothing
+        Dim secondKey As T0 = Nothing
         frequency = 0
 
         For Each candidate As T0 In Counts.Keys
@@ -178,11 +178,11 @@ Friend NotInheritable Class FrequencyCounter(Of T0)
 
             If Counts.Item(candidate) > frequency Then
                 frequency = Counts.Item(candidate)
-                t = candidate
+                secondKey = candidate
             End If
         Next
 
-        Return t
+        Return secondKey
     End Function
 
     Public Counts As Dictionary(Of T0, Long) = New Dictionary(Of T0, Long)()
