@@ -72,9 +72,9 @@ Friend Module BlockHasher
 End Module
 
 Friend NotInheritable Class FrequencyCounter(Of T0)
-    Public Sub New(Optional ByVal name As String = "", Optional ByVal cleanupTime As Integer = 0, Optional ByVal ageTime As Integer = 0)
-        cleanupInterval = cleanupTime
-        ageThreshold = ageTime
+    Public Sub New(Optional ByVal name As String = "", Optional ByVal interval As Integer = 0, Optional ByVal threshold As Integer = 0)
+        cleanupInterval = interval
+        ageThreshold = threshold
         counterName = name
     End Sub
 
