@@ -111,8 +111,7 @@ Friend Module ObjectCache
     Private Sub Evict(ByVal bytes As Long)
         If _queue.Count < &H8000 Then Return
         SyncLock _lock
-            Dim start As Long = 0
-            For i As Long = start To bytes \ &H200
+            For i As Long = 0 To bytes \ &H200
 
                 If _queue.Count < &H8000 Then Return
 
@@ -137,9 +136,7 @@ Friend Module ObjectCache
 
     Private Function GetAvailableMemory() As Long
 
-        Dim lng As Long = CLng(Math.Min(My.Computer.Info.AvailablePhysicalMemory, My.Computer.Info.AvailableVirtualMemory))
-
-        Return lng
+        Return CLng(Math.Min(My.Computer.Info.AvailablePhysicalMemory, My.Computer.Info.AvailableVirtualMemory))
 
     End Function
 
@@ -159,8 +156,8 @@ Friend Module ObjectCache
             ' This projects free memory one 100 ms step ahead, assuming the last change repeats.
             ' Baseline 600 MB and now 500 MB predicts 400 MB, and the shortfall below the goal is
             ' passed to Evict.
-            Dim Free_old As Long = Free_now - Free_baseline
-            Dim Free_predict As Long = Free_now + Free_old
+            Dim Free_delta As Long = Free_now - Free_baseline
+            Dim Free_predict As Long = Free_now + Free_delta
 
 
             If Free_predict < Goal Then
