@@ -85,13 +85,13 @@ Friend Module PersistentStore
     ''' <summary>
     ''' Scramble or unscramble file contents with a rolling XOR key
     ''' </summary>
-    ''' <param name="prams">File contents</param>
+    ''' <param name="data">File contents</param>
     ''' <remarks></remarks>
-    Private Sub XorTransform(ByRef prams() As Byte)
-        Dim price As Byte = &HAB
-        For ship = LBound(prams) To UBound(prams)
-            prams(ship) = prams(ship) Xor price
-            price = CByte((price + 1) Mod 256)
+    Private Sub XorTransform(ByRef data() As Byte)
+        Dim key As Byte = &HAB
+        For i = LBound(data) To UBound(data)
+            data(i) = data(i) Xor key
+            key = CByte((key + 1) Mod 256)
         Next
     End Sub
 
@@ -104,18 +104,18 @@ Friend Module PersistentStore
     Private Sub LoadStoreFile(ByVal scope As StoreScope, ByVal filePath As String)
         Try
 
-            Dim bindFormatter As New BinaryFormatter
-            bindFormatter.Binder = New StoreBinder
-            Using bindToken As New FileStream(filePath, FileMode.Open)
-                Using bindString As New MemoryStream
-                    Dim bindData(0 To bindToken.Length - 1) As Byte
-                    bindToken.Read(bindData, 0, bindToken.Length)
-                    bindToken.Close()
-                    XorTransform(bindData)
-                    bindString.Write(bindData, 0, bindData.Length)
-                    bindString.Seek(0, SeekOrigin.Begin)
-                    _stores.Item(scope) = CType(bindFormatter.Deserialize(bindString), SortedList)
-                    bindString.Close()
+            Dim formatter As New BinaryFormatter
+            formatter.Binder = New StoreBinder
+            Using settingsFile As New FileStream(filePath, FileMode.Open)
+                Using buffer As New MemoryStream
+                    Dim data(0 To settingsFile.Length - 1) As Byte
+                    settingsFile.Read(data, 0, settingsFile.Length)
+                    settingsFile.Close()
+                    XorTransform(data)
+                    buffer.Write(data, 0, data.Length)
+                    buffer.Seek(0, SeekOrigin.Begin)
+                    _stores.Item(scope) = CType(formatter.Deserialize(buffer), SortedList)
+                    buffer.Close()
                 End Using
             End Using
 
@@ -151,10 +151,10 @@ Friend Module PersistentStore
         _stores.Add(StoreScope.HKEY_CURRENT_USER, New SortedList)
 
         ' test for the non-persistence flag on the command line
-        Dim cla() As String = Environment.GetCommandLineArgs
-        For Each clo As String In cla
-            clo = clo.ToLower
-            If clo = StringTable.bhh(-1707697142) Or clo = StringTable.bhh(-1707697089) Then
+        Dim args() As String = Environment.GetCommandLineArgs
+        For Each arg As String In args
+            arg = arg.ToLower
+            If arg = StringTable.bhh(-1707697142) Or arg = StringTable.bhh(-1707697089) Then
                 _nonPersistent = True
                 Exit For
             End If
@@ -180,19 +180,19 @@ Friend Module PersistentStore
     ''' <remarks>Errors are ignored</remarks>
     Private Sub SaveStoreFile(ByVal scope As StoreScope, ByVal filePath As String)
         Try
-            Dim bindFormatter As New BinaryFormatter
-            Using bindToken As New FileStream(filePath, FileMode.Create)
-                Using bindString As New MemoryStream
+            Dim formatter As New BinaryFormatter
+            Using settingsFile As New FileStream(filePath, FileMode.Create)
+                Using buffer As New MemoryStream
 
-                    bindFormatter.Serialize(bindString, _stores(scope))
+                    formatter.Serialize(buffer, _stores(scope))
 
-                    Dim bindData(0 To bindString.Length - 1) As Byte
-                    bindString.Seek(0, SeekOrigin.Begin)
-                    bindString.Read(bindData, 0, bindString.Length)
-                    XorTransform(bindData)
-                    bindToken.Write(bindData, 0, bindData.Length)
-                    bindToken.Close()
-                    bindString.Close()
+                    Dim data(0 To buffer.Length - 1) As Byte
+                    buffer.Seek(0, SeekOrigin.Begin)
+                    buffer.Read(data, 0, buffer.Length)
+                    XorTransform(data)
+                    settingsFile.Write(data, 0, data.Length)
+                    settingsFile.Close()
+                    buffer.Close()
                 End Using
             End Using
         Catch
