@@ -68,15 +68,15 @@ Partial Friend Module ByteSwap
 
         'CDbl に変換してから UInteger にする必要がある
 
-        Dim t_a As Byte = CByte(value \ &H1% Mod &H100%)
-        Dim t_b As Byte = CByte(value \ &H100% Mod &H100%)
-        Dim t_c As Byte = CByte(value \ &H10000 Mod &H100%)
-        Dim t_d As Byte = CByte(value \ &H1000000 Mod &H100%)
+        Dim byte0 As Byte = CByte(value \ &H1% Mod &H100%)
+        Dim byte1 As Byte = CByte(value \ &H100% Mod &H100%)
+        Dim byte2 As Byte = CByte(value \ &H10000 Mod &H100%)
+        Dim byte3 As Byte = CByte(value \ &H1000000 Mod &H100%)
 
         ' Byte times an Integer constant is Integer arithmetic, which overflows once the top byte
         ' reaches &H80. Double holds this sum exactly.
-        Return CUInt(t_a * CDbl(&H1000000) + t_b * CDbl(&H10000) + _
-                t_c * CDbl(&H100) + t_d * CDbl(&H1%))
+        Return CUInt(byte0 * CDbl(&H1000000) + byte1 * CDbl(&H10000) + _
+                byte2 * CDbl(&H100) + byte3 * CDbl(&H1%))
 
     End Function
 
