@@ -18,7 +18,7 @@ Friend Module AppResources
     '''</summary>
     Friend Function GetResourceManager() As Global.System.Resources.ResourceManager
         If Object.ReferenceEquals(resourceMan, Nothing) Then
-            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.bhh(-1707686607), GetType(AppResources).Assembly)
+            Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager(StringTable.GetString(-1707686607), GetType(AppResources).Assembly)
             resourceMan = temp
         End If
         Return resourceMan
@@ -43,7 +43,7 @@ Friend Module AppResources
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
     Friend Function GetSplashImage() As System.Drawing.Bitmap
-        Dim obj As Object = GetResourceManager().GetObject(StringTable.bhh(-1707686581), resourceCulture)
+        Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(-1707686581), resourceCulture)
         Return CType(obj, System.Drawing.Bitmap)
     End Function
 
@@ -51,7 +51,7 @@ Friend Module AppResources
     '''  Looks up a localized resource of type System.Drawing.Bitmap.
     '''</summary>
     Friend Function GetLogoImage() As System.Drawing.Bitmap
-        Dim obj As Object = GetResourceManager().GetObject(StringTable.bhh(-1707686586), resourceCulture)
+        Dim obj As Object = GetResourceManager().GetObject(StringTable.GetString(-1707686586), resourceCulture)
         Return CType(obj, System.Drawing.Bitmap)
     End Function
 

@@ -1,7 +1,7 @@
 Imports System.Threading
 
 Friend Module BlockHasher
-    Friend Checksum As String = StringTable.bhh(-1707696976)
+    Friend Checksum As String = StringTable.GetString(-1707696976)
     Private SampleOffsets As Long() = New Long() {&H1, 2, 10, 16, 18, 50, 100, 197, 333, 813, &H6AF, &H960}
     Private SampleBufferSize As Integer = SampleOffsets.Length * 512
 
@@ -57,7 +57,7 @@ Friend Module BlockHasher
         Dim text = String.Empty
 
         For j As Integer = 0 To hashes.Count - 1
-            text += hashes(j).ToString(StringTable.bhh(-1707696991))
+            text += hashes(j).ToString(StringTable.GetString(-1707696991))
         Next
 
         ' Replaced only after every job has finished; with no volumes it becomes empty.
@@ -122,7 +122,7 @@ Friend NotInheritable Class FrequencyCounter(Of T0)
 
         Dim countAfter As Long = Counts.Keys.Count
         ' Dividing by countBefore is safe because an empty dictionary returned above.
-        DebugLog.LogFormat(StringTable.bhh(-1707677157), counterName, pruneCalls, countBefore, countAfter, 100.0# * (countBefore - countAfter) / countBefore, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707677157), counterName, pruneCalls, countBefore, countAfter, 100.0# * (countBefore - countAfter) / countBefore, Nothing, Nothing, Nothing, Nothing)
         Return countAfter
     End Function
 

@@ -8,7 +8,7 @@ Module ClusterBuilder
 
     Private Sub find_round_trips_in_the_matched_pools_lists()
 
-        DebugLog.LogLine(StringTable.bhh(-1707681858))
+        DebugLog.LogLine(StringTable.GetString(-1707681858))
 
         ' Keys are copied to an array and sorted so the log lists them in key order.
         Dim sorted_match_list_keys(EntryCodec.ags.Count - 1) As Int64
@@ -19,11 +19,11 @@ Module ClusterBuilder
 
         For i As Int32 = 0 To sorted_match_list_keys.Length - 1
 
-            DebugLog.LogLine(CStr(sorted_match_list_keys(i)) & StringTable.bhh(-1707700022) & CStr(EntryCodec.ags(sorted_match_list_keys(i))))
+            DebugLog.LogLine(CStr(sorted_match_list_keys(i)) & StringTable.GetString(-1707700022) & CStr(EntryCodec.ags(sorted_match_list_keys(i))))
 
         Next
 
-        DebugLog.LogLine(StringTable.bhh(-1707681830))
+        DebugLog.LogLine(StringTable.GetString(-1707681830))
 
     End Sub
     Private Sub remove_empty_slab_matches_from_match_lists()
@@ -43,7 +43,7 @@ Module ClusterBuilder
         Next
 
         ' "/" is floating division, so an empty aam logs NaN rather than throwing.
-        DebugLog.LogFormat(StringTable.bhh(-1707681850), slab_indexes_to_remove.Count, BatchCodec.aam.Count, slab_indexes_to_remove.Count / BatchCodec.aam.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707681850), slab_indexes_to_remove.Count, BatchCodec.aam.Count, slab_indexes_to_remove.Count / BatchCodec.aam.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         Do While slab_indexes_to_remove.Count > 0
 
@@ -109,19 +109,19 @@ Module ClusterBuilder
                             Dim store_string As String = String.Empty
 
                             If round_trip_tester_slab_index = round_trip_tester_match_slab_index Then
-                                store_string &= String.Format(StringTable.bhh(-1707682034))
+                                store_string &= String.Format(StringTable.GetString(-1707682034))
                                 changed = True
                             End If
                             If round_trip_tester_pool_start_has_changed_unique <> round_trip_tester_pool_start_has_changed Then
-                                store_string &= String.Format(StringTable.bhh(-1707681985), round_trip_tester_pool_start_has_changed_unique, round_trip_tester_pool_start_has_changed)
+                                store_string &= String.Format(StringTable.GetString(-1707681985), round_trip_tester_pool_start_has_changed_unique, round_trip_tester_pool_start_has_changed)
                                 changed = True
                             End If
                             If round_trip_tester_owning_pool_first_set_slab_has_changed_unique <> round_trip_tester_owning_pool_first_set_slab_has_changed Then
-                                store_string &= String.Format(StringTable.bhh(-1707682011), round_trip_tester_owning_pool_first_set_slab_has_changed_unique, round_trip_tester_owning_pool_first_set_slab_has_changed)
+                                store_string &= String.Format(StringTable.GetString(-1707682011), round_trip_tester_owning_pool_first_set_slab_has_changed_unique, round_trip_tester_owning_pool_first_set_slab_has_changed)
                                 changed = True
                             End If
                             If round_trip_tester_youngest_position_unique <> round_trip_tester_youngest_position Then
-                                store_string &= String.Format(StringTable.bhh(-1707681971), round_trip_tester_youngest_position_unique, round_trip_tester_youngest_position)
+                                store_string &= String.Format(StringTable.GetString(-1707681971), round_trip_tester_youngest_position_unique, round_trip_tester_youngest_position)
                                 changed = True
                             End If
 
@@ -150,7 +150,7 @@ Module ClusterBuilder
 
         Next
 
-        DebugLog.LogFormat(StringTable.bhh(-1707681932), one_way_pool_error_slabs, one_way_pool_matches, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707681932), one_way_pool_error_slabs, one_way_pool_matches, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
     End Sub
     ''' <summary>
@@ -215,7 +215,7 @@ Module ClusterBuilder
     ''' </summary>
     Private Sub print_match_lists(ByVal remove_admin_lines As Boolean)
 
-        DebugLog.LogLine(StringTable.bhh(-1707682626))
+        DebugLog.LogLine(StringTable.GetString(-1707682626))
 
         For Each slab_index In BatchCodec.aaq.Keys
 
@@ -232,25 +232,25 @@ Module ClusterBuilder
                         Dim match_1_pool_start_has_changed As Int64
                         Dim match_1_pool_end_has_changed As Int64
                         Dim match_1_owning_pool_first_set_slab_has_changed As Int64
-                        Dim match_1_disk As String = StringTable.bhh(-1707699112)
-                        Dim match_2_disk As String = StringTable.bhh(-1707699112)
+                        Dim match_1_disk As String = StringTable.GetString(-1707699112)
+                        Dim match_2_disk As String = StringTable.GetString(-1707699112)
 
                         ' Each end of the link is labelled by whether that slab has metadata.
-                        If BatchCodec.aam.ContainsKey(slab_index) Then match_2_disk = StringTable.bhh(-1707687615)
-                        If BatchCodec.aam.ContainsKey(target_slab_votes.Key) Then match_1_disk = StringTable.bhh(-1707687615)
+                        If BatchCodec.aam.ContainsKey(slab_index) Then match_2_disk = StringTable.GetString(-1707687615)
+                        If BatchCodec.aam.ContainsKey(target_slab_votes.Key) Then match_1_disk = StringTable.GetString(-1707687615)
 
                         If remove_admin_lines = False Then
 
                             Dim combined_match_disk_name As String = match_1_disk & match_2_disk
 
-                            If combined_match_disk_name = StringTable.bhh(-1707682596) Then Continue For
-                            If combined_match_disk_name = StringTable.bhh(-1707699630) Then Continue For
+                            If combined_match_disk_name = StringTable.GetString(-1707682596) Then Continue For
+                            If combined_match_disk_name = StringTable.GetString(-1707699630) Then Continue For
 
                         End If
 
                         PackedFields.Unpack(packed_link_value, youngest, youngest_position, match_1_pool_start_has_changed, match_1_pool_end_has_changed, match_1_owning_pool_first_set_slab_has_changed)
 
-                        s = String.Format(StringTable.bhh(-1707682613), youngest, match_1_pool_end_has_changed, match_1_owning_pool_first_set_slab_has_changed, youngest_position, target_slab_votes.Key, target_slab_votes.Value, slab_index, match_disk_match_direction, match_2_disk, match_1_disk)
+                        s = String.Format(StringTable.GetString(-1707682613), youngest, match_1_pool_end_has_changed, match_1_owning_pool_first_set_slab_has_changed, youngest_position, target_slab_votes.Key, target_slab_votes.Value, slab_index, match_disk_match_direction, match_2_disk, match_1_disk)
 
                         DebugLog.LogLine(s)
 
@@ -262,7 +262,7 @@ Module ClusterBuilder
 
         Next
 
-        DebugLog.LogLine(StringTable.bhh(-1707682781))
+        DebugLog.LogLine(StringTable.GetString(-1707682781))
 
     End Sub
     Public Sub CollectCandidateLinks()
@@ -359,7 +359,7 @@ Module ClusterBuilder
 
         new_match_list_and_votes_memory.TrimExcess()
 
-        DebugLog.LogFormat(StringTable.bhh(-1707682751), match_list_and_votes_memory.Count, new_match_list_and_votes_memory.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707682751), match_list_and_votes_memory.Count, new_match_list_and_votes_memory.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         match_list_and_votes_memory = new_match_list_and_votes_memory
 
@@ -420,7 +420,7 @@ Module ClusterBuilder
                 ' A slab is only attached once, by its highest-scoring link, because the list is
                 ' sorted and a target already in aam is skipped.
                 If BatchCodec.aam.ContainsKey(.TargetNode) = True Then Continue For
-                DebugLog.LogFormat(StringTable.bhh(-1707682720), .SourceNode, .TargetNode, PackedFields.Describe(.Tier), .Score, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.LogFormat(StringTable.GetString(-1707682720), .SourceNode, .TargetNode, PackedFields.Describe(.Tier), .Score, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Dim inferred_state As New BatchCodec.BatchState
                 Dim source_composite_slab_id As Int64
                 source_composite_slab_id = BatchCodec.aam(.SourceNode).abn
@@ -452,13 +452,13 @@ Module ClusterBuilder
 
         CollectCandidateLinks()
 
-        DebugLog.LogLine(StringTable.bhh(-1707682341))
+        DebugLog.LogLine(StringTable.GetString(-1707682341))
 
         Dim match_list_contains_new_metadataless_matched_pools As Boolean
         ' Each True return means a full budget of at least 10 new slabs went into aam. The
         ' refilter drops links to them, so the loop ends once no targets are left.
         Do
-            DebugLog.LogLine(StringTable.bhh(-1707682306))
+            DebugLog.LogLine(StringTable.GetString(-1707682306))
             remove_matches_to_slabs_already_in_the_pool_if_they_have_no_similar_properties()
             match_list_contains_new_metadataless_matched_pools = metadataless_matched_pools_have_deduced_their_pool_properties_and_have_added_into_a_new_pool()
         Loop While match_list_contains_new_metadataless_matched_pools
@@ -495,13 +495,13 @@ Module ClusterBuilder
         ' or merge them.
         votes_into_match_per_slab.Sort()
 
-        DebugLog.LogLine(StringTable.bhh(-1707682529))
+        DebugLog.LogLine(StringTable.GetString(-1707682529))
 
         For i = 0 To votes_into_match_per_slab.Count - 1
 
             With votes_into_match_per_slab.Item(i)
 
-                DebugLog.LogFormat(StringTable.bhh(-1707682548), .Weight, .FirstNode, .SecondNode, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.LogFormat(StringTable.GetString(-1707682548), .Weight, .FirstNode, .SecondNode, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             End With
 
@@ -515,7 +515,7 @@ Module ClusterBuilder
                 Dim slab_index_of_slab_receiving_votes_pool As Int32 = get_slabs_pool_id_from_slab_id(.FirstNode)
                 Dim slab_index_of_slab_casting_the_vote_pool As Int32 = get_slabs_pool_id_from_slab_id(.SecondNode)
 
-                DebugLog.LogFormat(StringTable.bhh(-1707682515), .FirstNode, slab_index_of_slab_receiving_votes_pool, .SecondNode, slab_index_of_slab_casting_the_vote_pool, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.LogFormat(StringTable.GetString(-1707682515), .FirstNode, slab_index_of_slab_receiving_votes_pool, .SecondNode, slab_index_of_slab_casting_the_vote_pool, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 ' Pool 0 means unassigned. Two unassigned slabs start a pool, and one unassigned
                 ' slab joins the other's pool. Two assigned slabs attempt a merge, which also
@@ -539,10 +539,10 @@ Module ClusterBuilder
 
             If slabs_attributed_to_pools.Item(i).Count = 0 Then Continue For
 
-            DebugLog.LogFormat(StringTable.bhh(-1707682489), i, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            DebugLog.LogFormat(StringTable.GetString(-1707682489), i, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             For j = 0 To slabs_attributed_to_pools.Item(i).Count - 1
 
-                DebugLog.LogFormat(StringTable.bhh(-1707682442), slabs_attributed_to_pools.Item(i).Item(j), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.LogFormat(StringTable.GetString(-1707682442), slabs_attributed_to_pools.Item(i).Item(j), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             Next
 
@@ -551,7 +551,7 @@ Module ClusterBuilder
     End Sub
     Private Sub remove_pools_that_have_less_than_6_elements()
 
-        DebugLog.LogLine(StringTable.bhh(-1707682457))
+        DebugLog.LogLine(StringTable.GetString(-1707682457))
 
         Dim slabs_to_remove_after_this_pool_removal_loop As New List(Of Int32)
         Dim pools_to_remove As New List(Of Int32)
@@ -562,7 +562,7 @@ Module ClusterBuilder
 
             If slabs_attributed_to_pools.Item(i).Count = 0 Then
 
-                DebugLog.LogFormat(StringTable.bhh(-1707683188), i, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.LogFormat(StringTable.GetString(-1707683188), i, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             Else
 
@@ -576,7 +576,7 @@ Module ClusterBuilder
 
                 If sets_with_minimum_number_of_disks.ps() < 6 Then
 
-                    DebugLog.LogFormat(StringTable.bhh(-1707683168), i, 6, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    DebugLog.LogFormat(StringTable.GetString(-1707683168), i, 6, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     pools_to_remove.Add(i)
 
                 Else
@@ -589,7 +589,7 @@ Module ClusterBuilder
                     Dim maximum_fillable_slabs As Int32 = sets_with_minimum_number_of_disks.ps() * set_size
                     Dim slabs_actually_filled = slabs_attributed_to_pools.Item(i).Count
                     Dim slabs_not_found = maximum_fillable_slabs - slabs_actually_filled
-                    DebugLog.LogFormat(StringTable.bhh(-1707683087), i, slabs_not_found / maximum_fillable_slabs, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    DebugLog.LogFormat(StringTable.GetString(-1707683087), i, slabs_not_found / maximum_fillable_slabs, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     If (1.0 * slabs_not_found / maximum_fillable_slabs) > 0.4 Then
 
                         pools_to_remove.Add(i)
@@ -610,7 +610,7 @@ Module ClusterBuilder
 
                     BatchCodec.aam.Remove(.Item(j))
                     slabs_to_remove_after_this_pool_removal_loop.Add(.Item(j))
-                    DebugLog.LogFormat(StringTable.bhh(-1707683305), .Item(j), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    DebugLog.LogFormat(StringTable.GetString(-1707683305), .Item(j), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
                 Next
 
@@ -630,7 +630,7 @@ Module ClusterBuilder
 
         Next
         slabs_attributed_to_pools = new_pool_list
-        DebugLog.LogFormat(StringTable.bhh(-1707683268), slabs_to_remove_after_this_pool_removal_loop.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707683268), slabs_to_remove_after_this_pool_removal_loop.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
 
         ' Dropped slabs are also removed from every remaining slab's vote list, so later grouping
@@ -649,7 +649,7 @@ Module ClusterBuilder
 
         Next
 
-        DebugLog.LogLine(StringTable.bhh(-1707683292))
+        DebugLog.LogLine(StringTable.GetString(-1707683292))
 
     End Sub
     Friend Sub RunClustering()
@@ -660,23 +660,23 @@ Module ClusterBuilder
         ' Transitive votes are added before slabs with abn -1 are removed, so those slabs can
         ' still relay votes at this point.
         add_transitive_slabs_to_match_list()
-        DebugLog.LogFormat(StringTable.bhh(-1707683259), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707683259), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         remove_empty_slab_matches_from_match_lists()
-        DebugLog.LogFormat(StringTable.bhh(-1707682915), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707682915), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         fix_one_way_pools()
-        DebugLog.LogFormat(StringTable.bhh(-1707682894), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707682894), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         create_new_pool_if_any_slabs_and_transitives_have_matching_properties_but_unfound_pools()
-        DebugLog.LogFormat(StringTable.bhh(-1707682864), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707682864), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         identify_slab_pools()
-        DebugLog.LogFormat(StringTable.bhh(-1707682841), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707682841), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         ' Slabs of dropped pools leave aam here, so they cannot act as sources when inference runs
@@ -684,23 +684,23 @@ Module ClusterBuilder
         remove_pools_that_have_less_than_6_elements()
         ' Emptied so the next identify_slab_pools call puts its holding list at index 0.
         slabs_attributed_to_pools.Clear()
-        DebugLog.LogFormat(StringTable.bhh(-1707683068), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707683068), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         match_list_and_votes_memory = New List(Of ScoredLink)(match_list_and_votes_disk_with_transitives)
-        DebugLog.LogFormat(StringTable.bhh(-1707682977), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707682977), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         create_new_pool_if_any_slabs_and_transitives_have_matching_properties_but_unfound_pools()
-        DebugLog.LogFormat(StringTable.bhh(-1707682947), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707682947), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         identify_slab_pools()
-        DebugLog.LogFormat(StringTable.bhh(-1707683700), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707683700), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
         remove_pools_that_have_less_than_6_elements()
-        DebugLog.LogFormat(StringTable.bhh(-1707683068), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707683068), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         ' The loop variable is a pool index. Starting at 1 skips the unassigned slabs in pool 0,
         ' and pools emptied by merges are logged and skipped.
@@ -708,19 +708,19 @@ Module ClusterBuilder
 
             If slabs_attributed_to_pools.Item(pool_index).Count = 0 Then
 
-                DebugLog.LogFormat(StringTable.bhh(-1707683188), pool_index, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                DebugLog.LogFormat(StringTable.GetString(-1707683188), pool_index, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             Else
 
                 ' This holds because pool pruning removes slabs from aam and from the pool list
                 ' together.
-                Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(0)), StringTable.bhh(-1707683679))
+                Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(0)), StringTable.GetString(-1707683679))
 
                 Dim slab_meta As BatchCodec.BatchState = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(pool_index).Item(0))
                 ' The frame takes low nibble and kind from the pool's first slab only.
                 Dim set_size_of_first_metadata_slab_in_pool As Int64 = PackedFields.GetLowNibble(slab_meta.abn)
                 Dim kind_of_first_metadata_slab_in_pool As LayoutTypes.BoundKind = PackedFields.GetKind(slab_meta.abn)
-                Dim pool_frame = New LayoutXml.Frame(CInt(set_size_of_first_metadata_slab_in_pool), kind_of_first_metadata_slab_in_pool, StringTable.bhh(-1707691538))
+                Dim pool_frame = New LayoutXml.Frame(CInt(set_size_of_first_metadata_slab_in_pool), kind_of_first_metadata_slab_in_pool, StringTable.GetString(-1707691538))
 
                 For i = 0 To EntryCodec.agp - 1
 
@@ -730,7 +730,7 @@ Module ClusterBuilder
 
                 For j = 0 To slabs_attributed_to_pools.Item(pool_index).Count - 1
 
-                    Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(j)), StringTable.bhh(-1707683617))
+                    Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(j)), StringTable.GetString(-1707683617))
 
                     slab_meta = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(pool_index).Item(j))
 
@@ -764,8 +764,8 @@ Module ClusterBuilder
         Dim set_size = PackedFields.GetLowNibble(first_slab_meta.abn)
         Dim set_size_for_second_pool = PackedFields.GetLowNibble(second_slab_meta.abn)
 
-        Trace.Assert(set_size = set_size_for_second_pool, StringTable.bhh(-1707683627))
-        Trace.Assert(PackedFields.GetSlot(first_slab_meta.abn) = PackedFields.GetSlot(second_slab_meta.abn), StringTable.bhh(-1707683645))
+        Trace.Assert(set_size = set_size_for_second_pool, StringTable.GetString(-1707683627))
+        Trace.Assert(PackedFields.GetSlot(first_slab_meta.abn) = PackedFields.GetSlot(second_slab_meta.abn), StringTable.GetString(-1707683645))
 
         ' True when both slabs share value and signed nibble, meaning the same position. Low
         ' nibble and slot are asserted equal first.
@@ -778,7 +778,7 @@ Module ClusterBuilder
     End Function
     Private Sub create_a_new_pool(ByVal disk_index_first As Int32, ByVal disk_index_second As Int32)
 
-        Dim this_op_string As String = String.Format(StringTable.bhh(-1707683591), disk_index_first, disk_index_second)
+        Dim this_op_string As String = String.Format(StringTable.GetString(-1707683591), disk_index_first, disk_index_second)
 
         Try
 
@@ -786,7 +786,7 @@ Module ClusterBuilder
             ' the second stays in pool 0.
             If disk_position_matching_to_the_simple_layout(disk_index_first, disk_index_second) Then
 
-                this_op_string &= StringTable.bhh(-1707683823) & disk_index_second.ToString(StringTable.bhh(-1707699859)) & StringTable.bhh(-1707683780)
+                this_op_string &= StringTable.GetString(-1707683823) & disk_index_second.ToString(StringTable.GetString(-1707699859)) & StringTable.GetString(-1707683780)
 
                 disk_index_second = disk_index_first
 
@@ -816,7 +816,7 @@ Module ClusterBuilder
 
             End If
 
-            this_op_string &= String.Format(StringTable.bhh(-1707683799), slabs_attributed_to_pools.Count - 1)
+            this_op_string &= String.Format(StringTable.GetString(-1707683799), slabs_attributed_to_pools.Count - 1)
 
         Finally
 
@@ -830,7 +830,7 @@ Module ClusterBuilder
     ''' </summary>
     Private Sub add_a_slab_to_an_existing_pool(ByVal pool_index As Int32, ByVal slab_index_to_add As Int32) ' first is the existing pool, 2nd is the slab to add
 
-        Dim this_op_string As String = String.Format(StringTable.bhh(-1707683748), slab_index_to_add, pool_index)
+        Dim this_op_string As String = String.Format(StringTable.GetString(-1707683748), slab_index_to_add, pool_index)
 
         Try
 
@@ -842,7 +842,7 @@ Module ClusterBuilder
                 ' is. Exit Sub inside Try still runs Finally, so the log line is written.
                 If disk_position_matching_to_the_simple_layout(disk_index, slab_index_to_add) Then
 
-                    this_op_string &= StringTable.bhh(-1707683728)
+                    this_op_string &= StringTable.GetString(-1707683728)
                     Exit Sub
 
                 End If
@@ -855,7 +855,7 @@ Module ClusterBuilder
 
             slabs_attributed_to_pools.Item(pool_index).Add(slab_index_to_add)
 
-            this_op_string &= StringTable.bhh(-1707696585)
+            this_op_string &= StringTable.GetString(-1707696585)
 
         Finally
 
@@ -866,13 +866,13 @@ Module ClusterBuilder
     End Sub
     Private Sub merge_two_existing_pools(ByVal first_pool_index As Int32, ByVal second_pool_index As Int32)
 
-        Dim this_op_string As String = String.Format(StringTable.bhh(-1707683743), first_pool_index, second_pool_index)
+        Dim this_op_string As String = String.Format(StringTable.GetString(-1707683743), first_pool_index, second_pool_index)
 
         Try
 
             If first_pool_index = second_pool_index Then
 
-                this_op_string &= StringTable.bhh(-1707683450)
+                this_op_string &= StringTable.GetString(-1707683450)
 
                 Exit Sub
 
@@ -892,7 +892,7 @@ Module ClusterBuilder
 
                 If slabs_found.pr(packed_state) Then
 
-                    this_op_string &= StringTable.bhh(-1707683728)
+                    this_op_string &= StringTable.GetString(-1707683728)
 
                     Exit Sub
 
@@ -908,7 +908,7 @@ Module ClusterBuilder
 
                 If slabs_found.pr(packed_state) Then
 
-                    this_op_string &= StringTable.bhh(-1707683728)
+                    this_op_string &= StringTable.GetString(-1707683728)
 
                     Exit Sub
 
@@ -929,7 +929,7 @@ Module ClusterBuilder
             slabs_attributed_to_pools.Item(second_pool_index).Clear()
             slabs_attributed_to_pools.Add(merged_pool)
 
-            this_op_string &= String.Format(StringTable.bhh(-1707683402), slabs_attributed_to_pools.Count - 1)
+            this_op_string &= String.Format(StringTable.GetString(-1707683402), slabs_attributed_to_pools.Count - 1)
 
         Finally
 
@@ -989,7 +989,7 @@ Module ClusterBuilder
         End Function
 
         Public Overrides Function ToString() As String
-            Return String.Format(StringTable.bhh(-1707682190), SourceNode, TargetNode, PackedFields.Describe(Tier), [Variant], Score)
+            Return String.Format(StringTable.GetString(-1707682190), SourceNode, TargetNode, PackedFields.Describe(Tier), [Variant], Score)
         End Function
 
     End Class

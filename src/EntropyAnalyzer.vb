@@ -82,9 +82,9 @@ Friend Module EntropyAnalyzer
             ' log the entropy values
             Dim entropyText As String = String.Empty
             For Each entry As KeyValuePair(Of Int32, Double) In entropies
-                entropyText = entropyText & StringTable.bhh(-1707699112) & entry.Value.ToString(StringTable.bhh(-1707684215))
+                entropyText = entropyText & StringTable.GetString(-1707699112) & entry.Value.ToString(StringTable.GetString(-1707684215))
             Next
-            DebugLog.LogFormat(StringTable.bhh(-1707683372), job.Source.DisplayPath, job.Offset, job.BlockSize, highestEntropyIndex, highestEntropy, entropyText, Nothing, Nothing, Nothing)
+            DebugLog.LogFormat(StringTable.GetString(-1707683372), job.Source.DisplayPath, job.Offset, job.BlockSize, highestEntropyIndex, highestEntropy, entropyText, Nothing, Nothing, Nothing)
 
             SyncLock _splits
                 If Not _splits.ContainsKey(job.Source) Then
@@ -180,8 +180,8 @@ Friend Module EntropyAnalyzer
     Friend Function GetCachedSplit(ByVal device As Context, ByVal position As Int64, ByVal blockSize As Int32) As Int32
         Trace.Assert(blockSize > 2)
         Trace.Assert(blockSize < 9)
-        Trace.Assert(_splits.ContainsKey(device), StringTable.bhh(-1707700469))
-        Trace.Assert(_splits(device).ContainsKey(position), StringTable.bhh(-1707700505))
+        Trace.Assert(_splits.ContainsKey(device), StringTable.GetString(-1707700469))
+        Trace.Assert(_splits(device).ContainsKey(position), StringTable.GetString(-1707700505))
         Return _splits(device)(position)(blockSize)
     End Function
 

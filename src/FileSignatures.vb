@@ -137,8 +137,8 @@ Friend Module FileSignatures
             End If
             Continue For
         Next
-        DebugLog.LogFormat(StringTable.bhh(-1707699490), signatures.Count, twoByteCount, (twoByteSignatures.Count / twoByteCount), threeByteCount, (threeByteSignatures.Count / threeByteCount), Nothing, Nothing, Nothing, Nothing)
-        DebugLog.LogFormat(StringTable.bhh(-1707699706), excludedNames.ps(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707699490), signatures.Count, twoByteCount, (twoByteSignatures.Count / twoByteCount), threeByteCount, (threeByteSignatures.Count / threeByteCount), Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707699706), excludedNames.ps(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Return
     End Sub
 
@@ -244,10 +244,10 @@ Friend Module FileSignatures
                              ByVal fixedOffset As Integer, _
                              ByVal maxsearchlen As Integer)
         Dim currentIndex As Integer = signatures.Count
-        Trace.Assert(name.Contains(StringTable.bhh(-1707699622)))
+        Trace.Assert(name.Contains(StringTable.GetString(-1707699622)))
         Trace.Assert(name.ToLower = name)
         signatures.Add(New SimpleFileSignature(name, MaskData, SigData, AnyOffset, fixedOffset, maxsearchlen))
-        Dim names() As String = Split(name, StringTable.bhh(-1707699112))
+        Dim names() As String = Split(name, StringTable.GetString(-1707699112))
         For i As Integer = 0 To (names.Length - 1)
             If signaturesByName.ContainsKey(names(i)) = False Then
                 signaturesByName.Add(names(i), New List(Of Integer))
@@ -262,7 +262,7 @@ Friend Module FileSignatures
         Dim after As Integer
         Do
             before = r.Length
-            r = r.Replace(StringTable.bhh(-1707699630), StringTable.bhh(-1707699112))
+            r = r.Replace(StringTable.GetString(-1707699630), StringTable.GetString(-1707699112))
             after = r.Length
         Loop While before <> after
         Return r
@@ -277,16 +277,16 @@ Friend Module FileSignatures
         mask = NormalizeHex(mask)
         sig = NormalizeHex(sig)
         Trace.Assert((mask.Length = sig.Length))
-        Dim maskParts() As String = Split(mask, StringTable.bhh(-1707699112))
-        Dim sigParts() As String = Split(sig, StringTable.bhh(-1707699112))
+        Dim maskParts() As String = Split(mask, StringTable.GetString(-1707699112))
+        Dim sigParts() As String = Split(sig, StringTable.GetString(-1707699112))
         Trace.Assert((maskParts.Length = sigParts.Length))
         Dim maskBytes((maskParts.Length - 1)) As Byte
         Dim sigBytes((sigParts.Length - 1)) As Byte
         For i As Integer = 0 To (maskParts.Length - 1)
             Trace.Assert((maskParts(i).Length = 2))
             Trace.Assert((sigParts(i).Length = 2))
-            maskBytes(i) = CByte(StringTable.bhh(-1707697172) + maskParts(i))
-            sigBytes(i) = CByte(StringTable.bhh(-1707697172) + sigParts(i))
+            maskBytes(i) = CByte(StringTable.GetString(-1707697172) + maskParts(i))
+            sigBytes(i) = CByte(StringTable.GetString(-1707697172) + sigParts(i))
             Continue For
         Next
         AddSignature(name, maskBytes, sigBytes, AnyOffset, fixedOffset, maxsearchlen)
@@ -336,7 +336,7 @@ Friend Module FileSignatures
             bomSig((i * 2) + 2) = CByte(AscW(SearchString(i)))
             bigEndianSig((i * 2) + 2 + 1) = CByte(AscW(SearchString(i)))
         Next
-        Dim nameList() As String = Split(names, StringTable.bhh(-1707699112))
+        Dim nameList() As String = Split(names, StringTable.GetString(-1707699112))
         For i As Integer = 0 To (nameList.Length - 1)
             AddSignature(nameList(i), textMask, textSig, AnyOffset, FixedOffset, MaxSearchLen)
             AddSignature(nameList(i), utf8Mask, utf8Sig, AnyOffset, FixedOffset, MaxSearchLen)
@@ -363,7 +363,7 @@ Friend Module FileSignatures
         FileName = FileName.ToLower()
         Dim r As List(Of Fingerprints.Fingerprint) = FindByName(FileName, segment)
         If r Is Nothing = False Then Return r
-        Dim dot As Integer = FileName.LastIndexOf(StringTable.bhh(-1707699622))
+        Dim dot As Integer = FileName.LastIndexOf(StringTable.GetString(-1707699622))
         If dot > 0 Then
             Dim extension As String = FileName.Substring(dot)
             Return FindByExtension(extension, segment)
@@ -399,7 +399,7 @@ Friend Module FileSignatures
     Friend Function IsExcluded(ByVal FileName As String) As Boolean
         FileName = FileName.ToLower
         If excludedNames.pr(FileName) Then Return False
-        Dim dot As Integer = FileName.LastIndexOf(StringTable.bhh(-1707699622))
+        Dim dot As Integer = FileName.LastIndexOf(StringTable.GetString(-1707699622))
         If dot > 0 Then
             Dim extension As String = FileName.Substring(dot)
             Return (excludedNames.pr(extension) = False)
@@ -413,11 +413,11 @@ Friend Module FileSignatures
         Dim r As New List(Of String)
         Try
             Dim client As New Net.WebClient
-            Dim url As String = StringTable.bhh(-1707699639)
-            url = url + StringTable.bhh(-1707699308) + BlockHasher.Checksum + StringTable.bhh(-1707696392)
-            url = url + StringTable.bhh(-1707699325) + Identity.ano()
+            Dim url As String = StringTable.GetString(-1707699639)
+            url = url + StringTable.GetString(-1707699308) + BlockHasher.Checksum + StringTable.GetString(-1707696392)
+            url = url + StringTable.GetString(-1707699325) + Identity.ano()
             Dim data() As Byte = client.DownloadData(url)
-            If data.Length < 1000 Then Throw New Exception(StringTable.bhh(-1707699270) & data.Length & StringTable.bhh(-1707699240))
+            If data.Length < 1000 Then Throw New Exception(StringTable.GetString(-1707699270) & data.Length & StringTable.GetString(-1707699240))
             Dim key As Integer = 38
             For j As Integer = 0 To (data.Length - 1)
                 data(j) = CByte(data(j) Xor key)
@@ -455,7 +455,7 @@ Friend Module FileSignatures
             If ex.Message Is Nothing = False Then
                 errorMessage = ex.Message
             Else
-                errorMessage = StringTable.bhh(-1707699262)
+                errorMessage = StringTable.GetString(-1707699262)
             End If
         End Try
         Return r
@@ -480,19 +480,19 @@ Friend Module FileSignatures
         Dim definitionsFile As String = String.Empty
         Dim targetFolder As String = String.Empty
         For Each arg As String In args
-            If Left(arg, 8) = StringTable.bhh(-1707699227) Then
+            If Left(arg, 8) = StringTable.GetString(-1707699227) Then
                 definitionsFile = arg.Remove(0, 8)
             End If
-            If Left(arg, 8) = StringTable.bhh(-1707699434) Then
+            If Left(arg, 8) = StringTable.GetString(-1707699434) Then
                 targetFolder = arg.Remove(0, 8)
             End If
         Next
         If (targetFolder = String.Empty) Or (definitionsFile = String.Empty) Then Exit Sub
-        If Right(targetFolder, 1) <> StringTable.bhh(-1707701519) Then
-            targetFolder = targetFolder + StringTable.bhh(-1707701519)
+        If Right(targetFolder, 1) <> StringTable.GetString(-1707701519) Then
+            targetFolder = targetFolder + StringTable.GetString(-1707701519)
         End If
-        DebugLog.LogLine(StringTable.bhh(-1707699449))
-        DebugLog.LogFormat(StringTable.bhh(-1707699404), definitionsFile, targetFolder, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogLine(StringTable.GetString(-1707699449))
+        DebugLog.LogFormat(StringTable.GetString(-1707699404), definitionsFile, targetFolder, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Dim lines As New List(Of String)(IO.File.ReadAllLines(definitionsFile))
         ParseDefinitions(lines)
         loaded = True
@@ -504,11 +504,11 @@ Friend Module FileSignatures
         EntryCodec.agj.Add(0, New List(Of Fingerprints.Fingerprint))
         EntryCodec.agj(0).Add(allRule)
         BuildSignatureTables()
-        DebugLog.LogLine(StringTable.bhh(-1707699380))
+        DebugLog.LogLine(StringTable.GetString(-1707699380))
         My.Forms.SplashScreen.Hide()
         If IO.Directory.Exists(targetFolder) = False Then Exit Sub
         ScanDirectory(New System.IO.DirectoryInfo(targetFolder))
-        DebugLog.LogLine(StringTable.bhh(-1707699344))
+        DebugLog.LogLine(StringTable.GetString(-1707699344))
     End Sub
 
     Private Sub ScanDirectory(ByVal folder As System.IO.DirectoryInfo)
@@ -539,7 +539,7 @@ Friend Module FileSignatures
         If byName Is Nothing = False Then rules.AddRange(byName)
         If byExtension Is Nothing = False Then rules.AddRange(byExtension)
         If rules.Count = 0 Then
-            DebugLog.LogFormat(StringTable.bhh(-1707699356), fi.FullName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            DebugLog.LogFormat(StringTable.GetString(-1707699356), fi.FullName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
             Exit Sub
         End If
         Dim stream As System.IO.FileStream = fi.OpenRead()
@@ -556,14 +556,14 @@ Friend Module FileSignatures
             matched = (matched Or rule.Match(scan, 0))
         Next
         If matched Then
-            DebugLog.LogFormat(StringTable.bhh(-1707700075), fi.FullName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            DebugLog.LogFormat(StringTable.GetString(-1707700075), fi.FullName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Else
-            DebugLog.LogFormat(StringTable.bhh(-1707700090), fi.FullName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            DebugLog.LogFormat(StringTable.GetString(-1707700090), fi.FullName, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         End If
     End Sub
 
     Friend Sub ReportStatistics()
-        Dim report As String = StringTable.bhh(-1707700041)
+        Dim report As String = StringTable.GetString(-1707700041)
         Dim counts(unknownExtensionCounts.Count - 1) As Long
         unknownExtensionCounts.Values.CopyTo(counts, 0)
         Dim sum As Long = 0
@@ -582,34 +582,34 @@ Friend Module FileSignatures
         Next
         For Each key As String In unknownExtensionCounts.Keys
             If unknownExtensionCounts(key) >= limit Then
-                report = report & key & StringTable.bhh(-1707700022) & unknownExtensionCounts(key) & StringTable.bhh(-1707700022) & (100.0 * unknownExtensionCounts(key) / sum).ToString(StringTable.bhh(-1707696378)) & StringTable.bhh(-1707700030)
+                report = report & key & StringTable.GetString(-1707700022) & unknownExtensionCounts(key) & StringTable.GetString(-1707700022) & (100.0 * unknownExtensionCounts(key) / sum).ToString(StringTable.GetString(-1707696378)) & StringTable.GetString(-1707700030)
             End If
         Next
-        report = report + StringTable.bhh(-1707699976)
+        report = report + StringTable.GetString(-1707699976)
         DebugLog.LogLine(report)
     End Sub
 
     Private Sub ProcessCommand(ByVal lines As List(Of String))
-        Dim parts() As String = Split(lines(0), StringTable.bhh(-1707699112))
+        Dim parts() As String = Split(lines(0), StringTable.GetString(-1707699112))
         Dim argument As String = lines(0)
-        Dim separatorPos As Integer = argument.IndexOf(StringTable.bhh(-1707699112))
+        Dim separatorPos As Integer = argument.IndexOf(StringTable.GetString(-1707699112))
         Trace.Assert(separatorPos > 0)
         argument = argument.Remove(0, separatorPos + 1).Trim()
         Dim previousLength As Integer = argument.Length
         Do
             previousLength = argument.Length
-            argument = argument.Replace(StringTable.bhh(-1707699630), StringTable.bhh(-1707699112))
+            argument = argument.Replace(StringTable.GetString(-1707699630), StringTable.GetString(-1707699112))
         Loop While argument.Length <> previousLength
         Dim command As String = parts(0).ToUpper
-        If command = StringTable.bhh(-1707700199) Then
+        If command = StringTable.GetString(-1707700199) Then
             Trace.Assert((lines.Count = 1))
             For i As Integer = 1 To (parts.Length - 1)
                 AddExclusion(parts(i).ToLower())
                 Continue For
             Next
-        ElseIf command = StringTable.bhh(-1707700203) Then
-            If lines.Count = 3 Then lines.Add(StringTable.bhh(-1707700469))
-            If lines.Count = 4 Then lines.Add(StringTable.bhh(-1707700222))
+        ElseIf command = StringTable.GetString(-1707700203) Then
+            If lines.Count = 3 Then lines.Add(StringTable.GetString(-1707700469))
+            If lines.Count = 4 Then lines.Add(StringTable.GetString(-1707700222))
             Trace.Assert(lines.Count = 5)
             Dim maskText As String = lines(1)
             Dim sigText As String = lines(2)
@@ -621,9 +621,9 @@ Friend Module FileSignatures
                 offset = 0
             End If
             AddHexSignature(argument, maskText, sigText, anyOffset, offset, maxLen)
-        ElseIf command = StringTable.bhh(-1707700168) Then
-            If lines.Count = 2 Then lines.Add(StringTable.bhh(-1707700469))
-            If lines.Count = 3 Then lines.Add(StringTable.bhh(-1707700222))
+        ElseIf command = StringTable.GetString(-1707700168) Then
+            If lines.Count = 2 Then lines.Add(StringTable.GetString(-1707700469))
+            If lines.Count = 3 Then lines.Add(StringTable.GetString(-1707700222))
             Dim text As String = lines(1)
             Dim offset As Integer = CInt(lines(2))
             Dim maxLen As Integer = CInt(lines(3))
@@ -633,7 +633,7 @@ Friend Module FileSignatures
                 offset = 0
             End If
             AddTextSignature(argument, text, anyOffset, offset, maxLen)
-        ElseIf command = StringTable.bhh(-1707700170) Then
+        ElseIf command = StringTable.GetString(-1707700170) Then
             Dim anyOffset As Boolean = False
             Dim offset As Integer = 0
             Dim maxLen As Integer = 512
@@ -652,7 +652,7 @@ Friend Module FileSignatures
                 lines.RemoveAt(i)
             ElseIf lines(i).Length = 0 Then
                 lines.RemoveAt(i)
-            ElseIf Left(lines(i), 1) = StringTable.bhh(-1707700185) Then
+            ElseIf Left(lines(i), 1) = StringTable.GetString(-1707700185) Then
                 lines.RemoveAt(i)
             Else
                 i = (i + 1)
@@ -665,10 +665,10 @@ Friend Module FileSignatures
         Do While index < lines.Count
             Trace.Assert(lines(index) Is Nothing = False)
             Trace.Assert(lines(index).Length > 0)
-            Trace.Assert(Left(lines(index), 1) <> StringTable.bhh(-1707700185))
-            Dim parts() As String = Split(lines(index), StringTable.bhh(-1707699112))
+            Trace.Assert(Left(lines(index), 1) <> StringTable.GetString(-1707700185))
+            Dim parts() As String = Split(lines(index), StringTable.GetString(-1707699112))
             Dim command As String = parts(0).ToUpper()
-            If command = StringTable.bhh(-1707700199) OrElse command = StringTable.bhh(-1707700203) OrElse command = StringTable.bhh(-1707700168) OrElse command = StringTable.bhh(-1707700170) Then
+            If command = StringTable.GetString(-1707700199) OrElse command = StringTable.GetString(-1707700203) OrElse command = StringTable.GetString(-1707700168) OrElse command = StringTable.GetString(-1707700170) Then
                 If group.Count > 0 Then ProcessCommand(group)
                 group.Clear()
             End If
@@ -684,7 +684,7 @@ Friend Module FileSignatures
     Friend NotInheritable Class NameSignatureRule
         Inherits Fingerprints.Fingerprint
 
-        Friend RuleName As String = StringTable.bhh(-1707699536)
+        Friend RuleName As String = StringTable.GetString(-1707699536)
         Friend SignatureIndices As List(Of Integer)
 
         Friend Overrides Function Match(ByVal buffer As EntryCodec.ScanBuffer, _
@@ -699,7 +699,7 @@ Friend Module FileSignatures
         End Function
 
         Public Overrides Function ToString() As String
-            Return StringTable.bhh(-1707699549) + Me.RuleName
+            Return StringTable.GetString(-1707699549) + Me.RuleName
         End Function
 
         Friend Overrides Sub Write(ByVal bw As IO.BinaryWriter)

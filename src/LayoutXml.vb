@@ -8,16 +8,16 @@ Friend Module LayoutXml
     Friend Function ModeName(kind As LayoutTypes.BoundKind) As String
         Select Case kind
             Case LayoutTypes.BoundKind.Parity
-                Return StringTable.bhh(-1707685406)
+                Return StringTable.GetString(-1707685406)
             Case LayoutTypes.BoundKind.Simple
-                Return StringTable.bhh(-1707685673)
+                Return StringTable.GetString(-1707685673)
             Case LayoutTypes.BoundKind.Mirror
-                Return StringTable.bhh(-1707684797)
+                Return StringTable.GetString(-1707684797)
             Case LayoutTypes.BoundKind.Mirror3
-                Return StringTable.bhh(-1707685603)
+                Return StringTable.GetString(-1707685603)
             Case Else
                 Trace.Assert(False)
-                Throw New Exception(StringTable.bhh(-1707685630))
+                Throw New Exception(StringTable.GetString(-1707685630))
         End Select
     End Function
 
@@ -81,15 +81,15 @@ Friend Module LayoutXml
             Return Markers.ald
         End If
 
-        If Left(path, 4) = StringTable.bhh(-1707698856) Then
+        If Left(path, 4) = StringTable.GetString(-1707698856) Then
             If AppHost.amk(path) Then
                 source = New PathSources.FileDataSource(Right(path, Len(path) - 17))
             Else
-                If path(5) = StringTable.bhh(-1707694059) Then
+                If path(5) = StringTable.GetString(-1707694059) Then
                     source = New ExecutableInfo.ExecutableItem(CStr(path(4)))
 
                 Else
-                    Throw New Exception(StringTable.bhh(-1707685570))
+                    Throw New Exception(StringTable.GetString(-1707685570))
                 End If
             End If
         Else
@@ -108,27 +108,27 @@ Friend Module LayoutXml
         DebugLog.LogLine(element.Name)
         Dim kind As String = element.Name.ToLower()
 
-        If kind = StringTable.bhh(-1707685694) Then
+        If kind = StringTable.GetString(-1707685694) Then
             result = New Chain()
 
-        ElseIf kind = StringTable.bhh(-1707685598) Then
+        ElseIf kind = StringTable.GetString(-1707685598) Then
             Dim unit As Int64 = 0
             For i As Integer = 0 To element.Attributes.Count - 1
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684761) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684761) Then
                     unit = CLng(element.Attributes(i).Value)
                 End If
             Next
             ' 0 or an absent size is rejected; the constructor turns negative values into 1.
             If unit = 0 Then
-                Throw New Exception(StringTable.bhh(-1707685538))
+                Throw New Exception(StringTable.GetString(-1707685538))
             End If
             ' Striping needs at least two children.
             If element.ChildNodes.Count < 2 Then
-                Throw New Exception(StringTable.bhh(-1707685517))
+                Throw New Exception(StringTable.GetString(-1707685517))
             End If
             result = New Interleaver(unit)
 
-        ElseIf kind = StringTable.bhh(-1707686256) OrElse kind = StringTable.bhh(-1707686260) Then
+        ElseIf kind = StringTable.GetString(-1707686256) OrElse kind = StringTable.GetString(-1707686260) Then
             Dim size As Int64 = 0
             Dim basis As Int64 = 0
             Dim shift As Int64 = 0
@@ -139,61 +139,61 @@ Friend Module LayoutXml
             Dim side As PlacementSide = PlacementSide.Ptop
 
             For i As Integer = 0 To element.Attributes.Count - 1
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684761) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684761) Then
                     size = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684503) Then
-                    If element.Attributes(i).Value.ToLower().Trim() = StringTable.bhh(-1707685275) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684503) Then
+                    If element.Attributes(i).Value.ToLower().Trim() = StringTable.GetString(-1707685275) Then
                         mode = Synchrony.Async
                     End If
-                    If element.Attributes(i).Value.ToLower().Trim() = StringTable.bhh(-1707685272) Then
+                    If element.Attributes(i).Value.ToLower().Trim() = StringTable.GetString(-1707685272) Then
                         mode = Synchrony.Sync
                     End If
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684975) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684975) Then
                     basis = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684980) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684980) Then
                     shift = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684931) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684931) Then
                     stride = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684951) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684951) Then
                     gap = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707686216) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707686216) Then
                     ' This value comparison is case-sensitive, unlike the attribute names.
-                    extended = element.Attributes(i).Value = StringTable.bhh(-1707689107)
+                    extended = element.Attributes(i).Value = StringTable.GetString(-1707689107)
                 End If
                 ' Any value but one fixed string selects Pbottom; an absent attribute keeps Ptop.
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707686231) AndAlso element.Attributes(i).Value.ToLower() <> StringTable.bhh(-1707686240) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707686231) AndAlso element.Attributes(i).Value.ToLower() <> StringTable.GetString(-1707686240) Then
                     side = PlacementSide.Pbottom
                 End If
             Next
 
             If size = 0 Then
-                Throw New Exception(StringTable.bhh(-1707685538))
+                Throw New Exception(StringTable.GetString(-1707685538))
             End If
             ' ChildNodes counts every child node, not only elements, toward these minimums.
-            If element.ChildNodes.Count < 3 And element.Name.ToLower() = StringTable.bhh(-1707686256) Then
-                Throw New Exception(StringTable.bhh(-1707686179))
+            If element.ChildNodes.Count < 3 And element.Name.ToLower() = StringTable.GetString(-1707686256) Then
+                Throw New Exception(StringTable.GetString(-1707686179))
             End If
-            If element.ChildNodes.Count < 4 And element.Name.ToLower() = StringTable.bhh(-1707686260) Then
-                Throw New Exception(StringTable.bhh(-1707686158))
+            If element.ChildNodes.Count < 4 And element.Name.ToLower() = StringTable.GetString(-1707686260) Then
+                Throw New Exception(StringTable.GetString(-1707686158))
             End If
             If basis < 0 Then
-                Throw New Exception(StringTable.bhh(-1707686377))
+                Throw New Exception(StringTable.GetString(-1707686377))
             End If
             ' basis and shift must lie between 0 and the child count minus 1.
             If basis >= element.ChildNodes.Count Then
-                Throw New Exception(StringTable.bhh(-1707686377))
+                Throw New Exception(StringTable.GetString(-1707686377))
             End If
             If shift < 0 Then
-                Throw New Exception(StringTable.bhh(-1707686377))
+                Throw New Exception(StringTable.GetString(-1707686377))
             End If
             If shift >= element.ChildNodes.Count Then
-                Throw New Exception(StringTable.bhh(-1707686377))
+                Throw New Exception(StringTable.GetString(-1707686377))
             End If
             ' An absent gap takes the stride value, so the parity column changes every stride
             ' rows.
@@ -201,66 +201,66 @@ Friend Module LayoutXml
                 gap = stride
             End If
 
-            If element.Name.ToLower() = StringTable.bhh(-1707686256) Then
+            If element.Name.ToLower() = StringTable.GetString(-1707686256) Then
                 result = New Switch(size, basis, shift, mode, stride, gap)
-            ElseIf element.Name.ToLower() = StringTable.bhh(-1707686260) Then
+            ElseIf element.Name.ToLower() = StringTable.GetString(-1707686260) Then
                 result = New ExtendedSwitch(size, basis, shift, mode, side, stride, gap, extended)
             Else
                 Trace.Assert(False)
             End If
 
-        ElseIf kind = StringTable.bhh(-1707686342) Then
+        ElseIf kind = StringTable.GetString(-1707686342) Then
             Dim unitSize As Int64 = 0
             Dim strategy As Proximity = Proximity.Undefined
             Dim promiseOffset As Int64 = 0
 
             For i As Integer = 0 To element.Attributes.Count - 1
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684761) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684761) Then
                     unitSize = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707685181) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707685181) Then
                     promiseOffset = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707684503) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707684503) Then
                     Dim value As String = element.Attributes(i).Value.ToLower()
-                    If value = StringTable.bhh(-1707684508) Then
+                    If value = StringTable.GetString(-1707684508) Then
                         strategy = Proximity.Near
-                    ElseIf value = StringTable.bhh(-1707686347) Then
+                    ElseIf value = StringTable.GetString(-1707686347) Then
                         strategy = Proximity.Promise
                     End If
                 End If
             Next
 
             If unitSize = 0 Then
-                Throw New Exception(StringTable.bhh(-1707686361))
+                Throw New Exception(StringTable.GetString(-1707686361))
             End If
             ' At least three children are needed.
             If element.ChildNodes.Count < 3 Then
-                Throw New Exception(StringTable.bhh(-1707686277))
+                Throw New Exception(StringTable.GetString(-1707686277))
             End If
             If strategy = Proximity.Undefined Then
-                Throw New Exception(StringTable.bhh(-1707685985))
+                Throw New Exception(StringTable.GetString(-1707685985))
             End If
             ' A Promise offset of 0 is rejected; TryGetBlock would otherwise look for the second
             ' copy on the same child.
             If strategy = Proximity.Promise And promiseOffset = 0 Then
-                Throw New Exception(StringTable.bhh(-1707685954))
+                Throw New Exception(StringTable.GetString(-1707685954))
             End If
             result = New Prefetch(unitSize, strategy, promiseOffset)
 
-        ElseIf kind = StringTable.bhh(-1707685744) Then
+        ElseIf kind = StringTable.GetString(-1707685744) Then
             Dim sourcePath As String = String.Empty
             Dim offset As Int64 = 0
             Dim length As Int64 = 0
 
             For i As Integer = 0 To element.Attributes.Count - 1
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707685747) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707685747) Then
                     sourcePath = element.Attributes(i).Value
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707685702) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707685702) Then
                     offset = CLng(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707685707) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707685707) Then
                     length = CLng(element.Attributes(i).Value)
                 End If
             Next
@@ -268,7 +268,7 @@ Friend Module LayoutXml
             ' An empty path gives Markers.ald, so the Nothing check below does not fire for it.
             Dim source As Sources.Context = ParseSource(sourcePath)
             If source Is Nothing Then
-                Throw New Exception(StringTable.bhh(-1707685932) & sourcePath)
+                Throw New Exception(StringTable.GetString(-1707685932) & sourcePath)
             End If
             ' A length of 0 or an absent length takes the whole source as reported by mf.
             If length = 0 Then
@@ -276,23 +276,23 @@ Friend Module LayoutXml
             End If
             result = New Segment(offset, length, source)
 
-        ElseIf kind = StringTable.bhh(-1707685892) Then
+        ElseIf kind = StringTable.GetString(-1707685892) Then
             Dim width As Integer = -1
             Dim frameKind As LayoutTypes.BoundKind = LayoutTypes.BoundKind.Unknown
 
             For i As Integer = 0 To element.Attributes.Count - 1
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707685501) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707685501) Then
                     width = CInt(element.Attributes(i).Value)
                 End If
-                If element.Attributes(i).Name.ToLower() = StringTable.bhh(-1707685443) Then
+                If element.Attributes(i).Name.ToLower() = StringTable.GetString(-1707685443) Then
                     Dim value As String = element.Attributes(i).Value.ToLower()
-                    If value = StringTable.bhh(-1707685462) Then
+                    If value = StringTable.GetString(-1707685462) Then
                         frameKind = LayoutTypes.BoundKind.Simple
-                    ElseIf value = StringTable.bhh(-1707685467) Then
+                    ElseIf value = StringTable.GetString(-1707685467) Then
                         frameKind = LayoutTypes.BoundKind.Mirror
-                    ElseIf value = StringTable.bhh(-1707685424) Then
+                    ElseIf value = StringTable.GetString(-1707685424) Then
                         frameKind = LayoutTypes.BoundKind.Mirror3
-                    ElseIf value = StringTable.bhh(-1707684975) Then
+                    ElseIf value = StringTable.GetString(-1707684975) Then
                         frameKind = LayoutTypes.BoundKind.Parity
                     End If
                 End If
@@ -301,40 +301,40 @@ Friend Module LayoutXml
             ' Width and kind are required; an unrecognised kind value stays Unknown and fails
             ' here.
             If width < 1 Or frameKind = LayoutTypes.BoundKind.Unknown Then
-                Throw New Exception(StringTable.bhh(-1707685920))
+                Throw New Exception(StringTable.GetString(-1707685920))
             End If
-            result = New Frame(width, frameKind, StringTable.bhh(-1707691538))
+            result = New Frame(width, frameKind, StringTable.GetString(-1707691538))
 
             For i As Integer = 0 To element.ChildNodes.Count - 1
                 Dim child As XmlNode = element.ChildNodes(i)
-                If child.Name.ToLower() = StringTable.bhh(-1707685427) Then
+                If child.Name.ToLower() = StringTable.GetString(-1707685427) Then
                     Dim rowKey As String = String.Empty
                     Dim entries As String = String.Empty
 
                     For j As Integer = 0 To child.Attributes.Count - 1
-                        If child.Attributes(j).Name.ToLower() = StringTable.bhh(-1707686140) Then
+                        If child.Attributes(j).Name.ToLower() = StringTable.GetString(-1707686140) Then
                             rowKey = child.Attributes(j).Value
                         End If
-                        If child.Attributes(j).Name.ToLower() = StringTable.bhh(-1707686096) Then
+                        If child.Attributes(j).Name.ToLower() = StringTable.GetString(-1707686096) Then
                             entries = child.Attributes(j).Value
                         End If
                     Next
 
-                    Dim parts As String() = Split(entries, StringTable.bhh(-1707700185))
+                    Dim parts As String() = Split(entries, StringTable.GetString(-1707700185))
                     ' Each row must list exactly width entries.
                     If parts.Length <> width Then
-                        Throw New Exception(StringTable.bhh(-1707686109))
+                        Throw New Exception(StringTable.GetString(-1707686109))
                     End If
 
                     For j As Integer = 0 To width - 1
                         Dim entry As Integer = 0
                         ' A fixed marker stands for an absent column and is stored as -1.
-                        If parts(j).ToLower() = StringTable.bhh(-1707686057) Then
+                        If parts(j).ToLower() = StringTable.GetString(-1707686057) Then
                             entry = -1
                         Else
-                            entry = CInt(StringTable.bhh(-1707697172) & parts(j))
+                            entry = CInt(StringTable.GetString(-1707697172) & parts(j))
                         End If
-                        DirectCast(result, Frame).SetEntry(CLng(StringTable.bhh(-1707697172) & rowKey), j, entry)
+                        DirectCast(result, Frame).SetEntry(CLng(StringTable.GetString(-1707697172) & rowKey), j, entry)
                     Next
                 End If
             Next
@@ -350,13 +350,13 @@ Friend Module LayoutXml
 
         For i As Integer = 0 To element.ChildNodes.Count - 1
             ' Row elements were consumed by the Frame branch above and are not parsed as nodes.
-            If element.ChildNodes(i).Name.ToLower() = StringTable.bhh(-1707685427) Then
+            If element.ChildNodes(i).Name.ToLower() = StringTable.GetString(-1707685427) Then
                 Continue For
             End If
             Dim child As Node = ParseNode(element.ChildNodes(i))
             If child Is Nothing Then
                 ' Any child that yields no node stops the whole load.
-                Throw New Exception(StringTable.bhh(-1707686080))
+                Throw New Exception(StringTable.GetString(-1707686080))
             End If
             result.AddChild(child)
         Next
@@ -372,11 +372,11 @@ Friend Module LayoutXml
 
         For i As Integer = 0 To document.ChildNodes.Count - 1
             Dim n As XmlNode = document.ChildNodes(i)
-            DebugLog.LogFormat(StringTable.bhh(-1707686033), n.Name, n.ChildNodes.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+            DebugLog.LogFormat(StringTable.GetString(-1707686033), n.Name, n.ChildNodes.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
             If Not n.Attributes Is Nothing Then
                 For j As Integer = 0 To n.Attributes.Count - 1
-                    DebugLog.LogFormat(StringTable.bhh(-1707686754), n.Attributes(j).Name, n.Attributes(j).Value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+                    DebugLog.LogFormat(StringTable.GetString(-1707686754), n.Attributes(j).Name, n.Attributes(j).Value, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Next
             End If
 
@@ -426,7 +426,7 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Describe() As String
-            Return String.Format(StringTable.bhh(-1707684904), _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap, _side.ToString, _extended)
+            Return String.Format(StringTable.GetString(-1707684904), _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap, _side.ToString, _extended)
         End Function
 
         Friend Function GetPlacement() As PlacementSide
@@ -506,7 +506,7 @@ Friend Module LayoutXml
                     target = (upper + 1 + (unit Mod (count - 2))) Mod count
 
                 Case Else
-                    Throw New Exception(StringTable.bhh(-1707685077))
+                    Throw New Exception(StringTable.GetString(-1707685077))
             End Select
             Trace.Assert(target >= 0)
             Trace.Assert(target < count)
@@ -561,50 +561,50 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707685043))
+            writer.WriteStartElement(StringTable.GetString(-1707685043))
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684761))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684761))
             writer.WriteValue(_size)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684503))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684503))
 
             Select Case _mode
                 Case Synchrony.Sync
-                    writer.WriteValue(StringTable.bhh(-1707685272))
+                    writer.WriteValue(StringTable.GetString(-1707685272))
                 Case Synchrony.Async
-                    writer.WriteValue(StringTable.bhh(-1707685275))
+                    writer.WriteValue(StringTable.GetString(-1707685275))
                 Case Else
                     Trace.Assert(False)
             End Select
 
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684975))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684975))
             writer.WriteValue(_basis)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684980))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684980))
             writer.WriteValue(_shift)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684931))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684931))
             writer.WriteValue(_stride)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684951))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684951))
             writer.WriteValue(_gap)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684999))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684999))
             writer.WriteValue(GetPlacement().ToString)
             writer.WriteEndAttribute()
 
             ' The extended attribute is written only when set; ParseNode treats an absent one as
             ' False.
             If _extended Then
-                writer.WriteStartAttribute(StringTable.bhh(-1707685008))
-                writer.WriteValue(StringTable.bhh(-1707689107))
+                writer.WriteStartAttribute(StringTable.GetString(-1707685008))
+                writer.WriteValue(StringTable.GetString(-1707689107))
                 writer.WriteEndAttribute()
             End If
 
@@ -614,15 +614,15 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Signature() As String
-            Dim text As String = StringTable.bhh(-1707685043)
-            text &= _size.ToString & StringTable.bhh(-1707684775)
-            text &= _shift.ToString & StringTable.bhh(-1707684775)
-            text &= _basis.ToString & StringTable.bhh(-1707684775)
-            text &= _stride.ToString & StringTable.bhh(-1707684775)
-            text &= _gap.ToString & StringTable.bhh(-1707684775)
-            text &= _mode.ToString & StringTable.bhh(-1707684775)
-            text &= GetPlacement().ToString & StringTable.bhh(-1707684775)
-            text &= _extended.ToString & StringTable.bhh(-1707684775)
+            Dim text As String = StringTable.GetString(-1707685043)
+            text &= _size.ToString & StringTable.GetString(-1707684775)
+            text &= _shift.ToString & StringTable.GetString(-1707684775)
+            text &= _basis.ToString & StringTable.GetString(-1707684775)
+            text &= _stride.ToString & StringTable.GetString(-1707684775)
+            text &= _gap.ToString & StringTable.GetString(-1707684775)
+            text &= _mode.ToString & StringTable.GetString(-1707684775)
+            text &= GetPlacement().ToString & StringTable.GetString(-1707684775)
+            text &= _extended.ToString & StringTable.GetString(-1707684775)
             text &= MyBase.Signature
             Return text
         End Function
@@ -669,7 +669,7 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Function Signature() As String
-            Return StringTable.bhh(-1707684757) & GetUnit().ToString & StringTable.bhh(-1707684775) & MyBase.Signature
+            Return StringTable.GetString(-1707684757) & GetUnit().ToString & StringTable.GetString(-1707684775) & MyBase.Signature
         End Function
 
         Friend Overrides ReadOnly Property Span As Int64
@@ -695,9 +695,9 @@ Friend Module LayoutXml
         End Property
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707684757))
+            writer.WriteStartElement(StringTable.GetString(-1707684757))
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684761))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684761))
             writer.WriteValue(_unit)
             writer.WriteEndAttribute()
 
@@ -707,7 +707,7 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Describe() As String
-            Return StringTable.bhh(-1707684457) & CStr(_children.Count) & StringTable.bhh(-1707684480) & CStr(_unit)
+            Return StringTable.GetString(-1707684457) & CStr(_children.Count) & StringTable.GetString(-1707684480) & CStr(_unit)
         End Function
     End Class
 
@@ -722,7 +722,7 @@ Friend Module LayoutXml
         Private _width As Int64
         Private _kind As LayoutTypes.BoundKind = LayoutTypes.BoundKind.Simple
         Private _span As Int64 = 0
-        Private _label As String = StringTable.bhh(-1707691538)
+        Private _label As String = StringTable.GetString(-1707691538)
         Private _hint As Integer = 0
         Private _signature As String = String.Empty
 
@@ -812,19 +812,19 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Describe() As String
-            Dim state As String = StringTable.bhh(-1707685872)
+            Dim state As String = StringTable.GetString(-1707685872)
 
             Select Case AssessRedundancy()
 
                 Case Redundancy.Healthy
-                    state = StringTable.bhh(-1707685874)
+                    state = StringTable.GetString(-1707685874)
                 Case Redundancy.Invalid
-                    state = StringTable.bhh(-1707685829)
+                    state = StringTable.GetString(-1707685829)
                 Case Redundancy.Partial
-                    state = StringTable.bhh(-1707685841)
+                    state = StringTable.GetString(-1707685841)
             End Select
 
-            Dim pattern As String = StringTable.bhh(-1707685800)
+            Dim pattern As String = StringTable.GetString(-1707685800)
             Return String.Format(pattern, GetModeName(), GetWidth(), _children.Count, state, StringUtils.FormatByteSize(CountCompleteRows() * 512), StringUtils.FormatByteSize(Span * 512))
         End Function
 
@@ -1063,21 +1063,21 @@ Friend Module LayoutXml
             Array.Sort(keys)
 
             text.Append(CByte(_kind).ToString)
-            text.Append(StringTable.bhh(-1707684775))
+            text.Append(StringTable.GetString(-1707684775))
 
             For i As Integer = 0 To keys.Length - 1
                 Dim key As Integer = keys(i)
-                text.Append(key.ToString(StringTable.bhh(-1707699859)))
-                text.Append(StringTable.bhh(-1707684775))
+                text.Append(key.ToString(StringTable.GetString(-1707699859)))
+                text.Append(StringTable.GetString(-1707684775))
 
                 For j As Integer = 0 To CInt(_width - 1)
-                    text.Append(_groups.Item(key).Item(j).ToString(StringTable.bhh(-1707699859)))
+                    text.Append(_groups.Item(key).Item(j).ToString(StringTable.GetString(-1707699859)))
                     If j <> _width - 1 Then
                         text.Append(";"c)
                     End If
                 Next
 
-                text.Append(StringTable.bhh(-1707684775))
+                text.Append(StringTable.GetString(-1707684775))
             Next
 
             text.Append(MyBase.Signature)
@@ -1086,23 +1086,23 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707685473))
+            writer.WriteStartElement(StringTable.GetString(-1707685473))
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707685501))
+            writer.WriteStartAttribute(StringTable.GetString(-1707685501))
             writer.WriteValue(_width)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707685443))
+            writer.WriteStartAttribute(StringTable.GetString(-1707685443))
 
             Select Case _kind
                 Case LayoutTypes.BoundKind.Simple
-                    writer.WriteValue(StringTable.bhh(-1707685462))
+                    writer.WriteValue(StringTable.GetString(-1707685462))
                 Case LayoutTypes.BoundKind.Mirror
-                    writer.WriteValue(StringTable.bhh(-1707685467))
+                    writer.WriteValue(StringTable.GetString(-1707685467))
                 Case LayoutTypes.BoundKind.Mirror3
-                    writer.WriteValue(StringTable.bhh(-1707685424))
+                    writer.WriteValue(StringTable.GetString(-1707685424))
                 Case LayoutTypes.BoundKind.Parity
-                    writer.WriteValue(StringTable.bhh(-1707684975))
+                    writer.WriteValue(StringTable.GetString(-1707684975))
                 Case Else
                     Trace.Assert(False)
             End Select
@@ -1120,19 +1120,19 @@ Friend Module LayoutXml
                 Dim entries As String = String.Empty
 
                 For j As Integer = 0 To CInt(_width - 1)
-                    entries &= _groups.Item(key).Item(j).ToString(StringTable.bhh(-1707699859))
+                    entries &= _groups.Item(key).Item(j).ToString(StringTable.GetString(-1707699859))
                     If j <> _width - 1 Then
-                        entries &= StringTable.bhh(-1707700185)
+                        entries &= StringTable.GetString(-1707700185)
                     End If
                 Next
 
-                writer.WriteStartElement(StringTable.bhh(-1707685427))
+                writer.WriteStartElement(StringTable.GetString(-1707685427))
 
-                writer.WriteStartAttribute(StringTable.bhh(-1707685381))
-                writer.WriteValue(key.ToString(StringTable.bhh(-1707699859)))
+                writer.WriteStartAttribute(StringTable.GetString(-1707685381))
+                writer.WriteValue(key.ToString(StringTable.GetString(-1707699859)))
                 writer.WriteEndAttribute()
 
-                writer.WriteStartAttribute(StringTable.bhh(-1707685385))
+                writer.WriteStartAttribute(StringTable.GetString(-1707685385))
                 writer.WriteValue(entries)
                 writer.WriteEndAttribute()
 
@@ -1273,7 +1273,7 @@ Friend Module LayoutXml
         Friend Overrides Function Signature() As String
             If _source Is Nothing Then
                 ' Without a source, the signature is built from offset and length alone.
-                Return StringTable.bhh(-1707685023) & _offset.ToString & StringTable.bhh(-1707694059) & _length.ToString
+                Return StringTable.GetString(-1707685023) & _offset.ToString & StringTable.GetString(-1707694059) & _length.ToString
             End If
 
             ' An empty source identity makes this signature empty, and Node.Signature then returns
@@ -1282,7 +1282,7 @@ Friend Module LayoutXml
                 Return String.Empty
             End If
 
-            Return _source.md() & StringTable.bhh(-1707694059) & _offset.ToString & StringTable.bhh(-1707694059) & _length.ToString
+            Return _source.md() & StringTable.GetString(-1707694059) & _offset.ToString & StringTable.GetString(-1707694059) & _length.ToString
         End Function
 
         Friend Function SameAs(other As Segment) As Boolean
@@ -1320,21 +1320,21 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707685744))
+            writer.WriteStartElement(StringTable.GetString(-1707685744))
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707685747))
+            writer.WriteStartAttribute(StringTable.GetString(-1707685747))
             writer.WriteValue(_source.ju())
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707685702))
+            writer.WriteStartAttribute(StringTable.GetString(-1707685702))
             writer.WriteValue(_offset)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707685707))
+            writer.WriteStartAttribute(StringTable.GetString(-1707685707))
             writer.WriteValue(_length)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707685724))
+            writer.WriteStartAttribute(StringTable.GetString(-1707685724))
             writer.WriteValue(_source.yt().zt)
             writer.WriteEndAttribute()
 
@@ -1342,7 +1342,7 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Describe() As String
-            Return StringTable.bhh(-1707685673)
+            Return StringTable.GetString(-1707685673)
         End Function
     End Class
 
@@ -1378,7 +1378,7 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707685694))
+            writer.WriteStartElement(StringTable.GetString(-1707685694))
 
             MyBase.WriteXml(writer)
 
@@ -1386,11 +1386,11 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Signature() As String
-            Return StringTable.bhh(-1707685633) & MyBase.Signature
+            Return StringTable.GetString(-1707685633) & MyBase.Signature
         End Function
 
         Friend Overrides Function Describe() As String
-            Return StringTable.bhh(-1707685644) & CStr(_children.Count) & StringTable.bhh(-1707685657)
+            Return StringTable.GetString(-1707685644) & CStr(_children.Count) & StringTable.GetString(-1707685657)
         End Function
     End Class
 
@@ -1475,7 +1475,7 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Function Signature() As String
-            Return StringTable.bhh(-1707684434) & GetChunk().ToString & StringTable.bhh(-1707684775) & CStr(GetGroups()) & StringTable.bhh(-1707684775) & CStr(GetRepeat()) & StringTable.bhh(-1707684775) & CStr(GetSkew()) & StringTable.bhh(-1707684775) & MyBase.Signature
+            Return StringTable.GetString(-1707684434) & GetChunk().ToString & StringTable.GetString(-1707684775) & CStr(GetGroups()) & StringTable.GetString(-1707684775) & CStr(GetRepeat()) & StringTable.GetString(-1707684775) & CStr(GetSkew()) & StringTable.GetString(-1707684775) & MyBase.Signature
         End Function
 
         Friend Overrides ReadOnly Property Span As Int64
@@ -1498,21 +1498,21 @@ Friend Module LayoutXml
         End Property
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707684434))
+            writer.WriteStartElement(StringTable.GetString(-1707684434))
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684761))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684761))
             writer.WriteValue(_chunk)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684391))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684391))
             writer.WriteValue(GetGroups())
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684408))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684408))
             writer.WriteValue(GetRepeat())
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684360))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684360))
             writer.WriteValue(GetSkew())
             writer.WriteEndAttribute()
 
@@ -1522,7 +1522,7 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Describe() As String
-            Return String.Format(StringTable.bhh(-1707684376), _children.Count, _chunk, GetGroups(), GetRepeat(), GetSkew())
+            Return String.Format(StringTable.GetString(-1707684376), _children.Count, _chunk, GetGroups(), GetRepeat(), GetSkew())
         End Function
     End Class
 
@@ -1568,7 +1568,7 @@ Friend Module LayoutXml
                 If child.Signature = String.Empty Then
                     Return String.Empty
                 Else
-                    text &= StringTable.bhh(-1707684775) & child.Signature
+                    text &= StringTable.GetString(-1707684775) & child.Signature
                 End If
             Next
             Return text
@@ -1665,7 +1665,7 @@ Friend Module LayoutXml
                     target = (parityIndex + 1 + (unit Mod (count - 1))) Mod count
 
                 Case Else
-                    Throw New Exception(StringTable.bhh(-1707685133))
+                    Throw New Exception(StringTable.GetString(-1707685133))
             End Select
             Trace.Assert(target >= 0)
             Trace.Assert(target < count)
@@ -1703,54 +1703,54 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Function Signature() As String
-            Dim text As String = StringTable.bhh(-1707685355)
-            text &= _size.ToString & StringTable.bhh(-1707684775)
-            text &= _shift.ToString & StringTable.bhh(-1707684775)
-            text &= _basis.ToString & StringTable.bhh(-1707684775)
-            text &= _stride.ToString & StringTable.bhh(-1707684775)
-            text &= _gap.ToString & StringTable.bhh(-1707684775)
-            text &= _mode.ToString & StringTable.bhh(-1707684775)
+            Dim text As String = StringTable.GetString(-1707685355)
+            text &= _size.ToString & StringTable.GetString(-1707684775)
+            text &= _shift.ToString & StringTable.GetString(-1707684775)
+            text &= _basis.ToString & StringTable.GetString(-1707684775)
+            text &= _stride.ToString & StringTable.GetString(-1707684775)
+            text &= _gap.ToString & StringTable.GetString(-1707684775)
+            text &= _mode.ToString & StringTable.GetString(-1707684775)
             text &= MyBase.Signature
             Return text
         End Function
 
         Friend Overrides Function Describe() As String
-            Return String.Format(StringTable.bhh(-1707685375), _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap)
+            Return String.Format(StringTable.GetString(-1707685375), _mode.ToString, _children.Count, _size, _basis, _shift, _stride, _gap)
         End Function
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707685355))
+            writer.WriteStartElement(StringTable.GetString(-1707685355))
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684761))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684761))
             writer.WriteValue(_size)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684503))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684503))
 
             Select Case _mode
                 Case Synchrony.Sync
-                    writer.WriteValue(StringTable.bhh(-1707685272))
+                    writer.WriteValue(StringTable.GetString(-1707685272))
                 Case Synchrony.Async
-                    writer.WriteValue(StringTable.bhh(-1707685275))
+                    writer.WriteValue(StringTable.GetString(-1707685275))
                 Case Else
                     Trace.Assert(False)
             End Select
 
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684975))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684975))
             writer.WriteValue(_basis)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684980))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684980))
             writer.WriteValue(_shift)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684931))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684931))
             writer.WriteValue(_stride)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684951))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684951))
             writer.WriteValue(_gap)
             writer.WriteEndAttribute()
 
@@ -1815,13 +1815,13 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707684738))
+            writer.WriteStartElement(StringTable.GetString(-1707684738))
 
             writer.WriteEndElement()
         End Sub
 
         Friend Overrides Function Describe() As String
-            Return StringTable.bhh(-1707684738)
+            Return StringTable.GetString(-1707684738)
         End Function
     End Class
 
@@ -1845,7 +1845,7 @@ Friend Module LayoutXml
         End Sub
 
         Friend Overrides Function Describe() As String
-            Return String.Format(StringTable.bhh(-1707684566), GetStrategy(), GetPromiseOffset(), _children.Count)
+            Return String.Format(StringTable.GetString(-1707684566), GetStrategy(), GetPromiseOffset(), _children.Count)
         End Function
 
         Friend Function GetUnitSize() As Int64
@@ -1940,35 +1940,35 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Function Signature() As String
-            Dim text As String = StringTable.bhh(-1707684482)
-            text &= _unitSize.ToString & StringTable.bhh(-1707684775)
-            text &= _promiseOffset.ToString & StringTable.bhh(-1707684775)
-            text &= _strategy.ToString & StringTable.bhh(-1707684775)
+            Dim text As String = StringTable.GetString(-1707684482)
+            text &= _unitSize.ToString & StringTable.GetString(-1707684775)
+            text &= _promiseOffset.ToString & StringTable.GetString(-1707684775)
+            text &= _strategy.ToString & StringTable.GetString(-1707684775)
             text &= MyBase.Signature
             Return text
         End Function
 
         Friend Overrides Sub WriteXml(writer As XmlWriter)
-            writer.WriteStartElement(StringTable.bhh(-1707684482))
+            writer.WriteStartElement(StringTable.GetString(-1707684482))
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684761))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684761))
             writer.WriteValue(_unitSize)
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707684503))
+            writer.WriteStartAttribute(StringTable.GetString(-1707684503))
 
             Select Case _strategy
                 Case Proximity.Near
-                    writer.WriteValue(StringTable.bhh(-1707684508))
+                    writer.WriteValue(StringTable.GetString(-1707684508))
                 Case Proximity.Promise
-                    writer.WriteValue(StringTable.bhh(-1707685231))
+                    writer.WriteValue(StringTable.GetString(-1707685231))
                 Case Else
-                    Trace.Assert(False, StringTable.bhh(-1707685245))
+                    Trace.Assert(False, StringTable.GetString(-1707685245))
             End Select
 
             writer.WriteEndAttribute()
 
-            writer.WriteStartAttribute(StringTable.bhh(-1707685181))
+            writer.WriteStartAttribute(StringTable.GetString(-1707685181))
             writer.WriteValue(_promiseOffset)
             writer.WriteEndAttribute()
 
@@ -2022,11 +2022,11 @@ Friend Module LayoutXml
         End Function
 
         Friend Overrides Function Signature() As String
-            Return StringTable.bhh(-1707684784) & MyBase.Signature
+            Return StringTable.GetString(-1707684784) & MyBase.Signature
         End Function
 
         Friend Overrides Function Describe() As String
-            Return StringTable.bhh(-1707684797)
+            Return StringTable.GetString(-1707684797)
         End Function
     End Class
 

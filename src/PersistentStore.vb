@@ -48,7 +48,7 @@ Friend Module PersistentStore
     ''' <remarks></remarks>
     Friend Sub SetValue(ByVal key As String, ByVal scope As StoreScope, ByVal value As Object)
         If _initialized = False Then
-            DebugLog.LogLine(StringTable.bhh(-1707696936))
+            DebugLog.LogLine(StringTable.GetString(-1707696936))
             Return
         End If
         key = key.ToLower
@@ -66,7 +66,7 @@ Friend Module PersistentStore
     ''' <remarks>Returns Nothing when the key is not set</remarks>
     Friend Function GetValue(ByVal key As String, ByVal scope As StoreScope) As Object
         If _initialized = False Then
-            DebugLog.LogLine(StringTable.bhh(-1707696911))
+            DebugLog.LogLine(StringTable.GetString(-1707696911))
             Return Nothing
         End If
 
@@ -154,7 +154,7 @@ Friend Module PersistentStore
         Dim args() As String = Environment.GetCommandLineArgs
         For Each arg As String In args
             arg = arg.ToLower
-            If arg = StringTable.bhh(-1707697142) Or arg = StringTable.bhh(-1707697089) Then
+            If arg = StringTable.GetString(-1707697142) Or arg = StringTable.GetString(-1707697089) Then
                 _nonPersistent = True
                 Exit For
             End If
@@ -163,8 +163,8 @@ Friend Module PersistentStore
         ' if non-persistence not specified on the command line, load the settings files
         If Not _nonPersistent Then
 
-            LoadStoreFile(StoreScope.HKEY_CURRENT_USER, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & StringTable.bhh(-1707697108))
-            LoadStoreFile(StoreScope.HKEY_LOCAL_MACHINE, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & StringTable.bhh(-1707697108))
+            LoadStoreFile(StoreScope.HKEY_CURRENT_USER, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & StringTable.GetString(-1707697108))
+            LoadStoreFile(StoreScope.HKEY_LOCAL_MACHINE, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & StringTable.GetString(-1707697108))
 
         End If
 
@@ -207,8 +207,8 @@ Friend Module PersistentStore
         ' Settings that were not loaded from the files must not replace them
         If _nonPersistent Then Return
         SyncLock _syncRoot
-            SaveStoreFile(StoreScope.HKEY_CURRENT_USER, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & StringTable.bhh(-1707697108))
-            SaveStoreFile(StoreScope.HKEY_LOCAL_MACHINE, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & StringTable.bhh(-1707697108))
+            SaveStoreFile(StoreScope.HKEY_CURRENT_USER, Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData) & StringTable.GetString(-1707697108))
+            SaveStoreFile(StoreScope.HKEY_LOCAL_MACHINE, Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData) & StringTable.GetString(-1707697108))
         End SyncLock
     End Sub
 

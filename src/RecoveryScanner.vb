@@ -94,7 +94,7 @@ Module RecoveryScanner
         Dim diskId As String = New Guid(diskGuidBytes).ToString
 
 
-        DebugLog.LogFormat(StringTable.bhh(-1707676128), disk.ju, diskId, poolId)
+        DebugLog.LogFormat(StringTable.GetString(-1707676128), disk.ju, diskId, poolId)
         _disksByGuid(diskId) = disk
 
     End Sub
@@ -223,7 +223,7 @@ Module RecoveryScanner
                 ' position. Example: keys 0, 1, 3 fail at part 2.
                 If recordTable(recordId).Keys(part) <> part Then
                     complete = False
-                    DebugLog.LogFormat(StringTable.bhh(-1707676044), recordId, part)
+                    DebugLog.LogFormat(StringTable.GetString(-1707676044), recordId, part)
                     Exit For
                 End If
                 Array.Copy(recordTable(recordId).Values(part), 0, data, part * 48, 48)
@@ -245,8 +245,8 @@ Module RecoveryScanner
                 ' Read little-endian, but it is only compared with zero, so byte order does not
                 ' matter.
                 Dim reserved As UInt32 = BitConverter.ToUInt32(data, 2)
-                Trace.Assert(reserved = 0, StringTable.bhh(-1707675719))
-                Trace.Assert((payloadLength + 8) <= data.Length, StringTable.bhh(-1707675728))
+                Trace.Assert(reserved = 0, StringTable.GetString(-1707675719))
+                Trace.Assert((payloadLength + 8) <= data.Length, StringTable.GetString(-1707675728))
 
                 If payloadLength <> 0 Then
 
@@ -258,7 +258,7 @@ Module RecoveryScanner
 
                         Case 1
                             'Pool name
-                            DebugLog.LogLine(StringTable.bhh(-1707675729))
+                            DebugLog.LogLine(StringTable.GetString(-1707675729))
                             DebugLog.LogLine(DebugLog.HexDump(payload))
                             ' The name starts at payload byte 18. The preceding bytes are not
                             ' read.
@@ -287,11 +287,11 @@ Module RecoveryScanner
 
                             Dim diskGuid As Guid = New Guid(guidBytes)
 
-                            DebugLog.LogFormat(StringTable.bhh(-1707675703), recordId, diskIndex, diskValue, diskGuid.ToString)
+                            DebugLog.LogFormat(StringTable.GetString(-1707675703), recordId, diskIndex, diskValue, diskGuid.ToString)
 
                             'Create this pool entry
                             If _disksByGuid.ContainsKey(diskGuid.ToString) Then
-                                DebugLog.LogFormat(StringTable.bhh(-1707675892), diskIndex, _disksByGuid.Item(diskGuid.ToString).ju)
+                                DebugLog.LogFormat(StringTable.GetString(-1707675892), diskIndex, _disksByGuid.Item(diskGuid.ToString).ju)
                             End If
                             ' A later record with the same index replaces the GUID.
                             group._guidByIndex(diskIndex) = diskGuid.ToString
@@ -312,7 +312,7 @@ Module RecoveryScanner
 
 
                                 Dim fieldLength As Byte = payload(fieldPosition)
-                                Trace.Assert(fieldLength < 9, StringTable.bhh(-1707675811))
+                                Trace.Assert(fieldLength < 9, StringTable.GetString(-1707675811))
                                 Dim fieldValue As Int64 = 0
                                 fieldPosition = fieldPosition + 1
 
@@ -325,15 +325,15 @@ Module RecoveryScanner
                                 Next
 
                                 values.Add(fieldValue)
-                                valueText = valueText & fieldValue.ToString(StringTable.bhh(-1707699859)) & "; "
+                                valueText = valueText & fieldValue.ToString(StringTable.GetString(-1707699859)) & "; "
                                 fieldPosition = fieldPosition + fieldLength
 
                             End While
 
                             ' Fields 2-7 map to span, group key, offset, column, target and
                             ' disk slab.
-                            Trace.Assert(values.Count = 8, StringTable.bhh(-1707675829))
-                            Trace.Assert(values(0) = 0, StringTable.bhh(-1707675839))
+                            Trace.Assert(values.Count = 8, StringTable.GetString(-1707675829))
+                            Trace.Assert(values(0) = 0, StringTable.GetString(-1707675839))
 
                             Dim extent As New ExtentRecord
 
@@ -344,7 +344,7 @@ Module RecoveryScanner
                             extent._diskSlab = values(7)
                             extent._offset = values(4)
 
-                            DebugLog.LogFormat(StringTable.bhh(-1707675777), recordId, extent.ToString)
+                            DebugLog.LogFormat(StringTable.GetString(-1707675777), recordId, extent.ToString)
 
                             If Not group._extentsByKey.ContainsKey(extent._groupKey) Then
                                 group._extentsByKey.Add(extent._groupKey, New List(Of ExtentRecord))
@@ -353,7 +353,7 @@ Module RecoveryScanner
                             group._extentsByKey(extent._groupKey).Add(extent)
 
                         Case Else
-                            DebugLog.LogFormat(StringTable.bhh(-1707675804), recordId, recordType, payloadLength, DebugLog.HexDump(payload))
+                            DebugLog.LogFormat(StringTable.GetString(-1707675804), recordId, recordType, payloadLength, DebugLog.HexDump(payload))
 
                     End Select
 
@@ -366,7 +366,7 @@ Module RecoveryScanner
 
             'Sort list by order of extent offset.
 
-            DebugLog.LogFormat(StringTable.bhh(-1707676510), groupKey)
+            DebugLog.LogFormat(StringTable.GetString(-1707676510), groupKey)
             ' Sorting is required before the run detection below.
             group._extentsByKey(groupKey).Sort()
 
@@ -394,7 +394,7 @@ Module RecoveryScanner
 
             If lastColumn >= 0 Then counter.RecordKey(lastColumn + 1)
 
-            DebugLog.LogFormat(StringTable.bhh(-1707676458), groupKey, counter.GetTopKey)
+            DebugLog.LogFormat(StringTable.GetString(-1707676458), groupKey, counter.GetTopKey)
 
             'Determine the parity method of this plex
             lastOffset = -1
@@ -448,14 +448,14 @@ Module RecoveryScanner
                 If mismatches(i) < best Then best = mismatches(i) : layout = i
             Next
 
-            DebugLog.LogFormat(StringTable.bhh(-1707676431), groupKey, counter.GetTopKey, layout, mismatches(1), mismatches(2), mismatches(3), mismatches(4))
+            DebugLog.LogFormat(StringTable.GetString(-1707676431), groupKey, counter.GetTopKey, layout, mismatches(1), mismatches(2), mismatches(3), mismatches(4))
 
 
             ' A column count of 0 would make the divisions below fail.
             If layout <> LayoutTypes.BoundKind.Unknown And counter.GetTopKey > 0 Then
 
 
-                Dim label As String = StringTable.bhh(-1707691538)
+                Dim label As String = StringTable.GetString(-1707691538)
                 If volumeNames.ContainsKey(groupKey) Then label = volumeNames(groupKey)
 
                 Dim frame As New LayoutXml.Frame(counter.GetTopKey, layout, label)
@@ -501,7 +501,7 @@ Module RecoveryScanner
                             If Not childByTarget.ContainsKey(extent._targetId) Then
 
                                 Dim member As Sources.Context = Nothing
-                                Dim memberName As String = StringTable.bhh(-1707676618) & extent._targetId.ToString(StringTable.bhh(-1707699859))
+                                Dim memberName As String = StringTable.GetString(-1707676618) & extent._targetId.ToString(StringTable.GetString(-1707699859))
 
                                 If group._guidByIndex.ContainsKey(extent._targetId) Then
                                     memberName = group._guidByIndex(extent._targetId)
@@ -701,9 +701,9 @@ Module RecoveryScanner
         ' branches.
         If _scanGroups.Count = 0 Then
 
-            view.Items.Add(New ListViewItem(StringTable.bhh(-1707676606)))
-            view.Items.Add(New ListViewItem(StringTable.bhh(-1707676229)))
-            view.Items.Add(New ListViewItem(StringTable.bhh(-1707676212)))
+            view.Items.Add(New ListViewItem(StringTable.GetString(-1707676606)))
+            view.Items.Add(New ListViewItem(StringTable.GetString(-1707676229)))
+            view.Items.Add(New ListViewItem(StringTable.GetString(-1707676212)))
 
             view.Columns(0).AutoResize(ColumnHeaderAutoResizeStyle.ColumnContent)
             My.Forms.MainWnd.GetDeepScanSplitButton.Enabled = True
@@ -724,7 +724,7 @@ Module RecoveryScanner
             group = _scanGroups.Item(groupIndex)
 
             Dim groupItem As New ListViewItem(group._label)
-            Dim disksHeader As New ListViewItem(StringTable.bhh(-1707687963))
+            Dim disksHeader As New ListViewItem(StringTable.GetString(-1707687963))
 
             disksHeader.IndentCount = 1
 
@@ -763,7 +763,7 @@ Module RecoveryScanner
             Next
 
 
-            Dim poolsHeader As New ListViewItem(StringTable.bhh(-1707676178))
+            Dim poolsHeader As New ListViewItem(StringTable.GetString(-1707676178))
             view.Items.Add(poolsHeader)
 
 

@@ -15,7 +15,7 @@ Friend Module SlotRegistry
     Friend Sub InitializeSlots(ByVal reportProgress As Boolean)
 
         If reportProgress Then
-            ProgressDialog.ShowProgress(StringTable.bhh(-1707699561), False, False)
+            ProgressDialog.ShowProgress(StringTable.GetString(-1707699561), False, False)
         End If
 
         ' try to open a source for every slot number

@@ -55,7 +55,7 @@ Partial Friend NotInheritable Class VirtualDiskImage
     End Sub
 
     Friend Overrides Function GetPath() As String
-        Return StringTable.bhh(-1707692687) & _path
+        Return StringTable.GetString(-1707692687) & _path
     End Function
 
     <StructLayout(LayoutKind.Explicit, Pack:=1)>

@@ -133,7 +133,7 @@ Public Class DeepScanTests
     ''' </summary>
     Private Shared Function AddFixedSignature(ByVal offset As Integer, ByVal bytes As Byte()) As Integer
         Dim mask As Byte() = bytes.Select(Function(b) CByte(255)).ToArray()
-        GetType(FileSignatures).GetMethod("AddSignature", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {StringTable.bhh(-1707699622), mask, bytes, False, offset, 512})
+        GetType(FileSignatures).GetMethod("AddSignature", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, {StringTable.GetString(-1707699622), mask, bytes, False, offset, 512})
         Return GetType(FileSignatures).GetField("signatures", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Count - 1
     End Function
 

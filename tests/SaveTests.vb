@@ -118,12 +118,12 @@ Public Class SaveTests
         Dim document As New XmlDocument()
         document.Load(target)
         Dim frame As XmlElement = document.DocumentElement
-        Assert.Equal(StringTable.bhh(-1707685473), frame.Name)
-        Assert.Equal("1", frame.GetAttribute(StringTable.bhh(-1707685501)))
-        Assert.Equal(StringTable.bhh(-1707685462), frame.GetAttribute(StringTable.bhh(-1707685443)))
-        Dim disk As XmlElement = CType(frame.SelectSingleNode(StringTable.bhh(-1707685744)), XmlElement)
-        Assert.Equal(_pools.Simple.Paths(0), disk.GetAttribute(StringTable.bhh(-1707685747)))
-        Assert.Equal(2, frame.SelectNodes(StringTable.bhh(-1707685427)).Count)
+        Assert.Equal(StringTable.GetString(-1707685473), frame.Name)
+        Assert.Equal("1", frame.GetAttribute(StringTable.GetString(-1707685501)))
+        Assert.Equal(StringTable.GetString(-1707685462), frame.GetAttribute(StringTable.GetString(-1707685443)))
+        Dim disk As XmlElement = CType(frame.SelectSingleNode(StringTable.GetString(-1707685744)), XmlElement)
+        Assert.Equal(_pools.Simple.Paths(0), disk.GetAttribute(StringTable.GetString(-1707685747)))
+        Assert.Equal(2, frame.SelectNodes(StringTable.GetString(-1707685427)).Count)
     End Sub
 
     <Fact>

@@ -86,7 +86,7 @@ Public Class ScanTests
 
                 Assert.Same(window.TabSpacedb, window.MainPages.TabPages(0))
                 Assert.False(window.BtnStart.Enabled Or window.BtnDisks.Enabled)
-                Assert.Equal(New String() {"Pool", StringTable.bhh(-1707687963), DiskRow(images.Paths(0)), StringTable.bhh(-1707676178), SpaceRow("Space with a name of two parts", LayoutTypes.BoundKind.Simple, 2 * PoolImages.SlabSectors * 512, "OK")}, Rows(window.ListViewPools))
+                Assert.Equal(New String() {"Pool", StringTable.GetString(-1707687963), DiskRow(images.Paths(0)), StringTable.GetString(-1707676178), SpaceRow("Space with a name of two parts", LayoutTypes.BoundKind.Simple, 2 * PoolImages.SlabSectors * 512, "OK")}, Rows(window.ListViewPools))
                 Dim space As LayoutXml.Frame = Frame(window.ListViewPools)
                 For Each pair As KeyValuePair(Of Long, Byte()) In written
                     Assert.Equal(pair.Value, ReadVolume(space, pair.Key))
@@ -186,7 +186,7 @@ Public Class ScanTests
             Dim empty As String = Path.Combine(images.Folder, "empty.img")
             File.WriteAllBytes(empty, New Byte(1048575) {})
             Try
-                Assert.Equal(New String() {StringTable.bhh(-1707676606), StringTable.bhh(-1707676229), StringTable.bhh(-1707676212)}, Scan(empty))
+                Assert.Equal(New String() {StringTable.GetString(-1707676606), StringTable.GetString(-1707676229), StringTable.GetString(-1707676212)}, Scan(empty))
                 Assert.True(My.Forms.MainWnd.ListViewPools.Items.Cast(Of ListViewItem)().All(Function(item) item.Tag Is Nothing))
             Finally
                 CloseWindow()
