@@ -54,7 +54,7 @@ Friend Module AppHost
     ''' Starts the program again with the same arguments, then ends this instance.
     ''' </summary>
     Friend Sub RestartApplication(ByVal owner As Form, ByVal message As String)
-        dj.aij(message)
+        TraceLog.WriteLine(message)
         Dim args As String() = Environment.GetCommandLineArgs()
         Dim host As String = Process.GetCurrentProcess().MainModule.FileName
         Dim first As Integer = 0

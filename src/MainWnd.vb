@@ -149,7 +149,7 @@ Public Class MainWnd
         Next
 
         ' Dump to trace output
-        dj.aij("Images to scan")
+        TraceLog.WriteLine("Images to scan")
         DumpListView(ListViewDisks)
         ResetProgress()
 
@@ -167,7 +167,7 @@ Public Class MainWnd
         RecoveryScanner.ScanDisks(EntryCodec.ago)
         RecoveryScanner.PopulateResults(ListViewPools)
 
-        dj.aij("Pools to scan")
+        TraceLog.WriteLine("Pools to scan")
         DumpListView(ListViewPools)
     End Sub
 
@@ -190,7 +190,7 @@ Public Class MainWnd
                     strTraceLine = strTraceLine + oItem.SubItems(iSub).Text + ", "
                 Next
                 ' TrimEnd drops the final space but keeps the trailing comma.
-                dj.aij(strTraceLine.TrimEnd())
+                TraceLog.WriteLine(strTraceLine.TrimEnd())
             End With
         Next
     End Sub
@@ -408,7 +408,7 @@ Public Class MainWnd
             Return
         End If
 
-        dj.aij("Exporting XML for " + oFrame.Describe())
+        TraceLog.WriteLine("Exporting XML for " + oFrame.Describe())
         Dim oSettings As New XmlWriterSettings()
         ' CRLF line ends, tab indent and UTF-8 for the written file.
         oSettings.NewLineChars = vbCrLf
@@ -517,7 +517,7 @@ Public Class MainWnd
             Return
         End If
 
-        dj.aij("Saving raw image of " + oFrame.Describe())
+        TraceLog.WriteLine("Saving raw image of " + oFrame.Describe())
         Dim oImage As New ae(strFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oImage)
         ' Called only after the whole volume has been copied.
@@ -546,7 +546,7 @@ Public Class MainWnd
             Return
         End If
 
-        dj.aij("Saving VHD of " + oFrame.Describe())
+        TraceLog.WriteLine("Saving VHD of " + oFrame.Describe())
         Dim oSave As New DiskImageWriter(strVhdFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oSave)
         ' Prepare runs after CopyDisk has written every sector.
@@ -563,7 +563,7 @@ Public Class MainWnd
             Return
         End If
 
-        dj.aij("Saving VHDX of " + oFrame.Describe())
+        TraceLog.WriteLine("Saving VHDX of " + oFrame.Describe())
         Dim oSave As New VirtualDiskImage(strVhdxFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oSave)
         oSave.Prepare()

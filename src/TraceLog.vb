@@ -1,12 +1,12 @@
 ''' <summary>
 ''' Trace output.
 ''' </summary>
-Friend Module dj
+Friend Module TraceLog
 
     ''' <summary>
     ''' Writes one trace line to the debug log.
     ''' </summary>
-    Friend Sub aij(ByVal text As String)
+    Friend Sub WriteLine(ByVal text As String)
         DebugLog.LogLine(text)
     End Sub
 
