@@ -14,7 +14,7 @@ Friend Module DataCache
     Friend Sub SaveDataset()
         Using stream As New IO.MemoryStream()
             Dim writer As New IO.BinaryWriter(stream)
-            StateSerializer.WriteSortedCounts(bl.Scanned, writer)
+            StateSerializer.WriteSortedCounts(DeepScan.Scanned, writer)
             StateSerializer.WriteLongMap(EntryCodec.ags, writer)
             StateSerializer.WriteString(BlockHasher.Checksum, writer)
             Dim disks As New Dictionary(Of Long, String)
@@ -27,8 +27,8 @@ Friend Module DataCache
                 StateSerializer.WriteInt(pair.Key, writer)
                 StateSerializer.WriteRecords(pair.Value, writer)
             Next
-            StateSerializer.WriteItems(bl.Items, writer)
-            StateSerializer.WriteEntries(bl.Volumes, writer)
+            StateSerializer.WriteItems(DeepScan.Items, writer)
+            StateSerializer.WriteEntries(DeepScan.Volumes, writer)
             Dim references As New List(Of EntryCodec.BlockRecord)
             For Each slab As KeyValuePair(Of Integer, Dictionary(Of Integer, Long)) In EntryCodec.agm
                 For Each match As KeyValuePair(Of Integer, Long) In slab.Value
@@ -112,19 +112,19 @@ Friend Module DataCache
             Return False
         End Try
 
-        bl.Scanned = scanned
+        DeepScan.Scanned = scanned
         EntryCodec.ags = targets
         EntryCodec.agj = found
-        bl.Items = items
-        bl.Volumes = volumes
+        DeepScan.Items = items
+        DeepScan.Volumes = volumes
         EntryCodec.agm.Clear()
         EntryCodec.agl.Clear()
         For Each record As EntryCodec.BlockRecord In references
-            bl.AddReference(record.Slab, record.MatchSlab, record.Votes)
+            DeepScan.AddReference(record.Slab, record.MatchSlab, record.Votes)
         Next
         BatchCodec.aaq.Clear()
         For Each link As BatchCodec.BatchItem In links
-            bl.AddLink(link.Slab, link.Tier, link.Variant, link.Target, link.Votes)
+            DeepScan.AddLink(link.Slab, link.Tier, link.Variant, link.Target, link.Votes)
         Next
         BatchCodec.aam = states
         Return True

@@ -632,14 +632,14 @@ Public Class MainWnd
         BtnStop.Enabled = True
 
         ResetProgress()
-        bl.xu()
+        DeepScan.Start()
         ' Extra ticks before and after the loop show the starting and final values regardless of
         ' the 250 ms timer interval.
         Call TimerProgress_Tick(Nothing, Nothing)
         TimerProgress.Enabled = True
 
-        ' Blocks this handler until bl.xt() returns True.
-        While Not bl.xt()
+        ' Blocks this handler until DeepScan.IsFinished() returns True.
+        While Not DeepScan.IsFinished()
             System.Threading.Thread.Sleep(110)
             AppHost.ProcessEvents()
         End While

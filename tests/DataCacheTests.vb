@@ -5,18 +5,18 @@ Public Class DataCacheTests
     ''' </summary>
     Private Shared Sub FillState(ByVal images As PoolImages)
         DeepScanTests.StartState(images)
-        bl.Scanned.Add(Bits.aoq(0, 2), 3)
+        DeepScan.Scanned.Add(Bits.aoq(0, 2), 3)
         EntryCodec.ags.Add(77, Bits.aoq(0, 2) * 1048576L + 40)
         EntryCodec.agj.Add(Bits.aoq(0, 2), New List(Of Fingerprints.Fingerprint) From {
             New Fingerprints.FileRecordFingerprint With {.Offset = 16, .Checksum = 5, .LastSectionIndex = 2},
             New Fingerprints.IndxFingerprint With {.Offset = 24, .Checkpoint = 9, .MaskedTag = 5},
             New Fingerprints.PointerFingerprint With {.Offset = 77 * 32},
             New FileSignatures.NameSignatureRule With {.Offset = 8, .SignatureIndices = New List(Of Integer) From {1, 4}}})
-        bl.Items.Add(New Signatures.TaggedBlockSignature With {.Offset = 1024, .totalLength = 2000})
-        bl.Items.Add(New Signatures.RiffListSignature With {.Offset = 4096, .totalLength = 30})
-        bl.Volumes.Add(New EntryCodec.BlockEntry With {.Slab = Bits.aoq(0, 2), .Sector = 0, .Type = EntryCodec.NtfsFsStartType.Mft, .Key = 16})
-        bl.AddReference(Bits.aoq(0, 2), Bits.aoq(0, 3), 2)
-        bl.AddLink(Bits.aoq(0, 2), PackedFields.Pack(1, LayoutTypes.BoundKind.Parity, 0, 2, 3), 1, Bits.aoq(0, 3), 12)
+        DeepScan.Items.Add(New Signatures.TaggedBlockSignature With {.Offset = 1024, .totalLength = 2000})
+        DeepScan.Items.Add(New Signatures.RiffListSignature With {.Offset = 4096, .totalLength = 30})
+        DeepScan.Volumes.Add(New EntryCodec.BlockEntry With {.Slab = Bits.aoq(0, 2), .Sector = 0, .Type = EntryCodec.NtfsFsStartType.Mft, .Key = 16})
+        DeepScan.AddReference(Bits.aoq(0, 2), Bits.aoq(0, 3), 2)
+        DeepScan.AddLink(Bits.aoq(0, 2), PackedFields.Pack(1, LayoutTypes.BoundKind.Parity, 0, 2, 3), 1, Bits.aoq(0, 3), 12)
         BatchCodec.aam.Add(Bits.aoq(0, 2), New BatchCodec.BatchState With {.abn = PackedFields.Pack(0, LayoutTypes.BoundKind.Parity, 1, 1, 3)})
         BatchCodec.aam(Bits.aoq(0, 2)).abo.Add(Bits.aoq(0, 3), 4)
         BatchCodec.aam.Add(Bits.aoq(0, 3), New BatchCodec.BatchState)

@@ -6,9 +6,9 @@ Public Class DeepScanTests
     ''' Empties the deep-scan state, as on a fresh start, and checks the image disks.
     ''' </summary>
     Friend Shared Sub StartState(ByVal images As PoolImages)
-        bl.Scanned.Clear()
-        bl.Volumes.Clear()
-        bl.Items.Clear()
+        DeepScan.Scanned.Clear()
+        DeepScan.Volumes.Clear()
+        DeepScan.Items.Clear()
         EntryCodec.agj.Clear()
         EntryCodec.ags.Clear()
         EntryCodec.agm.Clear()
@@ -52,7 +52,7 @@ Public Class DeepScanTests
                 Dim v As Long = (CLng(row) * dataColumns * 1024 + unit) * 512 + shift
                 Dim number As Long = (v - mftCluster * 8) \ 2
                 Dim r As Long, column As Integer, sector As Long
-                bl.Place(v, kind, width, r, column, sector)
+                DeepScan.Place(v, kind, width, r, column, sector)
                 images.Write(disks(column), PoolImages.DiskSector(firstSlab + r, sector), FileRecord(number))
                 written.Add(v, number)
             Next
@@ -225,7 +225,7 @@ Public Class DeepScanTests
             For unit As Integer = 0 To 2
                 Dim v As Long = (row * 2048L + unit) * 512 + 16
                 Dim r As Long, column As Integer, sector As Long
-                bl.Place(v, LayoutTypes.BoundKind.Parity, 3, r, column, sector)
+                DeepScan.Place(v, LayoutTypes.BoundKind.Parity, 3, r, column, sector)
                 Planner.AddSecondaryEntry(EntryCodec.NtfsFsStartType.Mft, (v - 16) \ 2, 0, sector)
                 Planner.AddPrimaryEntry(EntryCodec.NtfsFsStartType.Mft, (v - 16) \ 2, 0, v)
             Next
@@ -243,14 +243,14 @@ Public Class DeepScanTests
             Using stopper As New Timer() With {.Interval = 100}
                 ' Stop is pressed once the engine runs, as the user does on the progress page.
                 AddHandler stopper.Tick, Sub()
-                                             If Not bl.xt() AndAlso window.BtnStop.Enabled Then window.BtnStop.PerformClick()
+                                             If Not DeepScan.IsFinished() AndAlso window.BtnStop.Enabled Then window.BtnStop.PerformClick()
                                          End Sub
                 stopper.Start()
                 Try
                     Assert.Empty(RunBehindTheGates(window, "RunDeepScan", data.Folder))
                     Assert.True(CancelState.bhz)
                     Assert.Empty(ClusterBuilder.Results)
-                    Assert.InRange(bl.Scanned.Count, 0, 17)
+                    Assert.InRange(DeepScan.Scanned.Count, 0, 17)
                     Assert.Same(window.TabSpacedb, window.MainPages.TabPages(0))
                     Assert.True(window.BtnDeepScan.Enabled)
                 Finally

@@ -11,7 +11,7 @@ Imports System.Threading
 ''' INDX parents and pointers that reach into one slab link the slabs that hold them
 ''' (EntryCodec.agm, agl). Phase 3 saves the dataset and lets ClusterBuilder build the frames.
 ''' </summary>
-Friend Module bl
+Friend Module DeepScan
 
     Private Const SlabSectors As Integer = 524288
     Private Const FirstSlabSector As Long = 264192
@@ -35,7 +35,7 @@ Friend Module bl
     ''' <summary>
     ''' Starts the deep scan over EntryCodec.ago on its own thread.
     ''' </summary>
-    Friend Sub xu()
+    Friend Sub Start()
         _running = True
         Dim worker As New Thread(AddressOf Run)
         worker.IsBackground = True
@@ -45,7 +45,7 @@ Friend Module bl
     ''' <summary>
     ''' True once the scan has ended, finished or stopped.
     ''' </summary>
-    Friend Function xt() As Boolean
+    Friend Function IsFinished() As Boolean
         Return Not _running
     End Function
 
