@@ -518,7 +518,7 @@ Public Class MainWnd
         End If
 
         TraceLog.WriteLine("Saving raw image of " + oFrame.Describe())
-        Dim oImage As New ae(strFileName, oFrame.Span())
+        Dim oImage As New RawImageWriter(strFileName, oFrame.Span())
         DiskCopier.CopyDisk(oFrame, oImage)
         ' Called only after the whole volume has been copied.
         oImage.Prepare()

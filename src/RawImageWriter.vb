@@ -1,7 +1,7 @@
 ''' <summary>
 ''' A raw sector-by-sector image file of a volume.
 ''' </summary>
-Friend NotInheritable Class ae
+Friend NotInheritable Class RawImageWriter
     Inherits DiskHandle
 
     Private _sectorCount As Long
