@@ -9,26 +9,26 @@ Friend Module AppConfig
     Friend Version As String = String.Empty
     Friend Committed As Boolean = False
 
-    Friend Sub atp(ByVal text As String)
+    Friend Sub SetPrompt(ByVal text As String)
         Prompt = text
     End Sub
 
-    Friend Sub atr(ByVal text As String)
+    Friend Sub SetTitle(ByVal text As String)
         Title = text
     End Sub
 
-    Friend Sub asr(ByVal flag As Boolean)
+    Friend Sub SetInteractive(ByVal flag As Boolean)
         Interactive = flag
     End Sub
 
-    Friend Sub atj(ByVal text As String)
+    Friend Sub SetVersion(ByVal text As String)
         Version = text
     End Sub
 
     ''' <summary>
     ''' Marks the settings complete.
     ''' </summary>
-    Friend Sub aul()
+    Friend Sub Commit()
         Committed = True
     End Sub
 

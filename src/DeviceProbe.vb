@@ -6,7 +6,7 @@ Friend Module DeviceProbe
     ''' <summary>
     ''' The program's version number shown in the window title.
     ''' </summary>
-    Friend Function alp() As Integer
+    Friend Function GetMajorVersion() As Integer
         Return GetType(DeviceProbe).Assembly.GetName().Version.Major
     End Function
 

@@ -3,25 +3,25 @@ Module Launcher
     Friend _mainWindow As StorageSpacesRecovery.MainWnd = Nothing
 
     ''' <summary>
-    ''' Shows tl topmost for about two seconds before the main dialog. Session.rc and Session.rd
+    ''' Shows tl topmost for about two seconds before the main dialog. Session.StartServices and Session.StopServices
     ''' bracket the dialog.
     ''' </summary>
     <STAThread()> Public Sub Main()
 
         Application.EnableVisualStyles()
-        AppConfig.atp("Select three disks as pool members to add to list")
-        AppConfig.atr("Storage spaces recovery")
+        AppConfig.SetPrompt("Select three disks as pool members to add to list")
+        AppConfig.SetTitle("Storage spaces recovery")
 
-        AppConfig.asr(True)
+        AppConfig.SetInteractive(True)
 
-        Dim majorVersion As Integer = DeviceProbe.alp()
-        AppConfig.atj(majorVersion.ToString)
-        AppConfig.aul()
+        Dim majorVersion As Integer = DeviceProbe.GetMajorVersion()
+        AppConfig.SetVersion(majorVersion.ToString)
+        AppConfig.Commit()
 
         My.Forms.SplashScreen.TopMost = True
         Dim startTime As DateTime = Now
         My.Forms.SplashScreen.Show()
-        Session.rc()
+        Session.StartServices()
 
         ' DoEvents keeps tl painting during the wait.
         Do
@@ -31,7 +31,7 @@ Module Launcher
         Loop Until Now.Subtract(startTime).TotalSeconds >= 2
 
         My.Forms.MainWnd.ShowDialog()
-        Session.rd()
+        Session.StopServices()
         Application.Exit()
 
     End Sub

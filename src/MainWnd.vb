@@ -98,7 +98,7 @@ Public Class MainWnd
         Launcher._mainWindow = Me
 
         ' Set the window title with version info
-        Text = "Storage Spaces Recovery " + DeviceProbe.alp().ToString()
+        Text = "Storage Spaces Recovery " + DeviceProbe.GetMajorVersion().ToString()
 
         ' This will hide tabs - quite convenient to cope when screen is low resultion
         With MainPages

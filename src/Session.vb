@@ -3,7 +3,7 @@
 ''' </summary>
 Friend Module Session
 
-    Friend Sub rc()
+    Friend Sub StartServices()
         DebugLog.OpenLogFromArgs()
         PersistentStore.Initialize()
         ObjectCache.Initialize()
@@ -11,7 +11,7 @@ Friend Module Session
         FileSignatures.RunFromCommandLine()
     End Sub
 
-    Friend Sub rd()
+    Friend Sub StopServices()
         ObjectCache.Shutdown()
         PersistentStore.Save()
         DebugLog.CloseLog()
