@@ -3,6 +3,6 @@
 ''' </summary>
 Friend Module CancelState
 
-    Friend bhz As Boolean = False
+    Friend Cancelled As Boolean = False
 
 End Module

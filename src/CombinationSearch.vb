@@ -32,7 +32,7 @@ Partial Friend Module CombinationSearch
         ParseLayout(resolved, groups, pairs)
         ReportStatus("storage space layout written", groups.Count, pairs.Count, Now.Subtract(started).TotalSeconds)
 
-        If CancelState.bhz Then
+        If CancelState.Cancelled Then
             Return False
         End If
 
@@ -57,7 +57,7 @@ Partial Friend Module CombinationSearch
                 If CheckGroup(groups(groupIndex), 1) Then
                     Return True
                 End If
-                If CancelState.bhz Then
+                If CancelState.Cancelled Then
                     Return False
                 End If
             Next
@@ -67,7 +67,7 @@ Partial Friend Module CombinationSearch
                     Return True
                 End If
 
-                If CancelState.bhz Then
+                If CancelState.Cancelled Then
                     Return False
                 End If
             Next
@@ -78,7 +78,7 @@ Partial Friend Module CombinationSearch
                     Return True
                 End If
 
-                If CancelState.bhz Then
+                If CancelState.Cancelled Then
                     Return False
                 End If
             Next
@@ -88,7 +88,7 @@ Partial Friend Module CombinationSearch
                 If CheckGroup(groups(groupIndex), 1) Then
                     Return True
                 End If
-                If CancelState.bhz Then
+                If CancelState.Cancelled Then
                     Return False
                 End If
             Next
@@ -103,7 +103,7 @@ Partial Friend Module CombinationSearch
                 If CheckGroup(groups(groupIndex), attempt) Then
                     Return True
                 End If
-                If CancelState.bhz Then
+                If CancelState.Cancelled Then
                     Return False
                 End If
             Next
@@ -124,7 +124,7 @@ Partial Friend Module CombinationSearch
             Bits.Unpack(pair.SecondRef, catalogIndex, diskOffset)
             Dim match As Sources.Context = Nothing
             For diskIndex As Integer = 0 To _disks.Count - 1
-                If CancelState.bhz Then
+                If CancelState.Cancelled Then
                     Return False
                 End If
                 If OverlapChecker.CheckMemberOverlap(frame._children(memberIndex), memberOffset, _disks(diskIndex), diskOffset) Then
@@ -169,7 +169,7 @@ Partial Friend Module CombinationSearch
             For first As Integer = 0 To _disks.Count - 1
                 For second As Integer = 0 To _disks.Count - 1
                     If second = first Then Continue For
-                    If CancelState.bhz Then
+                    If CancelState.Cancelled Then
                         Return False
                     End If
 
@@ -219,7 +219,7 @@ Partial Friend Module CombinationSearch
         ' one of them.
         EntropyAnalyzer.AnalyzeAll(_disks, New List(Of Long)(offsets), _parityWidths)
 
-        If CancelState.bhz Then
+        If CancelState.Cancelled Then
             Return False
         End If
 
@@ -329,7 +329,7 @@ Partial Friend Module CombinationSearch
             Next
 
             Dim order(columns.Count - 1) As Integer
-            If CancelState.bhz Then
+            If CancelState.Cancelled Then
                 Return False
             End If
             If TryOrder(columns, order, 0, New List(Of Sources.Context)) Then
@@ -375,7 +375,7 @@ Partial Friend Module CombinationSearch
     ''' each column, and the caller reads the candidates from it.
     ''' </summary>
     Private Function TryOrder(ByVal columns As List(Of List(Of SearchCandidate)), ByRef order() As Integer, ByVal position As Integer, ByVal used As List(Of Sources.Context)) As Boolean
-        If CancelState.bhz Then
+        If CancelState.Cancelled Then
             Return False
         End If
         If position < order.Length Then
@@ -416,7 +416,7 @@ Partial Friend Module CombinationSearch
             ' table may have at most about 5 percent. A wrong order is usually rejected by the
             ' cheapest stage.
             For index As Integer = 10 To 19
-                If CancelState.bhz Then
+                If CancelState.Cancelled Then
                     Return False
                 End If
                 Dim parity As Integer = 0
@@ -432,7 +432,7 @@ Partial Friend Module CombinationSearch
             If Not mismatch Then
                 Dim errors As Integer = 0
                 For index As Integer = 256 * 1024 To 256 * 1024 + 1023
-                    If CancelState.bhz Then
+                    If CancelState.Cancelled Then
                         Return False
                     End If
                     Dim parity As Integer = 0
@@ -453,7 +453,7 @@ Partial Friend Module CombinationSearch
             If Not mismatch Then
                 Dim errors As Integer = 0
                 For index As Integer = 0 To 16 * 1024 * 1024 - 1
-                    If CancelState.bhz Then
+                    If CancelState.Cancelled Then
                         Return False
                     End If
                     Dim parity As Integer = 0

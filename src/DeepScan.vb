@@ -55,11 +55,11 @@ Friend Module DeepScan
             ProgressReporter.qe(2, 0, 0)
             ProgressReporter.qe(3, 0, 0)
             FindStructures()
-            If CancelState.bhz Then Return
+            If CancelState.Cancelled Then Return
             FindLayout()
-            If CancelState.bhz Then Return
+            If CancelState.Cancelled Then Return
             MatchSignatures()
-            If CancelState.bhz Then Return
+            If CancelState.Cancelled Then Return
             If DataCache.DataDirectory <> String.Empty Then
                 DataCache.SaveDataset()
             End If
@@ -89,7 +89,7 @@ Friend Module DeepScan
         Dim buffer As Byte() = BufferPool.aln()
         Try
             For i As Integer = 0 To slabs.Count - 1
-                If CancelState.bhz Then Return
+                If CancelState.Cancelled Then Return
                 ReadSlab(slabs(i), buffer)
                 Scanned(slabs(i)) = ScanSlab(slabs(i), buffer)
                 ProgressReporter.qe(1, 0, (i + 1) / slabs.Count)
@@ -172,7 +172,7 @@ Friend Module DeepScan
         Dim buffer As Byte() = BufferPool.aln()
         Try
             For i As Integer = 0 To slabs.Count - 1
-                If CancelState.bhz Then Return
+                If CancelState.Cancelled Then Return
                 ReadSlab(slabs(i), buffer)
                 Dim scan As New EntryCodec.ScanBuffer()
                 scan.ahl = buffer
@@ -367,7 +367,7 @@ Friend Module DeepScan
             Next
             If slots.Count = 0 Then Continue For
             EntropyAnalyzer.AnalyzeAll(New List(Of Sources.Context) From {EntryCodec.ago(disk)}, slots, widths)
-            If CancelState.bhz Then Return
+            If CancelState.Cancelled Then Return
             For Each slot As Long In slots
                 Dim votes As Dictionary(Of Long, Long) = places(Bits.aoq(disk, slot))
                 For Each packed As Long In New List(Of Long)(votes.Keys)
@@ -492,7 +492,7 @@ Friend Module DeepScan
             chains.Add(best)
         Next
         ConfirmParityColumns(places)
-        If CancelState.bhz Then Return
+        If CancelState.Cancelled Then Return
         For Each pair As KeyValuePair(Of Integer, Dictionary(Of Long, Long)) In places
             Dim most As Long = 0
             For Each candidate As KeyValuePair(Of Long, Long) In pair.Value

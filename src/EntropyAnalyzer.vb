@@ -37,7 +37,7 @@ Friend Module EntropyAnalyzer
                 Dim counters(0 To 255) As Long
                 Dim countSum As Int32 = 0
                 For fragmentStart As Int32 = blockPosition * fragmentSize To 1023 * fragmentSize Step job.BlockSize * fragmentSize
-                    If CancelState.bhz Then Return
+                    If CancelState.Cancelled Then Return
                     For byteIndex As Int32 = fragmentStart To fragmentStart + fragmentSize - 1
                         Dim testByte As Byte = job.Data(byteIndex)
                         countSum += 1

@@ -430,7 +430,7 @@ Public Class MainWnd
         End If
 
         ' Start searching for new disks
-        CancelState.bhz = False
+        CancelState.Cancelled = False
         BtnCloseFindDisks.Enabled = False
         BtnFindDisks.Enabled = False
         BtnDeepScan.Enabled = False
@@ -498,7 +498,7 @@ Public Class MainWnd
         RecoveryScanner.PopulateResults(ListViewPools)
         ' A search that ran to completion locks further searching. RunDeepScan reads _readOnlyMode
         ' when it re-enables Find Disks.
-        If Not CancelState.bhz Then
+        If Not CancelState.Cancelled Then
             BtnFindDisks.Enabled = False
             RecoveryScanner._readOnlyMode = True
         End If
@@ -649,7 +649,7 @@ Public Class MainWnd
 
         ' A cancelled scan returns to the pools page and re-enables the buttons; a finished one
         ' lists the volumes.
-        If Not CancelState.bhz Then
+        If Not CancelState.Cancelled Then
             ShowStoragePoolInfoTree()
         Else
             ShowInTabPage(tabSpacedbVar)
@@ -662,7 +662,7 @@ Public Class MainWnd
         If Not CheckLicense() Then
             Return
         End If
-        CancelState.bhz = False
+        CancelState.Cancelled = False
         MessageBox.Show(Me, "The deep scan may take a long time.", "Deep" & ChrW(13) & ChrW(10) & "Scan", MessageBoxButtons.OK, MessageBoxIcon.Information)
         RunDeepScan()
     End Sub
@@ -680,7 +680,7 @@ Public Class MainWnd
 
         MessageBox.Show(Me, "The deep scan data has been loaded.", "Deep" & ChrW(13) & ChrW(10) & "Scan", MessageBoxButtons.OK, MessageBoxIcon.Information)
         ' Loaded data still goes through RunDeepScan, which asks for an empty output folder.
-        CancelState.bhz = False
+        CancelState.Cancelled = False
         RunDeepScan()
     End Sub
 
@@ -718,7 +718,7 @@ Public Class MainWnd
             ByVal e As System.EventArgs) _
             Handles BtnStop.Click
         ' Stop only raises the flag; the running work decides when to end.
-        CancelState.bhz = True
+        CancelState.Cancelled = True
         BtnStop.Enabled = False
     End Sub
 

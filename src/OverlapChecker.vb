@@ -49,7 +49,7 @@ Module OverlapChecker
         For i As Long = 0 To 524287
 
             ' Cancelling returns before anything is recorded.
-            If CancelState.bhz Then
+            If CancelState.Cancelled Then
 
                 Return False
 

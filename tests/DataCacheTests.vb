@@ -73,14 +73,14 @@ Public Class DataCacheTests
                 Assert.Empty(DeepScanTests.RunBehindTheGates(window, "RunDeepScan", saved.Folder))
                 DeepScanTests.StartState(images)
                 ' Stop leaves the scan cancelled until the next scan starts.
-                CancelState.bhz = True
+                CancelState.Cancelled = True
 
                 Dim seen As List(Of String) = DeepScanTests.RunBehindTheGates(window, "LoadtoolStripMenuItem_Click", saved.Folder, output.Folder)
                 Assert.EndsWith(": The deep scan data has been loaded.", seen.Single())
                 Assert.Same(window.TabVolumes, window.MainPages.TabPages(0))
                 Assert.Same(ClusterBuilder.Results.Single(), window.ListViewVolumes.Items.Cast(Of ListViewItem)().Single().Tag)
             Finally
-                CancelState.bhz = False
+                CancelState.Cancelled = False
                 window.Dispose()
                 Launcher._mainWindow = Nothing
             End Try

@@ -16,7 +16,7 @@ Public Class DeepScanTests
         BatchCodec.aam.Clear()
         BatchCodec.aaq.Clear()
         ClusterBuilder.Results.Clear()
-        CancelState.bhz = False
+        CancelState.Cancelled = False
         EntryCodec.ago = images.Paths.Select(Function(p) CType(New FileSourceDisk(p), Sources.Context)).ToArray()
         EntryCodec.agp = EntryCodec.ago.Length
     End Sub
@@ -248,13 +248,13 @@ Public Class DeepScanTests
                 stopper.Start()
                 Try
                     Assert.Empty(RunBehindTheGates(window, "RunDeepScan", data.Folder))
-                    Assert.True(CancelState.bhz)
+                    Assert.True(CancelState.Cancelled)
                     Assert.Empty(ClusterBuilder.Results)
                     Assert.InRange(DeepScan.Scanned.Count, 0, 17)
                     Assert.Same(window.TabSpacedb, window.MainPages.TabPages(0))
                     Assert.True(window.BtnDeepScan.Enabled)
                 Finally
-                    CancelState.bhz = False
+                    CancelState.Cancelled = False
                     window.Dispose()
                     Launcher._mainWindow = Nothing
                 End Try

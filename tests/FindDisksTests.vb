@@ -77,7 +77,7 @@ Public Class FindDisksTests
     ''' Returns the space with the given name.
     ''' </summary>
     Private Shared Function SearchBehindTheGate(ByVal window As MainWnd, ByVal space As String) As LayoutXml.Frame
-        CancelState.bhz = False
+        CancelState.Cancelled = False
         window.BtnCloseFindDisks.Enabled = False
         window.MainPages.TabPages.Clear()
         window.MainPages.TabPages.Add(window.TabFindDisksProgress)
