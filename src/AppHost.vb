@@ -14,7 +14,7 @@ Friend Module AppHost
     ''' Formats a duration in seconds for the remaining-time estimate, for example "2 hours 5
     ''' minutes", "3 minutes" or "40 seconds".
     ''' </summary>
-    Friend Function amf(ByVal seconds As Double) As String
+    Friend Function FormatDuration(ByVal seconds As Double) As String
         Dim span As TimeSpan = TimeSpan.FromSeconds(Math.Max(0, Math.Round(seconds)))
         If span.TotalHours >= 1 Then
             Return CInt(Math.Floor(span.TotalHours)).ToString() & " hours " & span.Minutes.ToString() & " minutes"
@@ -28,7 +28,7 @@ Friend Module AppHost
     ''' <summary>
     ''' True for a physical drive path, \\.\PhysicalDriveN.
     ''' </summary>
-    Friend Function amk(ByVal path As String) As Boolean
+    Friend Function IsPhysicalDrivePath(ByVal path As String) As Boolean
         Return path.StartsWith("\\.\PhysicalDrive", StringComparison.OrdinalIgnoreCase)
     End Function
 

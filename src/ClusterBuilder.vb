@@ -506,7 +506,7 @@ Module ClusterBuilder
             End With
 
         Next
-        ProgressReporter.qe(3, 0, 0.5)
+        ProgressReporter.SetPhase(3, 0, 0.5)
 
         For i = 0 To votes_into_match_per_slab.Count - 1
 
@@ -533,7 +533,7 @@ Module ClusterBuilder
             End With
 
         Next
-        ProgressReporter.qe(3, 0, 1.0)
+        ProgressReporter.SetPhase(3, 0, 1.0)
 
         For i = 1 To slabs_attributed_to_pools.Count - 1
 

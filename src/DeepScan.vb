@@ -51,9 +51,9 @@ Friend Module DeepScan
 
     Private Sub Run()
         Try
-            ProgressReporter.qe(1, 0, 0)
-            ProgressReporter.qe(2, 0, 0)
-            ProgressReporter.qe(3, 0, 0)
+            ProgressReporter.SetPhase(1, 0, 0)
+            ProgressReporter.SetPhase(2, 0, 0)
+            ProgressReporter.SetPhase(3, 0, 0)
             FindStructures()
             If CancelState.Cancelled Then Return
             FindLayout()
@@ -65,7 +65,7 @@ Friend Module DeepScan
             End If
             ClusterBuilder.Results.Clear()
             ClusterBuilder.RunClustering()
-            ProgressReporter.qe(3, 0, 1)
+            ProgressReporter.SetPhase(3, 0, 1)
         Catch ex As Exception
             DebugLog.LogException(ex)
         Finally
@@ -92,12 +92,12 @@ Friend Module DeepScan
                 If CancelState.Cancelled Then Return
                 ReadSlab(slabs(i), buffer)
                 Scanned(slabs(i)) = ScanSlab(slabs(i), buffer)
-                ProgressReporter.qe(1, 0, (i + 1) / slabs.Count)
+                ProgressReporter.SetPhase(1, 0, (i + 1) / slabs.Count)
             Next
         Finally
             BufferPool.alo(buffer)
         End Try
-        ProgressReporter.qe(1, 0, 1)
+        ProgressReporter.SetPhase(1, 0, 1)
     End Sub
 
     ''' <summary>
@@ -178,7 +178,7 @@ Friend Module DeepScan
                 scan.ahl = buffer
                 scan.ahm = FileSignatures.FindMatches(buffer)
                 EntryCodec.agj(slabs(i)).RemoveAll(Function(f) TypeOf f Is FileSignatures.NameSignatureRule AndAlso Not f.Match(scan, CInt(f.Offset)))
-                ProgressReporter.qe(3, 0, 0.5 * (i + 1) / slabs.Count)
+                ProgressReporter.SetPhase(3, 0, 0.5 * (i + 1) / slabs.Count)
             Next
         Finally
             BufferPool.alo(buffer)
@@ -430,11 +430,11 @@ Friend Module DeepScan
                 End If
             Next
         Next
-        ProgressReporter.qe(2, 0, 0.2)
+        ProgressReporter.SetPhase(2, 0, 0.2)
         If samples Then
             Planner.RunAnalysis()
         End If
-        ProgressReporter.qe(2, 0, 0.4)
+        ProgressReporter.SetPhase(2, 0, 0.4)
 
         ' The layouts Planner considers, those it ranks first ahead of the rest.
         Dim ranked As New List(Of Planner.Candidate)(Planner.SimpleCandidates)
@@ -507,7 +507,7 @@ Friend Module DeepScan
                 Vote(chain(i - 1).Slab, chain(i).Slab)
             Next
         Next
-        ProgressReporter.qe(2, 0, 0.7)
+        ProgressReporter.SetPhase(2, 0, 0.7)
 
         ' Consecutive records also tell, for each column a slab may have, where the next one's
         ' slab lies relative to it; ClusterBuilder lends places along these links.
@@ -528,7 +528,7 @@ Friend Module DeepScan
                 Next
             Next
         Next
-        ProgressReporter.qe(2, 0, 1)
+        ProgressReporter.SetPhase(2, 0, 1)
     End Sub
 
 #End Region

@@ -82,7 +82,7 @@ Friend Module LayoutXml
         End If
 
         If Left(path, 4) = StringTable.GetString(-1707698856) Then
-            If AppHost.amk(path) Then
+            If AppHost.IsPhysicalDrivePath(path) Then
                 source = New PathSources.FileDataSource(Right(path, Len(path) - 17))
             Else
                 If path(5) = StringTable.GetString(-1707694059) Then

@@ -286,8 +286,8 @@ Public Class MainWnd
     ''' </summary>
     Private Sub ShowRemainingTime(ByVal strPhaseText As String, ByRef dtPStart As DateTime, ByVal iPProgress As Integer, ByRef iPBeforeStart As Integer, ByRef iPBeforeDone As Integer, ByVal oLabel As Label)
         If iPProgress <> 0 Then
-            ' qb is the value that marks a phase as complete.
-            If iPProgress = ProgressReporter.qb Then
+            ' PhaseDone is the value that marks a phase as complete.
+            If iPProgress = ProgressReporter.PhaseDone Then
                 oLabel.Visible = True
                 oLabel.Text = strPhaseText + " - done"
             Else
@@ -304,16 +304,16 @@ Public Class MainWnd
                     If iPProgress <> iPBeforeStart Then
                         ' Estimates start only after 5 percent of the phase. The check above also
                         ' keeps the divisor below nonzero.
-                        If (iPProgress / ProgressReporter.qb) > 0.05 Then
+                        If (iPProgress / ProgressReporter.PhaseDone) > 0.05 Then
                             If iPProgress <> iPBeforeDone Then
                                 ' Anything done yet?
                                 Dim dtElapsed As TimeSpan = Now.Subtract(dtPStart)
                                 Dim dElapsedSeconds As Double = dtElapsed.TotalSeconds
                                 ' Remaining time is elapsed time per unit since the baseline,
-                                ' multiplied by the units left. Example with qb of 1000: baseline
+                                ' multiplied by the units left. Example with PhaseDone of 1000: baseline
                                 ' 100, now 300 after 60 s, gives 60 / 200 * 700 = 210 s.
-                                Dim dRoughEstimate As Double = dElapsedSeconds / (iPProgress - iPBeforeStart) * (ProgressReporter.qb - iPProgress)
-                                strRemaining = " - approximately " + AppHost.amf(dRoughEstimate) + " remaining"
+                                Dim dRoughEstimate As Double = dElapsedSeconds / (iPProgress - iPBeforeStart) * (ProgressReporter.PhaseDone - iPProgress)
+                                strRemaining = " - approximately " + AppHost.FormatDuration(dRoughEstimate) + " remaining"
                                 iPBeforeDone = iPProgress
                             Else
                                 ' Progress has not moved since the last estimate, so the label
@@ -339,9 +339,9 @@ Public Class MainWnd
 
         ' Compute progress
         Dim iP1Progress, iP2Progress, iP3Progress As Integer
-        ' The bars have Maximum 1000, and ProgressBar.Value throws outside 0..Maximum, so qd must
+        ' The bars have Maximum 1000, and ProgressBar.Value throws outside 0..Maximum, so ReadPhases must
         ' report values in that range.
-        ProgressReporter.qd(iP1Progress, iP2Progress, iP3Progress)
+        ProgressReporter.ReadPhases(iP1Progress, iP2Progress, iP3Progress)
 
         ' Update GUI
         ProgressP1.Value = iP1Progress
