@@ -6,25 +6,6 @@ Imports System.Runtime.InteropServices
 Friend Module BufferUtil
 
     ''' <summary>
-    ''' A set of items: pq adds, pr tells membership, ps counts.
-    ''' </summary>
-    Friend Class ItemSet(Of T)
-        Private _items As New HashSet(Of T)
-
-        Friend Sub pq(ByVal item As T)
-            _items.Add(item)
-        End Sub
-
-        Friend Function pr(ByVal item As T) As Boolean
-            Return _items.Contains(item)
-        End Function
-
-        Friend Function ps() As Integer
-            Return _items.Count
-        End Function
-    End Class
-
-    ''' <summary>
     ''' True when every byte of the buffer is zero.
     ''' </summary>
     Friend Function IsAllZeros(ByVal data As Byte()) As Boolean

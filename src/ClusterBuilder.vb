@@ -566,15 +566,15 @@ Module ClusterBuilder
 
             Else
 
-                Dim sets_with_minimum_number_of_disks = New BufferUtil.ItemSet(Of Int32)
+                Dim sets_with_minimum_number_of_disks = New HashSet(Of Int32)
 
                 For j = 0 To slabs_attributed_to_pools.Item(i).Count - 1
 
-                    sets_with_minimum_number_of_disks.pq(CInt(PackedFields.GetSignedValue(BatchCodec.aam.Item(slabs_attributed_to_pools.Item(i).Item(j)).abn)))
+                    sets_with_minimum_number_of_disks.Add(CInt(PackedFields.GetSignedValue(BatchCodec.aam.Item(slabs_attributed_to_pools.Item(i).Item(j)).abn)))
 
                 Next
 
-                If sets_with_minimum_number_of_disks.ps() < 6 Then
+                If sets_with_minimum_number_of_disks.Count < 6 Then
 
                     DebugLog.LogFormat(StringTable.GetString(-1707683168), i, 6, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
                     pools_to_remove.Add(i)
@@ -583,10 +583,10 @@ Module ClusterBuilder
 
                     ' Set size is taken from the pool's first slab only.
                     Dim set_size = PackedFields.GetLowNibble(BatchCodec.aam.Item(slabs_attributed_to_pools.Item(i).Item(0)).abn)
-                    ' Example: ps() of 10 and low nibble 4 give 40 fillable slabs. With 20
+                    ' Example: Count of 10 and low nibble 4 give 40 fillable slabs. With 20
                     ' present, 0.5 are missing, which is above 0.4, so the pool is dropped. With
                     ' 25 present, 0.375 are missing and the pool is kept.
-                    Dim maximum_fillable_slabs As Int32 = sets_with_minimum_number_of_disks.ps() * set_size
+                    Dim maximum_fillable_slabs As Int32 = sets_with_minimum_number_of_disks.Count * set_size
                     Dim slabs_actually_filled = slabs_attributed_to_pools.Item(i).Count
                     Dim slabs_not_found = maximum_fillable_slabs - slabs_actually_filled
                     DebugLog.LogFormat(StringTable.GetString(-1707683087), i, slabs_not_found / maximum_fillable_slabs, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -882,15 +882,15 @@ Module ClusterBuilder
             ' 2. confirm that slabs in first_pool_index do not have match in second_pool_index.
             ' 3. move all slabs from both pools into a new pool.
 
-            Dim slabs_found As New BufferUtil.ItemSet(Of Int64)
+            Dim slabs_found As New HashSet(Of Int64)
 
-            ' If slabs_found.pr reports True for any slab's packed state in either pool, the merge
+            ' If slabs_found.Contains reports True for any slab's packed state in either pool, the merge
             ' is abandoned and both pools stay as they are.
             For x As Int32 = 0 To slabs_attributed_to_pools.Item(first_pool_index).Count - 1
 
                 Dim packed_state = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(first_pool_index).Item(x)).abn
 
-                If slabs_found.pr(packed_state) Then
+                If slabs_found.Contains(packed_state) Then
 
                     this_op_string &= StringTable.GetString(-1707683728)
 
@@ -898,7 +898,7 @@ Module ClusterBuilder
 
                 End If
 
-                slabs_found.pq(packed_state)
+                slabs_found.Add(packed_state)
 
             Next
 
@@ -906,7 +906,7 @@ Module ClusterBuilder
 
                 Dim packed_state = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(second_pool_index).Item(x)).abn
 
-                If slabs_found.pr(packed_state) Then
+                If slabs_found.Contains(packed_state) Then
 
                     this_op_string &= StringTable.GetString(-1707683728)
 
@@ -914,7 +914,7 @@ Module ClusterBuilder
 
                 End If
 
-                slabs_found.pq(packed_state)
+                slabs_found.Add(packed_state)
 
             Next
 

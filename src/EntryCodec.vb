@@ -42,7 +42,7 @@ Friend Module EntryCodec
     ''' </summary>
     Friend NotInheritable Class ScanBuffer
         Friend ahl As Byte()
-        Friend ahm As List(Of BufferUtil.ItemSet(Of Integer))
+        Friend ahm As List(Of HashSet(Of Integer))
     End Class
 
     ''' <summary>

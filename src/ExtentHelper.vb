@@ -2,7 +2,7 @@ Module ExtentHelper
    Friend Instance As New ExtentMapper()
 
    Friend NotInheritable Class ExtentMapper
-      Friend Function AddExtent(ByVal start As Long, ByVal extents As SortedDictionary(Of Long, ImageParser.SymbolEntry), ByVal count As Integer, ByRef used As BufferUtil.ItemSet(Of Long)) As Boolean
+      Friend Function AddExtent(ByVal start As Long, ByVal extents As SortedDictionary(Of Long, ImageParser.SymbolEntry), ByVal count As Integer, ByRef used As HashSet(Of Long)) As Boolean
          extents(start) = New ImageParser.SymbolEntry With {.Start = start, .[End] = -1L}
          Return False
       End Function

@@ -85,7 +85,7 @@ Friend Module FileSignatures
 
     Private signaturesByName As New Dictionary(Of String, List(Of Integer))
     Private unknownExtensionCounts As New Dictionary(Of String, Long)
-    Private excludedNames As New BufferUtil.ItemSet(Of String)
+    Private excludedNames As New HashSet(Of String)
 
     Private loaded As Boolean = False
 
@@ -138,14 +138,14 @@ Friend Module FileSignatures
             Continue For
         Next
         DebugLog.LogFormat(StringTable.GetString(-1707699490), signatures.Count, twoByteCount, (twoByteSignatures.Count / twoByteCount), threeByteCount, (threeByteSignatures.Count / threeByteCount), Nothing, Nothing, Nothing, Nothing)
-        DebugLog.LogFormat(StringTable.GetString(-1707699706), excludedNames.ps(), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        DebugLog.LogFormat(StringTable.GetString(-1707699706), excludedNames.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
         Return
     End Sub
 
-    Friend Function FindMatches(ByVal data As Byte()) As List(Of BufferUtil.ItemSet(Of Integer))
-        Dim matches As New List(Of BufferUtil.ItemSet(Of Integer))(signatures.Count)
+    Friend Function FindMatches(ByVal data As Byte()) As List(Of HashSet(Of Integer))
+        Dim matches As New List(Of HashSet(Of Integer))(signatures.Count)
         For i As Integer = 0 To (signatures.Count - 1)
-            matches.Add(New BufferUtil.ItemSet(Of Integer))
+            matches.Add(New HashSet(Of Integer))
         Next
         Dim hitCount As Integer = 0
         For position As Integer = 0 To (data.Length - 3)
@@ -169,7 +169,7 @@ Friend Module FileSignatures
                         Next
                         If match Then
                             For distance As Integer = 0 To (sig.MaxSearchLen - 1) Step 512
-                                matches(index).pq(position - (position Mod 512) - distance)
+                                matches(index).Add(position - (position Mod 512) - distance)
                             Next
                         End If
                     Else
@@ -184,7 +184,7 @@ Friend Module FileSignatures
                             End If
                         Next
                         If match Then
-                            matches(index).pq(position - (position Mod 512))
+                            matches(index).Add(position - (position Mod 512))
                         End If
                     End If
                     sig = Nothing
@@ -208,7 +208,7 @@ Friend Module FileSignatures
                             Next
                             If match Then
                                 For distance As Integer = 0 To (sig.MaxSearchLen - 1) Step 512
-                                    matches(index).pq(position - (position Mod 512) - distance)
+                                    matches(index).Add(position - (position Mod 512) - distance)
                                 Next
                             End If
                         Else
@@ -223,7 +223,7 @@ Friend Module FileSignatures
                                 End If
                             Next
                             If match Then
-                                matches(index).pq(position - (position Mod 512))
+                                matches(index).Add(position - (position Mod 512))
                             End If
                         End If
                         sig = Nothing
@@ -232,7 +232,7 @@ Friend Module FileSignatures
             End If
         Next
         For i As Integer = 0 To (signatures.Count - 1)
-            If matches(i).ps = 0 Then matches(i) = Nothing
+            If matches(i).Count = 0 Then matches(i) = Nothing
         Next
         Return matches
     End Function
@@ -392,17 +392,17 @@ Friend Module FileSignatures
 
     Private Sub AddExclusion(ByVal s As String)
         Trace.Assert(s = s.ToLower())
-        excludedNames.pq(s)
+        excludedNames.Add(s)
         Return
     End Sub
 
     Friend Function IsExcluded(ByVal FileName As String) As Boolean
         FileName = FileName.ToLower
-        If excludedNames.pr(FileName) Then Return False
+        If excludedNames.Contains(FileName) Then Return False
         Dim dot As Integer = FileName.LastIndexOf(StringTable.GetString(-1707699622))
         If dot > 0 Then
             Dim extension As String = FileName.Substring(dot)
-            Return (excludedNames.pr(extension) = False)
+            Return (excludedNames.Contains(extension) = False)
         Else
             Return False
         End If
@@ -692,7 +692,7 @@ Friend Module FileSignatures
             For i As Integer = 0 To (Me.SignatureIndices.Count - 1)
                 Dim index As Integer = Me.SignatureIndices(i)
                 If buffer.ahm(index) Is Nothing = False Then
-                    If buffer.ahm(index).pr(segment) = True Then Return True
+                    If buffer.ahm(index).Contains(segment) = True Then Return True
                 End If
             Next
             Return False

@@ -4,7 +4,7 @@ Module OverlapChecker
     ''' Extents already found alike but nearly empty. Any later check involving them returns False
     ''' at once.
     ''' </summary>
-    Private _checkedExtents As New Dictionary(Of Sources.Context, BufferUtil.ItemSet(Of Integer))
+    Private _checkedExtents As New Dictionary(Of Sources.Context, HashSet(Of Integer))
 
     Friend Function CheckMemberOverlap(ByVal segment As LayoutXml.Segment, ByVal segmentExtent As Integer, ByVal other As Sources.Context, ByVal otherExtent As Integer) As Boolean
         Return CheckDiskOverlap(segment._source, segmentExtent, other, otherExtent)
@@ -20,7 +20,7 @@ Module OverlapChecker
         Dim message As String = String.Format("Checking {0} extent {1} against {2} extent {3}", first.ju, firstExtent, second.ju, secondExtent)
 
         If _checkedExtents.ContainsKey(first) Then
-            If _checkedExtents(first).pr(firstExtent) Then
+            If _checkedExtents(first).Contains(firstExtent) Then
                 message = message & " but already checked."
                 DebugLog.LogLine(message)
                 Return False
@@ -28,7 +28,7 @@ Module OverlapChecker
         End If
 
         If _checkedExtents.ContainsKey(second) Then
-            If _checkedExtents(second).pr(secondExtent) Then
+            If _checkedExtents(second).Contains(secondExtent) Then
                 message = message & " but already checked."
                 DebugLog.LogLine(message)
                 Return False
@@ -97,11 +97,11 @@ Module OverlapChecker
         DebugLog.LogLine(message)
 
         ' Both extents are marked so neither is compared again.
-        If Not _checkedExtents.ContainsKey(first) Then _checkedExtents.Add(first, New BufferUtil.ItemSet(Of Integer))
-        If Not _checkedExtents.ContainsKey(second) Then _checkedExtents.Add(second, New BufferUtil.ItemSet(Of Integer))
+        If Not _checkedExtents.ContainsKey(first) Then _checkedExtents.Add(first, New HashSet(Of Integer))
+        If Not _checkedExtents.ContainsKey(second) Then _checkedExtents.Add(second, New HashSet(Of Integer))
 
-        _checkedExtents(first).pq(firstExtent)
-        _checkedExtents(second).pq(secondExtent)
+        _checkedExtents(first).Add(firstExtent)
+        _checkedExtents(second).Add(secondExtent)
 
         Return False
 

@@ -136,7 +136,7 @@ Module Planner
         ' trying to remove all but best member
         For Each period As Integer In winners.Keys
             For Each kind As LayoutTypes.BoundKind In winners(period).Keys
-                Dim groupChecked As New BufferUtil.ItemSet(Of Long)
+                Dim groupChecked As New HashSet(Of Long)
                 Dim sortedSector As SortedDictionary(Of Long, Long) = winners(period)(kind)
                 ' Repeatedly takes the highest-scoring unchosen offset. It then absorbs the
                 ' unbroken run of positive neighbours at 512 spacing on each side into that
@@ -148,7 +148,7 @@ Module Planner
 
                     ' search for best sector
                     For Each sectorKvp As KeyValuePair(Of Long, Long) In sortedSector
-                        If groupChecked.pr(sectorKvp.Key) Then
+                        If groupChecked.Contains(sectorKvp.Key) Then
                             Continue For
                         ElseIf bestValue < sectorKvp.Value Then
                             bestSector = sectorKvp.Key
@@ -162,7 +162,7 @@ Module Planner
                     End If
 
                     ' add all sectors with half block or one block spacing lower value to its value
-                    groupChecked.pq(bestSector)
+                    groupChecked.Add(bestSector)
 
                     For modifier As Integer = -1 To 1 Step 2
                         Dim findSector As Long = bestSector + modifier * 1 * 512 ' * blocksize
@@ -284,7 +284,7 @@ Module Planner
     ''' place, in its original order.
     ''' </summary>
     Private Sub FilterCandidates(ByVal candidates As List(Of Candidate), ByVal stride As Long)
-        Dim dropped As New BufferUtil.ItemSet(Of Integer)
+        Dim dropped As New HashSet(Of Integer)
         For i As Integer = 0 To candidates.Count - 1
             For j As Integer = 0 To candidates.Count - 1
                 If i <> j Then
@@ -296,10 +296,10 @@ Module Planner
                             indexDiff = indexDiff \ stride
                             If indexDiff < first.Period Then ' found a winner (probably)
                                 If first.Score < second.Score Then
-                                    dropped.pq(i)
+                                    dropped.Add(i)
                                 End If
                                 If second.Score < first.Score Then
-                                    dropped.pq(j)
+                                    dropped.Add(j)
                                 End If
                             End If
                         End If
@@ -309,7 +309,7 @@ Module Planner
         Next
         Dim kept As New List(Of Candidate)
         For i As Integer = 0 To candidates.Count - 1
-            If Not dropped.pr(i) Then
+            If Not dropped.Contains(i) Then
                 DebugLog.LogFormat(StringTable.GetString(-1707692357), candidates(i).Offset, candidates(i).Period, candidates(i).Kind, candidates(i).Score)
                 kept.Add(candidates(i))
             End If

@@ -652,7 +652,7 @@ Module RecoveryScanner
         ' Each disk is scanned separately, so a virtual disk described on several members yields
         ' one frame per disk. The first frame with a given signature is kept, so which copy
         ' survives depends on thread finish order.
-        Dim seen As New BufferUtil.ItemSet(Of String)
+        Dim seen As New HashSet(Of String)
 
         For i As Integer = 0 To _scanGroups.Count - 1
 
@@ -664,10 +664,10 @@ Module RecoveryScanner
                 'Check that this hasn't already been instantiated with different pool membership.
                 Dim signature As String = group._pools(poolIndex).Signature
 
-                If seen.pr(signature) Then
+                If seen.Contains(signature) Then
                     group._pools.RemoveAt(poolIndex)
                 Else
-                    seen.pq(signature)
+                    seen.Add(signature)
                     poolIndex = poolIndex + 1
                 End If
 

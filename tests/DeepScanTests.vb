@@ -154,8 +154,8 @@ Public Class DeepScanTests
                 Dim data(1023) As Byte
                 bytes(i).CopyTo(data, 509)
                 Array.Copy(bytes(i), 0, data, 1021, 3)
-                Dim found As BufferUtil.ItemSet(Of Integer) = FileSignatures.FindMatches(data)(rule.SignatureIndices(i))
-                Assert.True(found.pr(0) And found.ps() = 1)
+                Dim found As HashSet(Of Integer) = FileSignatures.FindMatches(data)(rule.SignatureIndices(i))
+                Assert.True(found.Contains(0) And found.Count = 1)
             Next
         Finally
             EntryCodec.agj.Clear()
