@@ -7,7 +7,7 @@ Friend Module Bits
     Private Const SlabBits As Integer = 20
     Private Const SlabMask As Integer = (1 << SlabBits) - 1
 
-    Friend Function aoq(ByVal childIndex As Integer, ByVal slot As Long) As Integer
+    Friend Function Pack(ByVal childIndex As Integer, ByVal slot As Long) As Integer
         Return (childIndex << SlabBits) Or CInt(slot And SlabMask)
     End Function
 

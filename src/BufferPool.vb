@@ -6,7 +6,7 @@ Friend Module BufferPool
     Private Const SlabBytes As Integer = 268435456
     Private ReadOnly _free As New Stack(Of Byte())
 
-    Friend Function aln() As Byte()
+    Friend Function Rent() As Byte()
         SyncLock _free
             If _free.Count > 0 Then
                 Return _free.Pop()
@@ -15,7 +15,7 @@ Friend Module BufferPool
         Return New Byte(SlabBytes - 1) {}
     End Function
 
-    Friend Sub alo(ByVal buffer As Byte())
+    Friend Sub Release(ByVal buffer As Byte())
         SyncLock _free
             _free.Push(buffer)
         End SyncLock

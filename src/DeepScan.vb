@@ -81,12 +81,12 @@ Friend Module DeepScan
             ' Slots 0 and 1 are the pool metadata window; data slabs start at slot 2.
             Dim slots As Long = (EntryCodec.ago(disk).mf() - FirstSlabSector) \ SlabSectors
             For slot As Long = 2 To slots - 1
-                If Not Scanned.ContainsKey(Bits.aoq(disk, slot)) Then
-                    slabs.Add(Bits.aoq(disk, slot))
+                If Not Scanned.ContainsKey(Bits.Pack(disk, slot)) Then
+                    slabs.Add(Bits.Pack(disk, slot))
                 End If
             Next
         Next
-        Dim buffer As Byte() = BufferPool.aln()
+        Dim buffer As Byte() = BufferPool.Rent()
         Try
             For i As Integer = 0 To slabs.Count - 1
                 If CancelState.Cancelled Then Return
@@ -95,7 +95,7 @@ Friend Module DeepScan
                 ProgressReporter.SetPhase(1, 0, (i + 1) / slabs.Count)
             Next
         Finally
-            BufferPool.alo(buffer)
+            BufferPool.Release(buffer)
         End Try
         ProgressReporter.SetPhase(1, 0, 1)
     End Sub
@@ -169,7 +169,7 @@ Friend Module DeepScan
         Next
         If slabs.Count = 0 Then Return
         FileSignatures.BuildSignatureTables()
-        Dim buffer As Byte() = BufferPool.aln()
+        Dim buffer As Byte() = BufferPool.Rent()
         Try
             For i As Integer = 0 To slabs.Count - 1
                 If CancelState.Cancelled Then Return
@@ -181,7 +181,7 @@ Friend Module DeepScan
                 ProgressReporter.SetPhase(3, 0, 0.5 * (i + 1) / slabs.Count)
             Next
         Finally
-            BufferPool.alo(buffer)
+            BufferPool.Release(buffer)
         End Try
     End Sub
 
@@ -369,7 +369,7 @@ Friend Module DeepScan
             EntropyAnalyzer.AnalyzeAll(New List(Of Sources.Context) From {EntryCodec.ago(disk)}, slots, widths)
             If CancelState.Cancelled Then Return
             For Each slot As Long In slots
-                Dim votes As Dictionary(Of Long, Long) = places(Bits.aoq(disk, slot))
+                Dim votes As Dictionary(Of Long, Long) = places(Bits.Pack(disk, slot))
                 For Each packed As Long In New List(Of Long)(votes.Keys)
                     If PackedFields.GetKind(packed) = LayoutTypes.BoundKind.Parity AndAlso EntropyAnalyzer.GetCachedSplit(EntryCodec.ago(disk), slot, CInt(PackedFields.GetLowNibble(packed))) = PackedFields.GetSignedNibble(packed) Then
                         votes(packed) += 1

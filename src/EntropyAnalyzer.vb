@@ -113,7 +113,7 @@ Friend Module EntropyAnalyzer
     ''' <remarks></remarks>
     Private Sub AnalyzeSource(ByVal batch As BatchJob)
 
-        Dim buffer As Byte() = BufferPool.aln()
+        Dim buffer As Byte() = BufferPool.Rent()
 
         For Each offset As Long In batch.Offsets
             Dim readPosition As Long = offset * 524288 + 264192
@@ -136,7 +136,7 @@ Friend Module EntropyAnalyzer
             Next
         Next
 
-        BufferPool.alo(buffer)
+        BufferPool.Release(buffer)
         batch.Completed.Set()
 
     End Sub

@@ -530,7 +530,7 @@ Module RecoveryScanner
                             Dim entryIndex As Integer
 
                             If childIndex >= 0 Then
-                                entryIndex = Bits.aoq(childIndex, extent._diskSlab)
+                                entryIndex = Bits.Pack(childIndex, extent._diskSlab)
                             Else
                                 entryIndex = -1
                             End If
