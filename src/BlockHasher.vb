@@ -13,7 +13,7 @@ Friend Module BlockHasher
             ' Each offset is scaled by 2,097,152, so offset 10 reads at 20,971,520.
             Dim mediaCoordinate As Long = SampleOffsets(sampleIndex) * 2048 * 1024
             Dim sector As SectorModule.Sector = SectorModule.SharedSector
-            job.Volume.me(mediaCoordinate, sector)
+            job.Volume.TryReadSector(mediaCoordinate, sector)
 
             Dim retries As Integer = 0
 
@@ -21,7 +21,7 @@ Friend Module BlockHasher
             ' the last read is used anyway.
             While retries < 3 And BufferUtil.IsAllZeros(sector.Bytes)
                 mediaCoordinate += 6144L
-                job.Volume.me(mediaCoordinate, sector)
+                job.Volume.TryReadSector(mediaCoordinate, sector)
                 retries += 1
             End While
 

@@ -724,7 +724,7 @@ Module ClusterBuilder
 
                 For i = 0 To EntryCodec.agp - 1
 
-                    pool_frame.AddChild(New LayoutXml.Segment(0, EntryCodec.ago(i).mf(), EntryCodec.ago(i)))
+                    pool_frame.AddChild(New LayoutXml.Segment(0, EntryCodec.ago(i).LengthInSectors(), EntryCodec.ago(i)))
 
                 Next
 

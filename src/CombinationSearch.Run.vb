@@ -46,7 +46,7 @@ Partial Friend Module CombinationSearch
                 For Each frame As LayoutXml.Frame In _frames
                     For index As Integer = 0 To frame._children.Count - 1
                         If CType(frame._children(index), LayoutXml.Segment)._source Is catalog Then
-                            frame._children(index) = New LayoutXml.Segment(0, disk.mf, disk)
+                            frame._children(index) = New LayoutXml.Segment(0, disk.LengthInSectors, disk)
                         End If
                     Next
                 Next

@@ -19,7 +19,7 @@ Friend Module DataCache
             StateSerializer.WriteString(BlockHasher.Checksum, writer)
             Dim disks As New Dictionary(Of Long, String)
             For i As Integer = 0 To EntryCodec.agp - 1
-                disks.Add(i, EntryCodec.ago(i).ju)
+                disks.Add(i, EntryCodec.ago(i).SourcePath)
             Next
             StateSerializer.WriteStringMap(disks, writer)
             StateSerializer.WriteInt(EntryCodec.agj.Count, writer)
@@ -85,7 +85,7 @@ Friend Module DataCache
                     Return False
                 End If
                 For i As Integer = 0 To EntryCodec.agp - 1
-                    If Not disks.ContainsKey(i) OrElse disks(i) <> EntryCodec.ago(i).ju Then
+                    If Not disks.ContainsKey(i) OrElse disks(i) <> EntryCodec.ago(i).SourcePath Then
                         Return False
                     End If
                 Next

@@ -79,7 +79,7 @@ Friend Module DeepScan
         Dim slabs As New List(Of Integer)
         For disk As Integer = 0 To EntryCodec.agp - 1
             ' Slots 0 and 1 are the pool metadata window; data slabs start at slot 2.
-            Dim slots As Long = (EntryCodec.ago(disk).mf() - FirstSlabSector) \ SlabSectors
+            Dim slots As Long = (EntryCodec.ago(disk).LengthInSectors() - FirstSlabSector) \ SlabSectors
             For slot As Long = 2 To slots - 1
                 If Not Scanned.ContainsKey(Bits.Pack(disk, slot)) Then
                     slabs.Add(Bits.Pack(disk, slot))

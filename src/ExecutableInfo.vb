@@ -1,7 +1,7 @@
 Namespace ExecutableInfo
 
     ''' <summary>
-    ''' A volume opened as \\.\X:, read through its backing object xy.
+    ''' A volume opened as \\.\X:, read through its backing object m_backing.
     ''' </summary>
     Friend Class ExecutableItem
         Inherits Sources.Context
@@ -16,20 +16,20 @@ Namespace ExecutableInfo
                 _owner = owner
             End Sub
 
-            Friend Function aiy() As String
+            Friend Function Description() As String
                 Return _owner.m_groupDescription
             End Function
 
-            Friend Function aiw(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
+            Friend Function ReadSector(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
                 Return _owner.ReadSector(position, sector)
             End Function
 
-            Friend Function aiv() As Long
+            Friend Function ByteSize() As Long
                 Return _owner.DiskSize() * 512
             End Function
         End Class
 
-        Protected xy As VolumeBacking = Nothing
+        Protected m_backing As VolumeBacking = Nothing
         Private m_letter As String = String.Empty
 
         Public Sub New()
@@ -38,11 +38,11 @@ Namespace ExecutableInfo
         Friend Sub New(ByVal driveLetter As String)
             m_letter = driveLetter
             OpenDevice(DisplayPath, "Volume: ")
-            xy = New VolumeBacking(Me)
+            m_backing = New VolumeBacking(Me)
         End Sub
 
         Private Function ReadSector(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
-            Return MyBase.me(position, sector)
+            Return MyBase.TryReadSector(position, sector)
         End Function
 
         Friend Overrides ReadOnly Property DisplayPath As String
@@ -59,10 +59,10 @@ Namespace ExecutableInfo
 
         Friend Overrides ReadOnly Property GetDescription As String
             Get
-                If xy Is Nothing Then
+                If m_backing Is Nothing Then
                     Return String.Empty
                 End If
-                Return xy.aiy()
+                Return m_backing.Description()
             End Get
         End Property
 
@@ -86,26 +86,26 @@ Namespace ExecutableInfo
 
         Friend Overridable ReadOnly Property GetSize As Long
             Get
-                If xy Is Nothing Then
+                If m_backing Is Nothing Then
                     Return 0
                 End If
-                Return xy.aiv()
+                Return m_backing.ByteSize()
             End Get
         End Property
 
         Friend Overridable Function TryReadValue(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
-            If xy Is Nothing Then
+            If m_backing Is Nothing Then
                 sector = New SectorModule.Sector()
                 Return False
             End If
-            Return xy.aiw(position, sector)
+            Return m_backing.ReadSector(position, sector)
         End Function
 
-        Friend Overrides Function [me](ByVal sector As Long, ByRef buffer As SectorModule.Sector) As Boolean
+        Friend Overrides Function TryReadSector(ByVal sector As Long, ByRef buffer As SectorModule.Sector) As Boolean
             Return TryReadValue(sector, buffer)
         End Function
 
-        Friend Overrides Function mf() As Long
+        Friend Overrides Function LengthInSectors() As Long
             Return GetSize \ 512
         End Function
 

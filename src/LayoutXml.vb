@@ -72,13 +72,13 @@ Friend Module LayoutXml
     End Function
 
     ''' <summary>
-    ''' An empty path returns Markers.ald rather than Nothing.
+    ''' An empty path returns Markers.EmptySource rather than Nothing.
     ''' </summary>
     Friend Function ParseSource(path As String) As Sources.Context
         Dim source As Sources.Context = Nothing
 
         If path = String.Empty Then
-            Return Markers.ald
+            Return Markers.EmptySource
         End If
 
         If Left(path, 4) = StringTable.GetString(-1707698856) Then
@@ -265,14 +265,14 @@ Friend Module LayoutXml
                 End If
             Next
 
-            ' An empty path gives Markers.ald, so the Nothing check below does not fire for it.
+            ' An empty path gives Markers.EmptySource, so the Nothing check below does not fire for it.
             Dim source As Sources.Context = ParseSource(sourcePath)
             If source Is Nothing Then
                 Throw New Exception(StringTable.GetString(-1707685932) & sourcePath)
             End If
-            ' A length of 0 or an absent length takes the whole source as reported by mf.
+            ' A length of 0 or an absent length takes the whole source as reported by LengthInSectors.
             If length = 0 Then
-                length = source.mf()
+                length = source.LengthInSectors()
             End If
             result = New Segment(offset, length, source)
 
@@ -1263,7 +1263,7 @@ Friend Module LayoutXml
 
             If _source Is Nothing Then Return False
             ' Reads are shifted by the window start; the bound check above uses the length only.
-            Return _source.me(offset + _offset, block)
+            Return _source.TryReadSector(offset + _offset, block)
         End Function
 
         Friend Function GetOffset() As Int64
@@ -1278,11 +1278,11 @@ Friend Module LayoutXml
 
             ' An empty source identity makes this signature empty, and Node.Signature then returns
             ' empty for the parent.
-            If _source.md() = String.Empty Then
+            If _source.GetSerial() = String.Empty Then
                 Return String.Empty
             End If
 
-            Return _source.md() & StringTable.GetString(-1707694059) & _offset.ToString & StringTable.GetString(-1707694059) & _length.ToString
+            Return _source.GetSerial() & StringTable.GetString(-1707694059) & _offset.ToString & StringTable.GetString(-1707694059) & _length.ToString
         End Function
 
         Friend Function SameAs(other As Segment) As Boolean
@@ -1302,14 +1302,14 @@ Friend Module LayoutXml
                 Return True
             End If
 
-            If Not _source.md() = other._source.md() Then Return False
+            If Not _source.GetSerial() = other._source.GetSerial() Then Return False
 
             ' Equal non-empty identities are enough. When both are empty, the sources are compared
             ' as FileDataSource; any other type throws inside the Try and counts as different.
-            If _source.md() = String.Empty = False Then Return True
+            If _source.GetSerial() = String.Empty = False Then Return True
 
             Try
-                Return CType(_source, PathSources.FileDataSource).bdf() = CType(other._source, PathSources.FileDataSource).bdf()
+                Return CType(_source, PathSources.FileDataSource).GetDriveNumber() = CType(other._source, PathSources.FileDataSource).GetDriveNumber()
             Catch ex As Exception
                 Return False
             End Try
@@ -1323,7 +1323,7 @@ Friend Module LayoutXml
             writer.WriteStartElement(StringTable.GetString(-1707685744))
 
             writer.WriteStartAttribute(StringTable.GetString(-1707685747))
-            writer.WriteValue(_source.ju())
+            writer.WriteValue(_source.SourcePath())
             writer.WriteEndAttribute()
 
             writer.WriteStartAttribute(StringTable.GetString(-1707685702))
@@ -1335,7 +1335,7 @@ Friend Module LayoutXml
             writer.WriteEndAttribute()
 
             writer.WriteStartAttribute(StringTable.GetString(-1707685724))
-            writer.WriteValue(_source.yt().zt)
+            writer.WriteValue(_source.GetTag().Kind)
             writer.WriteEndAttribute()
 
             writer.WriteEndElement()

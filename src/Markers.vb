@@ -6,7 +6,7 @@ Friend Module Markers
     ''' <summary>
     ''' The source of an empty path.
     ''' </summary>
-    Friend ReadOnly ald As Sources.Context = New DiskCatalog(String.Empty)
+    Friend ReadOnly EmptySource As Sources.Context = New DiskCatalog(String.Empty)
 
     ''' <summary>
     ''' A pool member whose disk is not among the checked ones. It has no handle, so every read
@@ -22,7 +22,7 @@ Friend Module Markers
             m_groupDescription = "Missing disk " & identifier
         End Sub
 
-        Friend Shared Function alh(ByVal name As String) As DiskCatalog
+        Friend Shared Function Create(ByVal name As String) As DiskCatalog
             Return New DiskCatalog(name)
         End Function
 
@@ -33,7 +33,7 @@ Friend Module Markers
             Return m_identifier
         End Function
 
-        Friend Overrides Function md() As String
+        Friend Overrides Function GetSerial() As String
             Return String.Empty
         End Function
 

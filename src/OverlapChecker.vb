@@ -17,7 +17,7 @@ Module OverlapChecker
     ''' </summary>
     Friend Function CheckDiskOverlap(ByVal first As Sources.Context, ByVal firstExtent As Integer, ByVal second As Sources.Context, ByVal secondExtent As Integer) As Boolean
 
-        Dim message As String = String.Format("Checking {0} extent {1} against {2} extent {3}", first.ju, firstExtent, second.ju, secondExtent)
+        Dim message As String = String.Format("Checking {0} extent {1} against {2} extent {3}", first.SourcePath, firstExtent, second.SourcePath, secondExtent)
 
         If _checkedExtents.ContainsKey(first) Then
             If _checkedExtents(first).Contains(firstExtent) Then
@@ -58,8 +58,8 @@ Module OverlapChecker
             Dim firstBuffer As SectorModule.Sector = SectorModule.SharedSector
             Dim secondBuffer As SectorModule.Sector = SectorModule.SharedSector
 
-            first.me(firstSector + i, firstBuffer)
-            second.me(secondSector + i, secondBuffer)
+            first.TryReadSector(firstSector + i, firstBuffer)
+            second.TryReadSector(secondSector + i, secondBuffer)
 
             ' Stops at a sector's first differing byte, so nonEmpty counts only bytes before that
             ' point.

@@ -15,9 +15,9 @@ Namespace PathSources
         End Sub
 
         ''' <summary>
-        ''' The drive number, which identifies the drive when md() has nothing.
+        ''' The drive number, which identifies the drive when GetSerial() has nothing.
         ''' </summary>
-        Friend Function bdf() As String
+        Friend Function GetDriveNumber() As String
             Return m_driveNumber
         End Function
 

@@ -94,7 +94,7 @@ Module RecoveryScanner
         Dim diskId As String = New Guid(diskGuidBytes).ToString
 
 
-        DebugLog.LogFormat(StringTable.GetString(-1707676128), disk.ju, diskId, poolId)
+        DebugLog.LogFormat(StringTable.GetString(-1707676128), disk.SourcePath, diskId, poolId)
         _disksByGuid(diskId) = disk
 
     End Sub
@@ -200,7 +200,7 @@ Module RecoveryScanner
         Dim sector As SectorModule.Sector = SectorModule.SharedSector
         ' Covers 1,048,576 sectors starting at the header sector.
         For sectorIndex As Long = 264192 To 1312767
-            disk.me(sectorIndex, sector)
+            disk.TryReadSector(sectorIndex, sector)
             'Scan this block for definitions
             For offset As Integer = 0 To sector.Bytes.Length - 1 Step 64
                 'Scan here for a definition
@@ -291,7 +291,7 @@ Module RecoveryScanner
 
                             'Create this pool entry
                             If _disksByGuid.ContainsKey(diskGuid.ToString) Then
-                                DebugLog.LogFormat(StringTable.GetString(-1707675892), diskIndex, _disksByGuid.Item(diskGuid.ToString).ju)
+                                DebugLog.LogFormat(StringTable.GetString(-1707675892), diskIndex, _disksByGuid.Item(diskGuid.ToString).SourcePath)
                             End If
                             ' A later record with the same index replaces the GUID.
                             group._guidByIndex(diskIndex) = diskGuid.ToString
@@ -514,11 +514,11 @@ Module RecoveryScanner
                                 ' Used when the index has no type 2 record or its GUID matches no
                                 ' registered disk.
                                 If member Is Nothing Then
-                                    member = Markers.DiskCatalog.alh(memberName)
+                                    member = Markers.DiskCatalog.Create(memberName)
                                     missingTargets.Add(extent._targetId)
                                 End If
 
-                                frame.AddChild(New LayoutXml.Segment(0, member.mf, member))
+                                frame.AddChild(New LayoutXml.Segment(0, member.LengthInSectors, member))
 
                                 childByTarget.Add(extent._targetId, frame._children.Count - 1)
                                 childNames.Add(frame._children.Count - 1, memberName)
@@ -736,12 +736,12 @@ Module RecoveryScanner
 
             Dim disks As New SortedList(Of String, Sources.Context)
 
-            ' Keying by ju and jv lists a disk once even when several frames use it.
+            ' Keying by SourcePath and jv lists a disk once even when several frames use it.
             For poolIndex As Integer = 0 To group._pools.Count - 1
                 For childIndex As Integer = 0 To group._pools(poolIndex)._children.Count - 1
 
                     Dim disk As Sources.Context = DirectCast(group._pools(poolIndex)._children.Item(childIndex), LayoutXml.Segment)._source
-                    disks(disk.ju & " " & disk.jv) = disk
+                    disks(disk.SourcePath & " " & disk.GetDescription) = disk
 
                 Next
             Next
@@ -750,13 +750,13 @@ Module RecoveryScanner
 
                 Dim memberDisk As Sources.Context = entry.Value
 
-                Dim diskItem As New ListViewItem(memberDisk.ze)
+                Dim diskItem As New ListViewItem(memberDisk.GetDisplayName)
 
                 diskItem.IndentCount = 2
 
                 diskItem.SubItems.Add(String.Empty)
-                diskItem.SubItems.Add(StringUtils.FormatByteSize(memberDisk.yv))
-                diskItem.SubItems.Add(memberDisk.jv)
+                diskItem.SubItems.Add(StringUtils.FormatByteSize(memberDisk.LengthInBytes))
+                diskItem.SubItems.Add(memberDisk.GetDescription)
 
                 view.Items.Add(diskItem)
 

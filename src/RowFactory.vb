@@ -37,27 +37,27 @@ Friend Module RowFactory
 
         Friend Overrides ReadOnly Property GetDescription As String
             Get
-                If xy Is Nothing Then
+                If m_backing Is Nothing Then
                     Return String.Empty
                 End If
-                Return xy.aiy()
+                Return m_backing.Description()
             End Get
         End Property
 
         Friend Overrides Function TryReadValue(ByVal position As Long, ByRef sector As SectorModule.Sector) As Boolean
-            If xy Is Nothing Then
+            If m_backing Is Nothing Then
                 sector = SectorModule.SharedSector
                 Return False
             End If
-            Return xy.aiw(position, sector)
+            Return m_backing.ReadSector(position, sector)
         End Function
 
         Friend Overrides ReadOnly Property GetSize As Long
             Get
-                If xy Is Nothing Then
+                If m_backing Is Nothing Then
                     Return 0
                 End If
-                Return xy.aiv()
+                Return m_backing.ByteSize()
             End Get
         End Property
 

@@ -37,7 +37,7 @@ Namespace Global.Sources
         ''' The fourth attribute of a Segment in the exported XML.
         ''' </summary>
         Friend NotInheritable Class SourceTag
-            Friend zt As Integer
+            Friend Kind As Integer
         End Class
 
         Protected m_hGroupHandle As UInteger = UInteger.MaxValue
@@ -99,7 +99,7 @@ Namespace Global.Sources
         ''' Reads one sector into a new Sector, so readers on other threads never share the
         ''' buffer. A failed read gives a zeroed sector and False.
         ''' </summary>
-        Friend Overridable Function [me](ByVal sector As Long, ByRef buffer As StorageSpacesRecovery.SectorModule.Sector) As Boolean
+        Friend Overridable Function TryReadSector(ByVal sector As Long, ByRef buffer As StorageSpacesRecovery.SectorModule.Sector) As Boolean
             Dim result As New StorageSpacesRecovery.SectorModule.Sector()
             buffer = result
             Return ReadAt(sector * 512, result.Bytes, 0, 512)
@@ -131,41 +131,23 @@ Namespace Global.Sources
             Return m_byteSize \ 512
         End Function
 
-        Friend Overridable Function mf() As Long
+        Friend Overridable Function LengthInSectors() As Long
             Return DiskSize()
         End Function
 
         ''' <summary>
         ''' Length in bytes.
         ''' </summary>
-        Friend ReadOnly Property yv As Long
+        Friend ReadOnly Property LengthInBytes As Long
             Get
-                Return mf() * 512
+                Return LengthInSectors() * 512
             End Get
         End Property
 
         ''' <summary>
         ''' The device path or file name, which LayoutXml.ParseSource reads back.
         ''' </summary>
-        Friend ReadOnly Property ju As String
-            Get
-                Return GetDisplayName
-            End Get
-        End Property
-
-        ''' <summary>
-        ''' The second identity shown in a disk row.
-        ''' </summary>
-        Friend ReadOnly Property jv As String
-            Get
-                Return GetDescription
-            End Get
-        End Property
-
-        ''' <summary>
-        ''' The name in the first column of a disk row.
-        ''' </summary>
-        Friend ReadOnly Property ze As String
+        Friend ReadOnly Property SourcePath As String
             Get
                 Return GetDisplayName
             End Get
@@ -174,17 +156,13 @@ Namespace Global.Sources
         ''' <summary>
         ''' The stable identity used in Segment signatures; empty when unknown.
         ''' </summary>
-        Friend Overridable Function md() As String
+        Friend Overridable Function GetSerial() As String
             Return GetDescription
         End Function
 
-        Friend Function GetSerial() As String
-            Return md()
-        End Function
-
-        Friend Function yt() As SourceTag
+        Friend Function GetTag() As SourceTag
             Dim tag As New SourceTag()
-            tag.zt = CInt(GetKind)
+            tag.Kind = CInt(GetKind)
             Return tag
         End Function
 
