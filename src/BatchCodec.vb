@@ -4,17 +4,17 @@
 Friend Module BatchCodec
 
     ''' <summary>
-    ''' Slab to its place (abn) and its votes for other slabs of the same space (abo).
+    ''' Slab to its place (Place) and its votes for other slabs of the same space (Votes).
     ''' </summary>
-    Friend aam As New Dictionary(Of Integer, BatchState)
+    Friend SlabStates As New Dictionary(Of Integer, BatchState)
     ''' <summary>
     ''' Slab to the place of another slab relative to it (PackedFields: row and column offset,
     ''' kind, width), by the column the slab itself would have, to that slab and its votes.
     ''' </summary>
-    Friend aaq As New Dictionary(Of Integer, Dictionary(Of Long, Dictionary(Of Integer, Dictionary(Of Integer, Long))))
+    Friend SlabLinks As New Dictionary(Of Integer, Dictionary(Of Long, Dictionary(Of Integer, Dictionary(Of Integer, Long))))
 
     ''' <summary>
-    ''' One aaq vote: if Slab is in column [Variant], Target lies at Tier from it.
+    ''' One SlabLinks vote: if Slab is in column [Variant], Target lies at Tier from it.
     ''' </summary>
     Friend NotInheritable Class BatchItem
         Friend Slab As Integer
@@ -43,17 +43,17 @@ Friend Module BatchCodec
     End Class
 
     ''' <summary>
-    ''' abn is the PackedFields place (row, kind, space, column, width), -1 when unknown; abo maps
+    ''' Place is the PackedFields place (row, kind, space, column, width), -1 when unknown; Votes maps
     ''' slabs of the same space to votes.
     ''' </summary>
     Friend NotInheritable Class BatchState
-        Friend abn As Long = -1
-        Friend abo As New Dictionary(Of Integer, Long)
+        Friend Place As Long = -1
+        Friend Votes As New Dictionary(Of Integer, Long)
 
         Friend Sub Write(ByVal writer As IO.BinaryWriter)
-            writer.Write(abn)
-            writer.Write(abo.Count)
-            For Each pair As KeyValuePair(Of Integer, Long) In abo
+            writer.Write(Place)
+            writer.Write(Votes.Count)
+            For Each pair As KeyValuePair(Of Integer, Long) In Votes
                 writer.Write(pair.Key)
                 writer.Write(pair.Value)
             Next
@@ -61,11 +61,11 @@ Friend Module BatchCodec
 
         Friend Shared Function Read(ByVal reader As IO.BinaryReader) As BatchState
             Dim state As New BatchState()
-            state.abn = reader.ReadInt64()
+            state.Place = reader.ReadInt64()
             Dim count As Integer = reader.ReadInt32()
             For i As Integer = 0 To count - 1
                 Dim key As Integer = reader.ReadInt32()
-                state.abo.Add(key, reader.ReadInt64())
+                state.Votes.Add(key, reader.ReadInt64())
             Next
             Return state
         End Function

@@ -11,15 +11,15 @@ Module ClusterBuilder
         DebugLog.LogLine(StringTable.GetString(-1707681858))
 
         ' Keys are copied to an array and sorted so the log lists them in key order.
-        Dim sorted_match_list_keys(EntryCodec.ags.Count - 1) As Int64
+        Dim sorted_match_list_keys(EntryCodec.PointerTargets.Count - 1) As Int64
 
-        EntryCodec.ags.Keys.CopyTo(sorted_match_list_keys, 0)
+        EntryCodec.PointerTargets.Keys.CopyTo(sorted_match_list_keys, 0)
 
         Array.Sort(sorted_match_list_keys)
 
         For i As Int32 = 0 To sorted_match_list_keys.Length - 1
 
-            DebugLog.LogLine(CStr(sorted_match_list_keys(i)) & StringTable.GetString(-1707700022) & CStr(EntryCodec.ags(sorted_match_list_keys(i))))
+            DebugLog.LogLine(CStr(sorted_match_list_keys(i)) & StringTable.GetString(-1707700022) & CStr(EntryCodec.PointerTargets(sorted_match_list_keys(i))))
 
         Next
 
@@ -28,13 +28,13 @@ Module ClusterBuilder
     End Sub
     Private Sub remove_empty_slab_matches_from_match_lists()
 
-        ' Slabs whose abn is -1 are collected first and removed after the scan, so aam is not
+        ' Slabs whose Place is -1 are collected first and removed after the scan, so SlabStates is not
         ' changed while its keys are enumerated.
         Dim slab_indexes_to_remove As New Queue(Of Int64)
 
-        For Each slab_index As Int32 In BatchCodec.aam.Keys
+        For Each slab_index As Int32 In BatchCodec.SlabStates.Keys
 
-            If BatchCodec.aam(slab_index).abn = -1 Then
+            If BatchCodec.SlabStates(slab_index).Place = -1 Then
 
                 slab_indexes_to_remove.Enqueue(slab_index)
 
@@ -42,12 +42,12 @@ Module ClusterBuilder
 
         Next
 
-        ' "/" is floating division, so an empty aam logs NaN rather than throwing.
-        DebugLog.LogFormat(StringTable.GetString(-1707681850), slab_indexes_to_remove.Count, BatchCodec.aam.Count, slab_indexes_to_remove.Count / BatchCodec.aam.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
+        ' "/" is floating division, so an empty SlabStates logs NaN rather than throwing.
+        DebugLog.LogFormat(StringTable.GetString(-1707681850), slab_indexes_to_remove.Count, BatchCodec.SlabStates.Count, slab_indexes_to_remove.Count / BatchCodec.SlabStates.Count, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         Do While slab_indexes_to_remove.Count > 0
 
-            BatchCodec.aam.Remove(slab_indexes_to_remove.Dequeue)
+            BatchCodec.SlabStates.Remove(slab_indexes_to_remove.Dequeue)
 
         Loop
 
@@ -62,7 +62,7 @@ Module ClusterBuilder
         Dim one_way_pool_error_slabs As Int32 = 0
         Dim one_way_pool_matches As Int32 = 0
 
-        For Each round_trip_tester_slab_index As Int32 In BatchCodec.aam.Keys
+        For Each round_trip_tester_slab_index As Int32 In BatchCodec.SlabStates.Keys
 
             Dim slabs_to_put_back_on_to_try_match_again As New Queue(Of Int32)
 
@@ -82,23 +82,23 @@ Module ClusterBuilder
             Dim round_trip_tester_pool_end_has_changed_unique As Int64
             Dim round_trip_tester_owning_pool_first_set_slab_has_changed_unique As Int32
 
-            With BatchCodec.aam(round_trip_tester_slab_index)
+            With BatchCodec.SlabStates(round_trip_tester_slab_index)
 
-                PackedFields.Unpack(.abn, round_trip_tester_youngest, round_trip_tester_youngest_position, round_trip_tester_pool_start_has_changed, round_trip_tester_pool_end_has_changed, round_trip_tester_owning_pool_first_set_slab_has_changed)
+                PackedFields.Unpack(.Place, round_trip_tester_youngest, round_trip_tester_youngest_position, round_trip_tester_pool_start_has_changed, round_trip_tester_pool_end_has_changed, round_trip_tester_owning_pool_first_set_slab_has_changed)
 
-                For Each round_trip_tester_match_slab_index As Int32 In .abo.Keys
+                For Each round_trip_tester_match_slab_index As Int32 In .Votes.Keys
 
-                    If Not BatchCodec.aam.ContainsKey(round_trip_tester_match_slab_index) Then
+                    If Not BatchCodec.SlabStates.ContainsKey(round_trip_tester_match_slab_index) Then
 
                         slabs_to_put_back_on_to_try_match_again.Enqueue(round_trip_tester_match_slab_index)
 
                     Else
 
-                        PackedFields.Unpack(.abn, round_trip_tester_youngest, round_trip_tester_youngest_position, round_trip_tester_pool_start_has_changed, round_trip_tester_pool_end_has_changed, round_trip_tester_owning_pool_first_set_slab_has_changed)
+                        PackedFields.Unpack(.Place, round_trip_tester_youngest, round_trip_tester_youngest_position, round_trip_tester_pool_start_has_changed, round_trip_tester_pool_end_has_changed, round_trip_tester_owning_pool_first_set_slab_has_changed)
 
-                        With BatchCodec.aam(round_trip_tester_match_slab_index)
+                        With BatchCodec.SlabStates(round_trip_tester_match_slab_index)
 
-                            PackedFields.Unpack(.abn, round_trip_tester_youngest_unique, round_trip_tester_youngest_position_unique, round_trip_tester_pool_start_has_changed_unique, round_trip_tester_pool_end_has_changed_unique, round_trip_tester_owning_pool_first_set_slab_has_changed_unique)
+                            PackedFields.Unpack(.Place, round_trip_tester_youngest_unique, round_trip_tester_youngest_position_unique, round_trip_tester_pool_start_has_changed_unique, round_trip_tester_pool_end_has_changed_unique, round_trip_tester_owning_pool_first_set_slab_has_changed_unique)
 
                             ' An Unknown position on either side counts as agreement.
                             If round_trip_tester_youngest_position_unique = LayoutTypes.BoundKind.Unknown Or round_trip_tester_youngest_position = LayoutTypes.BoundKind.Unknown Then
@@ -136,15 +136,15 @@ Module ClusterBuilder
 
                 Next
 
-                ' Removal is deferred so .abo is not changed while its keys are being enumerated.
+                ' Removal is deferred so .Votes is not changed while its keys are being enumerated.
                 Do While slabs_to_put_back_on_to_try_match_again.Count > 0
 
-                    .abo.Remove(slabs_to_put_back_on_to_try_match_again.Dequeue)
+                    .Votes.Remove(slabs_to_put_back_on_to_try_match_again.Dequeue)
                     one_way_pool_error_slabs += 1
 
                 Loop
                 ' Counts the votes that survive, for the summary log.
-                one_way_pool_matches += .abo.Count
+                one_way_pool_matches += .Votes.Count
 
             End With
 
@@ -171,37 +171,37 @@ Module ClusterBuilder
 
     End Function
     ''' <summary>
-    ''' For each slab with metadata, every match slab listed in agl passes its agm vote count to
+    ''' For each slab with metadata, every match slab listed in SlabReferrers passes its SlabReferences vote count to
     ''' each source slab listed for it. Votes reaching the same source through several match slabs
     ''' add up.
     ''' </summary>
     Private Sub add_transitive_slabs_to_match_list()
 
-        For Each transitive_slab_index In EntryCodec.agm.Keys
+        For Each transitive_slab_index In EntryCodec.SlabReferences.Keys
 
-            If BatchCodec.aam.ContainsKey(transitive_slab_index) = False Then
+            If BatchCodec.SlabStates.ContainsKey(transitive_slab_index) = False Then
 
                 Continue For
 
             End If
 
-            For Each transitive_match_slab_index In EntryCodec.agm.Item(transitive_slab_index).Keys
+            For Each transitive_match_slab_index In EntryCodec.SlabReferences.Item(transitive_slab_index).Keys
 
-                If EntryCodec.agl.ContainsKey(transitive_match_slab_index) = False Then
+                If EntryCodec.SlabReferrers.ContainsKey(transitive_match_slab_index) = False Then
 
                     Continue For
 
                 End If
 
-                For Each source_slab_of_transitive_slab_match In EntryCodec.agl.Item(transitive_match_slab_index)
+                For Each source_slab_of_transitive_slab_match In EntryCodec.SlabReferrers.Item(transitive_match_slab_index)
 
-                    If BatchCodec.aam.Item(transitive_slab_index).abo.ContainsKey(source_slab_of_transitive_slab_match) = False Then
+                    If BatchCodec.SlabStates.Item(transitive_slab_index).Votes.ContainsKey(source_slab_of_transitive_slab_match) = False Then
 
-                        BatchCodec.aam.Item(transitive_slab_index).abo.Add(source_slab_of_transitive_slab_match, 0)
+                        BatchCodec.SlabStates.Item(transitive_slab_index).Votes.Add(source_slab_of_transitive_slab_match, 0)
 
                     End If
 
-                    BatchCodec.aam.Item(transitive_slab_index).abo.Item(source_slab_of_transitive_slab_match) += EntryCodec.agm.Item(transitive_slab_index).Item(transitive_match_slab_index)
+                    BatchCodec.SlabStates.Item(transitive_slab_index).Votes.Item(source_slab_of_transitive_slab_match) += EntryCodec.SlabReferences.Item(transitive_slab_index).Item(transitive_match_slab_index)
 
                 Next
 
@@ -211,19 +211,19 @@ Module ClusterBuilder
 
     End Sub
     ''' <summary>
-    ''' Only writes to the log; reads aaq and aam and changes neither.
+    ''' Only writes to the log; reads SlabLinks and SlabStates and changes neither.
     ''' </summary>
     Private Sub print_match_lists(ByVal remove_admin_lines As Boolean)
 
         DebugLog.LogLine(StringTable.GetString(-1707682626))
 
-        For Each slab_index In BatchCodec.aaq.Keys
+        For Each slab_index In BatchCodec.SlabLinks.Keys
 
-            For Each packed_link_value In BatchCodec.aaq.Item(slab_index).Keys
+            For Each packed_link_value In BatchCodec.SlabLinks.Item(slab_index).Keys
 
-                For Each match_disk_match_direction In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Keys
+                For Each match_disk_match_direction In BatchCodec.SlabLinks.Item(slab_index).Item(packed_link_value).Keys
 
-                    For Each target_slab_votes In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Item(match_disk_match_direction)
+                    For Each target_slab_votes In BatchCodec.SlabLinks.Item(slab_index).Item(packed_link_value).Item(match_disk_match_direction)
 
                         Dim s As String = String.Empty
 
@@ -236,8 +236,8 @@ Module ClusterBuilder
                         Dim match_2_disk As String = StringTable.GetString(-1707699112)
 
                         ' Each end of the link is labelled by whether that slab has metadata.
-                        If BatchCodec.aam.ContainsKey(slab_index) Then match_2_disk = StringTable.GetString(-1707687615)
-                        If BatchCodec.aam.ContainsKey(target_slab_votes.Key) Then match_1_disk = StringTable.GetString(-1707687615)
+                        If BatchCodec.SlabStates.ContainsKey(slab_index) Then match_2_disk = StringTable.GetString(-1707687615)
+                        If BatchCodec.SlabStates.ContainsKey(target_slab_votes.Key) Then match_1_disk = StringTable.GetString(-1707687615)
 
                         If remove_admin_lines = False Then
 
@@ -269,16 +269,16 @@ Module ClusterBuilder
 
         match_list_and_votes_memory = New List(Of ScoredLink)
 
-        For Each slab_index In BatchCodec.aaq.Keys
+        For Each slab_index In BatchCodec.SlabLinks.Keys
 
-            For Each packed_link_value In BatchCodec.aaq.Item(slab_index).Keys
+            For Each packed_link_value In BatchCodec.SlabLinks.Item(slab_index).Keys
 
                 ' Only links whose packed value is 1 or less are considered.
                 If PackedFields.GetSignedValue(packed_link_value) <= 1 Then
 
-                    For Each match_disk_match_direction In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Keys
+                    For Each match_disk_match_direction In BatchCodec.SlabLinks.Item(slab_index).Item(packed_link_value).Keys
 
-                        For Each target_slab_votes In BatchCodec.aaq.Item(slab_index).Item(packed_link_value).Item(match_disk_match_direction)
+                        For Each target_slab_votes In BatchCodec.SlabLinks.Item(slab_index).Item(packed_link_value).Item(match_disk_match_direction)
 
                             ' Links at exactly 0 also need at least 10 votes. Example: value 0
                             ' with 9 votes is skipped, but value 1 with 9 votes is kept.
@@ -319,17 +319,17 @@ Module ClusterBuilder
 
             ' Links whose target already has metadata are dropped for good. Only targets without
             ' metadata can be inferred.
-            If BatchCodec.aam.ContainsKey(existing_match_lists_and_votes.TargetNode) Then
+            If BatchCodec.SlabStates.ContainsKey(existing_match_lists_and_votes.TargetNode) Then
 
             Else
 
                 ' When the source has no metadata yet, the link is kept. The source may gain
                 ' metadata in a later pass and then lend it to the target.
-                If BatchCodec.aam.ContainsKey(existing_match_lists_and_votes.SourceNode) Then
+                If BatchCodec.SlabStates.ContainsKey(existing_match_lists_and_votes.SourceNode) Then
 
                     Dim drop_slab_due_to_different_properties As Boolean = False
                     Dim composite_slab_id_to_test As Int64 = existing_match_lists_and_votes.Tier
-                    Dim existing_pool_properties As Int64 = BatchCodec.aam(existing_match_lists_and_votes.SourceNode).abn
+                    Dim existing_pool_properties As Int64 = BatchCodec.SlabStates(existing_match_lists_and_votes.SourceNode).Place
 
                     ' A source with metadata only lends it if kind and low nibble agree, and the
                     ' link's Variant equals the source's signed nibble.
@@ -368,9 +368,9 @@ Module ClusterBuilder
 
         Dim slabs_to_remove As New Queue(Of Int32)
 
-        For Each slab_index As Int32 In BatchCodec.aam.Keys
+        For Each slab_index As Int32 In BatchCodec.SlabStates.Keys
 
-            If BatchCodec.aam(slab_index).abn = -1 Then
+            If BatchCodec.SlabStates(slab_index).Place = -1 Then
 
                 slabs_to_remove.Enqueue(slab_index)
 
@@ -380,7 +380,7 @@ Module ClusterBuilder
 
         Do While slabs_to_remove.Count > 0
 
-            BatchCodec.aam.Remove(slabs_to_remove.Dequeue)
+            BatchCodec.SlabStates.Remove(slabs_to_remove.Dequeue)
 
         Loop
 
@@ -396,7 +396,7 @@ Module ClusterBuilder
 
         For i As Int32 = 0 To match_list_and_votes_memory.Count - 1
 
-            If BatchCodec.aam.ContainsKey(match_list_and_votes_memory.Item(i).SourceNode) Then
+            If BatchCodec.SlabStates.ContainsKey(match_list_and_votes_memory.Item(i).SourceNode) Then
                 attachment_budget += 1
             End If
 
@@ -414,16 +414,16 @@ Module ClusterBuilder
 
             With match_list_and_votes_memory.Item(i)
 
-                ' Membership in aam is checked live. A target attached earlier in this pass can
+                ' Membership in SlabStates is checked live. A target attached earlier in this pass can
                 ' act as a source later in the same pass.
-                If BatchCodec.aam.ContainsKey(.SourceNode) = False Then Continue For
+                If BatchCodec.SlabStates.ContainsKey(.SourceNode) = False Then Continue For
                 ' A slab is only attached once, by its highest-scoring link, because the list is
-                ' sorted and a target already in aam is skipped.
-                If BatchCodec.aam.ContainsKey(.TargetNode) = True Then Continue For
+                ' sorted and a target already in SlabStates is skipped.
+                If BatchCodec.SlabStates.ContainsKey(.TargetNode) = True Then Continue For
                 DebugLog.LogFormat(StringTable.GetString(-1707682720), .SourceNode, .TargetNode, PackedFields.Describe(.Tier), .Score, Nothing, Nothing, Nothing, Nothing, Nothing)
                 Dim inferred_state As New BatchCodec.BatchState
                 Dim source_composite_slab_id As Int64
-                source_composite_slab_id = BatchCodec.aam(.SourceNode).abn
+                source_composite_slab_id = BatchCodec.SlabStates(.SourceNode).Place
                 ' The inferred state comes from the source slab and the link. Its value is source
                 ' value plus link value. Kind, slot and low nibble are copied from the source. Its
                 ' signed nibble is (source nibble + link nibble) wrapped into 0 to source low
@@ -431,11 +431,11 @@ Module ClusterBuilder
                 ' sign of a negative sum (-3 Mod 4 = -3), so the low nibble is added and Mod taken
                 ' again: nibbles 0 and -3 with low nibble 4 give 1. A zero low nibble throws
                 ' DivideByZeroException.
-                inferred_state.abn = PackedFields.Pack(PackedFields.GetSignedValue(source_composite_slab_id) + PackedFields.GetSignedValue(.Tier), PackedFields.GetKind(source_composite_slab_id), PackedFields.GetSlot(source_composite_slab_id), ((PackedFields.GetSignedNibble(source_composite_slab_id) + PackedFields.GetSignedNibble(.Tier)) Mod PackedFields.GetLowNibble(source_composite_slab_id) + PackedFields.GetLowNibble(source_composite_slab_id)) Mod PackedFields.GetLowNibble(source_composite_slab_id), PackedFields.GetLowNibble(source_composite_slab_id))
+                inferred_state.Place = PackedFields.Pack(PackedFields.GetSignedValue(source_composite_slab_id) + PackedFields.GetSignedValue(.Tier), PackedFields.GetKind(source_composite_slab_id), PackedFields.GetSlot(source_composite_slab_id), ((PackedFields.GetSignedNibble(source_composite_slab_id) + PackedFields.GetSignedNibble(.Tier)) Mod PackedFields.GetLowNibble(source_composite_slab_id) + PackedFields.GetLowNibble(source_composite_slab_id)) Mod PackedFields.GetLowNibble(source_composite_slab_id), PackedFields.GetLowNibble(source_composite_slab_id))
                 ' The new slab gets a single vote back to its source, so identify_slab_pools will
                 ' pair them.
-                inferred_state.abo.Add(.SourceNode, .Score)
-                BatchCodec.aam.Add(.TargetNode, inferred_state)
+                inferred_state.Votes.Add(.SourceNode, .Score)
+                BatchCodec.SlabStates.Add(.TargetNode, inferred_state)
                 attachment_budget -= 1
                 If attachment_budget = 0 Then
                     Return True
@@ -455,7 +455,7 @@ Module ClusterBuilder
         DebugLog.LogLine(StringTable.GetString(-1707682341))
 
         Dim match_list_contains_new_metadataless_matched_pools As Boolean
-        ' Each True return means a full budget of at least 10 new slabs went into aam. The
+        ' Each True return means a full budget of at least 10 new slabs went into SlabStates. The
         ' refilter drops links to them, so the loop ends once no targets are left.
         Do
             DebugLog.LogLine(StringTable.GetString(-1707682306))
@@ -472,16 +472,16 @@ Module ClusterBuilder
 
         votes_into_match_per_slab.Clear()
 
-        For Each slab_index In BatchCodec.aam.Keys
+        For Each slab_index In BatchCodec.SlabStates.Keys
 
             Dim slab_meta As BatchCodec.BatchState
 
-            slab_meta = BatchCodec.aam(slab_index)
+            slab_meta = BatchCodec.SlabStates(slab_index)
 
             ' need to replicate the votes dictionary down here because I need to be able to remove slabs to build a better record
             ' having two dictionaries would be expensive, hence the temp list
 
-            For Each slab_match In slab_meta.abo
+            For Each slab_match In slab_meta.Votes
 
                 votes_into_match_per_slab.Add(New WeightedPair(slab_match.Value, slab_index, slab_match.Key))
 
@@ -570,7 +570,7 @@ Module ClusterBuilder
 
                 For j = 0 To slabs_attributed_to_pools.Item(i).Count - 1
 
-                    sets_with_minimum_number_of_disks.Add(CInt(PackedFields.GetSignedValue(BatchCodec.aam.Item(slabs_attributed_to_pools.Item(i).Item(j)).abn)))
+                    sets_with_minimum_number_of_disks.Add(CInt(PackedFields.GetSignedValue(BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(i).Item(j)).Place)))
 
                 Next
 
@@ -582,7 +582,7 @@ Module ClusterBuilder
                 Else
 
                     ' Set size is taken from the pool's first slab only.
-                    Dim set_size = PackedFields.GetLowNibble(BatchCodec.aam.Item(slabs_attributed_to_pools.Item(i).Item(0)).abn)
+                    Dim set_size = PackedFields.GetLowNibble(BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(i).Item(0)).Place)
                     ' Example: Count of 10 and low nibble 4 give 40 fillable slabs. With 20
                     ' present, 0.5 are missing, which is above 0.4, so the pool is dropped. With
                     ' 25 present, 0.375 are missing and the pool is kept.
@@ -608,7 +608,7 @@ Module ClusterBuilder
 
                 For j = 0 To .Count - 1
 
-                    BatchCodec.aam.Remove(.Item(j))
+                    BatchCodec.SlabStates.Remove(.Item(j))
                     slabs_to_remove_after_this_pool_removal_loop.Add(.Item(j))
                     DebugLog.LogFormat(StringTable.GetString(-1707683305), .Item(j), Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
@@ -635,13 +635,13 @@ Module ClusterBuilder
 
         ' Dropped slabs are also removed from every remaining slab's vote list, so later grouping
         ' cannot link back to them.
-        For Each slab_index As Int32 In BatchCodec.aam.Keys
+        For Each slab_index As Int32 In BatchCodec.SlabStates.Keys
 
             For Each removed_slab_index As Int32 In slabs_to_remove_after_this_pool_removal_loop
 
-                If BatchCodec.aam(slab_index).abo.ContainsKey(removed_slab_index) Then
+                If BatchCodec.SlabStates(slab_index).Votes.ContainsKey(removed_slab_index) Then
 
-                    BatchCodec.aam(slab_index).abo.Remove(removed_slab_index)
+                    BatchCodec.SlabStates(slab_index).Votes.Remove(removed_slab_index)
 
                 End If
 
@@ -657,7 +657,7 @@ Module ClusterBuilder
         ' The pools of an earlier run must not stay ahead of this run's holding list.
         slabs_attributed_to_pools.Clear()
         Dim start_time As DateTime = Now
-        ' Transitive votes are added before slabs with abn -1 are removed, so those slabs can
+        ' Transitive votes are added before slabs with Place -1 are removed, so those slabs can
         ' still relay votes at this point.
         add_transitive_slabs_to_match_list()
         DebugLog.LogFormat(StringTable.GetString(-1707683259), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
@@ -679,7 +679,7 @@ Module ClusterBuilder
         DebugLog.LogFormat(StringTable.GetString(-1707682841), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
-        ' Slabs of dropped pools leave aam here, so they cannot act as sources when inference runs
+        ' Slabs of dropped pools leave SlabStates here, so they cannot act as sources when inference runs
         ' again.
         remove_pools_that_have_less_than_6_elements()
         ' Emptied so the next identify_slab_pools call puts its holding list at index 0.
@@ -712,31 +712,31 @@ Module ClusterBuilder
 
             Else
 
-                ' This holds because pool pruning removes slabs from aam and from the pool list
+                ' This holds because pool pruning removes slabs from SlabStates and from the pool list
                 ' together.
-                Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(0)), StringTable.GetString(-1707683679))
+                Trace.Assert(BatchCodec.SlabStates.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(0)), StringTable.GetString(-1707683679))
 
-                Dim slab_meta As BatchCodec.BatchState = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(pool_index).Item(0))
+                Dim slab_meta As BatchCodec.BatchState = BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(pool_index).Item(0))
                 ' The frame takes low nibble and kind from the pool's first slab only.
-                Dim set_size_of_first_metadata_slab_in_pool As Int64 = PackedFields.GetLowNibble(slab_meta.abn)
-                Dim kind_of_first_metadata_slab_in_pool As LayoutTypes.BoundKind = PackedFields.GetKind(slab_meta.abn)
+                Dim set_size_of_first_metadata_slab_in_pool As Int64 = PackedFields.GetLowNibble(slab_meta.Place)
+                Dim kind_of_first_metadata_slab_in_pool As LayoutTypes.BoundKind = PackedFields.GetKind(slab_meta.Place)
                 Dim pool_frame = New LayoutXml.Frame(CInt(set_size_of_first_metadata_slab_in_pool), kind_of_first_metadata_slab_in_pool, StringTable.GetString(-1707691538))
 
-                For i = 0 To EntryCodec.agp - 1
+                For i = 0 To EntryCodec.CheckedSourceCount - 1
 
-                    pool_frame.AddChild(New LayoutXml.Segment(0, EntryCodec.ago(i).LengthInSectors(), EntryCodec.ago(i)))
+                    pool_frame.AddChild(New LayoutXml.Segment(0, EntryCodec.CheckedSources(i).LengthInSectors(), EntryCodec.CheckedSources(i)))
 
                 Next
 
                 For j = 0 To slabs_attributed_to_pools.Item(pool_index).Count - 1
 
-                    Trace.Assert(BatchCodec.aam.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(j)), StringTable.GetString(-1707683617))
+                    Trace.Assert(BatchCodec.SlabStates.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(j)), StringTable.GetString(-1707683617))
 
-                    slab_meta = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(pool_index).Item(j))
+                    slab_meta = BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(pool_index).Item(j))
 
-                    Dim disk_position_in_storage_pool As Int64 = PackedFields.GetSignedNibble(slab_meta.abn)
+                    Dim disk_position_in_storage_pool As Int64 = PackedFields.GetSignedNibble(slab_meta.Place)
 
-                    Dim slab_index_position_in_storage_pool As Int64 = PackedFields.GetSignedValue(slab_meta.abn)
+                    Dim slab_index_position_in_storage_pool As Int64 = PackedFields.GetSignedValue(slab_meta.Place)
 
                     Dim match_slab_index As Int64 = slabs_attributed_to_pools.Item(pool_index).Item(j)
 
@@ -755,17 +755,17 @@ Module ClusterBuilder
     End Sub
     Private Function disk_position_matching_to_the_simple_layout(ByVal disk_index_first As Int32, ByVal disk_index_second As Int32) As Boolean
 
-        Dim first_slab_meta = BatchCodec.aam.Item(disk_index_first)
-        Dim second_slab_meta = BatchCodec.aam.Item(disk_index_second)
-        Dim first_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(first_slab_meta.abn)
-        Dim second_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(second_slab_meta.abn)
-        Dim first_disk_position_in_storage_pool = PackedFields.GetSignedNibble(first_slab_meta.abn)
-        Dim second_disk_position_in_storage_pool = PackedFields.GetSignedNibble(second_slab_meta.abn)
-        Dim set_size = PackedFields.GetLowNibble(first_slab_meta.abn)
-        Dim set_size_for_second_pool = PackedFields.GetLowNibble(second_slab_meta.abn)
+        Dim first_slab_meta = BatchCodec.SlabStates.Item(disk_index_first)
+        Dim second_slab_meta = BatchCodec.SlabStates.Item(disk_index_second)
+        Dim first_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(first_slab_meta.Place)
+        Dim second_slab_index_position_in_storage_pool = PackedFields.GetSignedValue(second_slab_meta.Place)
+        Dim first_disk_position_in_storage_pool = PackedFields.GetSignedNibble(first_slab_meta.Place)
+        Dim second_disk_position_in_storage_pool = PackedFields.GetSignedNibble(second_slab_meta.Place)
+        Dim set_size = PackedFields.GetLowNibble(first_slab_meta.Place)
+        Dim set_size_for_second_pool = PackedFields.GetLowNibble(second_slab_meta.Place)
 
         Trace.Assert(set_size = set_size_for_second_pool, StringTable.GetString(-1707683627))
-        Trace.Assert(PackedFields.GetSlot(first_slab_meta.abn) = PackedFields.GetSlot(second_slab_meta.abn), StringTable.GetString(-1707683645))
+        Trace.Assert(PackedFields.GetSlot(first_slab_meta.Place) = PackedFields.GetSlot(second_slab_meta.Place), StringTable.GetString(-1707683645))
 
         ' True when both slabs share value and signed nibble, meaning the same position. Low
         ' nibble and slot are asserted equal first.
@@ -888,7 +888,7 @@ Module ClusterBuilder
             ' is abandoned and both pools stay as they are.
             For x As Int32 = 0 To slabs_attributed_to_pools.Item(first_pool_index).Count - 1
 
-                Dim packed_state = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(first_pool_index).Item(x)).abn
+                Dim packed_state = BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(first_pool_index).Item(x)).Place
 
                 If slabs_found.Contains(packed_state) Then
 
@@ -904,7 +904,7 @@ Module ClusterBuilder
 
             For x As Int32 = 0 To slabs_attributed_to_pools.Item(second_pool_index).Count - 1
 
-                Dim packed_state = BatchCodec.aam.Item(slabs_attributed_to_pools.Item(second_pool_index).Item(x)).abn
+                Dim packed_state = BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(second_pool_index).Item(x)).Place
 
                 If slabs_found.Contains(packed_state) Then
 
@@ -964,7 +964,7 @@ Module ClusterBuilder
     End Class
 
     ''' <summary>
-    ''' Tier and Variant are the aaq keys the link was read from, and sorting puts the highest Score
+    ''' Tier and Variant are the SlabLinks keys the link was read from, and sorting puts the highest Score
     ''' first.
     ''' </summary>
     Private NotInheritable Class ScoredLink

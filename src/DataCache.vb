@@ -15,29 +15,29 @@ Friend Module DataCache
         Using stream As New IO.MemoryStream()
             Dim writer As New IO.BinaryWriter(stream)
             StateSerializer.WriteSortedCounts(DeepScan.Scanned, writer)
-            StateSerializer.WriteLongMap(EntryCodec.ags, writer)
+            StateSerializer.WriteLongMap(EntryCodec.PointerTargets, writer)
             StateSerializer.WriteString(BlockHasher.Checksum, writer)
             Dim disks As New Dictionary(Of Long, String)
-            For i As Integer = 0 To EntryCodec.agp - 1
-                disks.Add(i, EntryCodec.ago(i).SourcePath)
+            For i As Integer = 0 To EntryCodec.CheckedSourceCount - 1
+                disks.Add(i, EntryCodec.CheckedSources(i).SourcePath)
             Next
             StateSerializer.WriteStringMap(disks, writer)
-            StateSerializer.WriteInt(EntryCodec.agj.Count, writer)
-            For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.agj
+            StateSerializer.WriteInt(EntryCodec.SlabStructures.Count, writer)
+            For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.SlabStructures
                 StateSerializer.WriteInt(pair.Key, writer)
                 StateSerializer.WriteRecords(pair.Value, writer)
             Next
             StateSerializer.WriteItems(DeepScan.Items, writer)
             StateSerializer.WriteEntries(DeepScan.Volumes, writer)
             Dim references As New List(Of EntryCodec.BlockRecord)
-            For Each slab As KeyValuePair(Of Integer, Dictionary(Of Integer, Long)) In EntryCodec.agm
+            For Each slab As KeyValuePair(Of Integer, Dictionary(Of Integer, Long)) In EntryCodec.SlabReferences
                 For Each match As KeyValuePair(Of Integer, Long) In slab.Value
                     references.Add(New EntryCodec.BlockRecord With {.Slab = slab.Key, .MatchSlab = match.Key, .Votes = match.Value})
                 Next
             Next
             StateSerializer.WriteBlocks(references, writer)
             Dim links As New List(Of BatchCodec.BatchItem)
-            For Each slab In BatchCodec.aaq
+            For Each slab In BatchCodec.SlabLinks
                 For Each tier In slab.Value
                     For Each column In tier.Value
                         For Each target In column.Value
@@ -47,8 +47,8 @@ Friend Module DataCache
                 Next
             Next
             StateSerializer.WriteBatch(links, writer)
-            StateSerializer.WriteInt(BatchCodec.aam.Count, writer)
-            For Each pair As KeyValuePair(Of Integer, BatchCodec.BatchState) In BatchCodec.aam
+            StateSerializer.WriteInt(BatchCodec.SlabStates.Count, writer)
+            For Each pair As KeyValuePair(Of Integer, BatchCodec.BatchState) In BatchCodec.SlabStates
                 StateSerializer.WriteInt(pair.Key, writer)
                 StateSerializer.WriteBatchState(pair.Value, writer)
             Next
@@ -81,11 +81,11 @@ Friend Module DataCache
                 targets = StateSerializer.ReadLongMap(reader)
                 StateSerializer.ReadString(reader)
                 Dim disks As Dictionary(Of Long, String) = StateSerializer.ReadStringMap(reader)
-                If disks.Count <> EntryCodec.agp Then
+                If disks.Count <> EntryCodec.CheckedSourceCount Then
                     Return False
                 End If
-                For i As Integer = 0 To EntryCodec.agp - 1
-                    If Not disks.ContainsKey(i) OrElse disks(i) <> EntryCodec.ago(i).SourcePath Then
+                For i As Integer = 0 To EntryCodec.CheckedSourceCount - 1
+                    If Not disks.ContainsKey(i) OrElse disks(i) <> EntryCodec.CheckedSources(i).SourcePath Then
                         Return False
                     End If
                 Next
@@ -113,20 +113,20 @@ Friend Module DataCache
         End Try
 
         DeepScan.Scanned = scanned
-        EntryCodec.ags = targets
-        EntryCodec.agj = found
+        EntryCodec.PointerTargets = targets
+        EntryCodec.SlabStructures = found
         DeepScan.Items = items
         DeepScan.Volumes = volumes
-        EntryCodec.agm.Clear()
-        EntryCodec.agl.Clear()
+        EntryCodec.SlabReferences.Clear()
+        EntryCodec.SlabReferrers.Clear()
         For Each record As EntryCodec.BlockRecord In references
             DeepScan.AddReference(record.Slab, record.MatchSlab, record.Votes)
         Next
-        BatchCodec.aaq.Clear()
+        BatchCodec.SlabLinks.Clear()
         For Each link As BatchCodec.BatchItem In links
             DeepScan.AddLink(link.Slab, link.Tier, link.Variant, link.Target, link.Votes)
         Next
-        BatchCodec.aam = states
+        BatchCodec.SlabStates = states
         Return True
     End Function
 

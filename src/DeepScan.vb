@@ -6,10 +6,10 @@ Imports System.Threading
 ''' FILE and INDX records, pointers and their target blocks, and container headers. Phase 2 feeds
 ''' Planner, which ranks the layouts (kind and column count) the FILE records fit, and turns the
 ''' records into slab votes: a boot sector fixes its volume's MFT start, so each FILE record whose
-''' place agrees with a layout gives its slab a row and column (BatchCodec.aam); consecutive
-''' records vote their slabs into one space (abo) and give relative places (BatchCodec.aaq);
+''' place agrees with a layout gives its slab a row and column (BatchCodec.SlabStates); consecutive
+''' records vote their slabs into one space (Votes) and give relative places (BatchCodec.SlabLinks);
 ''' INDX parents and pointers that reach into one slab link the slabs that hold them
-''' (EntryCodec.agm, agl). Phase 3 saves the dataset and lets ClusterBuilder build the frames.
+''' (EntryCodec.SlabReferences, SlabReferrers). Phase 3 saves the dataset and lets ClusterBuilder build the frames.
 ''' </summary>
 Friend Module DeepScan
 
@@ -33,7 +33,7 @@ Friend Module DeepScan
     Private _running As Boolean = False
 
     ''' <summary>
-    ''' Starts the deep scan over EntryCodec.ago on its own thread.
+    ''' Starts the deep scan over EntryCodec.CheckedSources on its own thread.
     ''' </summary>
     Friend Sub Start()
         _running = True
@@ -77,9 +77,9 @@ Friend Module DeepScan
 
     Private Sub FindStructures()
         Dim slabs As New List(Of Integer)
-        For disk As Integer = 0 To EntryCodec.agp - 1
+        For disk As Integer = 0 To EntryCodec.CheckedSourceCount - 1
             ' Slots 0 and 1 are the pool metadata window; data slabs start at slot 2.
-            Dim slots As Long = (EntryCodec.ago(disk).LengthInSectors() - FirstSlabSector) \ SlabSectors
+            Dim slots As Long = (EntryCodec.CheckedSources(disk).LengthInSectors() - FirstSlabSector) \ SlabSectors
             For slot As Long = 2 To slots - 1
                 If Not Scanned.ContainsKey(Bits.Pack(disk, slot)) Then
                     slabs.Add(Bits.Pack(disk, slot))
@@ -101,13 +101,13 @@ Friend Module DeepScan
     End Sub
 
     ''' <summary>
-    ''' Reads the whole slab (a Bits entry: disk index in ago and slot) into buffer.
+    ''' Reads the whole slab (a Bits entry: disk index in CheckedSources and slot) into buffer.
     ''' </summary>
     Private Sub ReadSlab(ByVal slab As Integer, ByVal buffer As Byte())
         Dim disk As Integer
         Dim slot As Long
         Bits.Unpack(slab, disk, slot)
-        EntryCodec.ago(disk).ReadBytes(slot * SlabSectors + FirstSlabSector, SlabSectors, buffer)
+        EntryCodec.CheckedSources(disk).ReadBytes(slot * SlabSectors + FirstSlabSector, SlabSectors, buffer)
     End Sub
 
     Private Function IsZero(ByVal data As Byte(), ByVal start As Integer) As Boolean
@@ -164,7 +164,7 @@ Friend Module DeepScan
     Private Sub MatchSignatures()
         FileSignatures.ReportStatistics()
         Dim slabs As New List(Of Integer)
-        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.agj
+        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.SlabStructures
             If pair.Value.Exists(Function(f) TypeOf f Is FileSignatures.NameSignatureRule) Then slabs.Add(pair.Key)
         Next
         If slabs.Count = 0 Then Return
@@ -175,9 +175,9 @@ Friend Module DeepScan
                 If CancelState.Cancelled Then Return
                 ReadSlab(slabs(i), buffer)
                 Dim scan As New EntryCodec.ScanBuffer()
-                scan.ahl = buffer
-                scan.ahm = FileSignatures.FindMatches(buffer)
-                EntryCodec.agj(slabs(i)).RemoveAll(Function(f) TypeOf f Is FileSignatures.NameSignatureRule AndAlso Not f.Match(scan, CInt(f.Offset)))
+                scan.Data = buffer
+                scan.Matches = FileSignatures.FindMatches(buffer)
+                EntryCodec.SlabStructures(slabs(i)).RemoveAll(Function(f) TypeOf f Is FileSignatures.NameSignatureRule AndAlso Not f.Match(scan, CInt(f.Offset)))
                 ProgressReporter.SetPhase(3, 0, 0.5 * (i + 1) / slabs.Count)
             Next
         Finally
@@ -190,7 +190,7 @@ Friend Module DeepScan
     ''' </summary>
     Private Function ScanSlab(ByVal slab As Integer, ByVal data As Byte()) As Long
         Dim scan As New EntryCodec.ScanBuffer()
-        scan.ahl = data
+        scan.Data = data
         Dim found As New List(Of Fingerprints.Fingerprint)
         Dim count As Long = 0
         For p As Integer = 0 To data.Length - 512 Step 512
@@ -239,7 +239,7 @@ Friend Module DeepScan
                 Dim target As New Fingerprints.PointerFingerprint()
                 target.Offset = start * 32
                 If target.Match(scan, p) Then
-                    EntryCodec.ags(start) = slab * 1048576L + sector
+                    EntryCodec.PointerTargets(start) = slab * 1048576L + sector
                     count += 1
                 End If
             End If
@@ -267,7 +267,7 @@ Friend Module DeepScan
             End If
         Next
         If found.Count > 0 Then
-            EntryCodec.agj(slab) = found
+            EntryCodec.SlabStructures(slab) = found
         End If
         Return count + found.Count
     End Function
@@ -320,25 +320,25 @@ Friend Module DeepScan
     End Function
 
     Friend Sub AddReference(ByVal slab As Integer, ByVal match As Integer, ByVal votes As Long)
-        If Not EntryCodec.agm.ContainsKey(slab) Then EntryCodec.agm.Add(slab, New Dictionary(Of Integer, Long))
-        If Not EntryCodec.agm(slab).ContainsKey(match) Then EntryCodec.agm(slab).Add(match, 0)
-        EntryCodec.agm(slab)(match) += votes
-        If Not EntryCodec.agl.ContainsKey(match) Then EntryCodec.agl.Add(match, New List(Of Integer))
-        If Not EntryCodec.agl(match).Contains(slab) Then EntryCodec.agl(match).Add(slab)
+        If Not EntryCodec.SlabReferences.ContainsKey(slab) Then EntryCodec.SlabReferences.Add(slab, New Dictionary(Of Integer, Long))
+        If Not EntryCodec.SlabReferences(slab).ContainsKey(match) Then EntryCodec.SlabReferences(slab).Add(match, 0)
+        EntryCodec.SlabReferences(slab)(match) += votes
+        If Not EntryCodec.SlabReferrers.ContainsKey(match) Then EntryCodec.SlabReferrers.Add(match, New List(Of Integer))
+        If Not EntryCodec.SlabReferrers(match).Contains(slab) Then EntryCodec.SlabReferrers(match).Add(slab)
     End Sub
 
     Friend Sub AddLink(ByVal slab As Integer, ByVal tier As Long, ByVal column As Integer, ByVal target As Integer, ByVal votes As Long)
-        If Not BatchCodec.aaq.ContainsKey(slab) Then BatchCodec.aaq.Add(slab, New Dictionary(Of Long, Dictionary(Of Integer, Dictionary(Of Integer, Long))))
-        If Not BatchCodec.aaq(slab).ContainsKey(tier) Then BatchCodec.aaq(slab).Add(tier, New Dictionary(Of Integer, Dictionary(Of Integer, Long)))
-        If Not BatchCodec.aaq(slab)(tier).ContainsKey(column) Then BatchCodec.aaq(slab)(tier).Add(column, New Dictionary(Of Integer, Long))
-        If Not BatchCodec.aaq(slab)(tier)(column).ContainsKey(target) Then BatchCodec.aaq(slab)(tier)(column).Add(target, 0)
-        BatchCodec.aaq(slab)(tier)(column)(target) += votes
+        If Not BatchCodec.SlabLinks.ContainsKey(slab) Then BatchCodec.SlabLinks.Add(slab, New Dictionary(Of Long, Dictionary(Of Integer, Dictionary(Of Integer, Long))))
+        If Not BatchCodec.SlabLinks(slab).ContainsKey(tier) Then BatchCodec.SlabLinks(slab).Add(tier, New Dictionary(Of Integer, Dictionary(Of Integer, Long)))
+        If Not BatchCodec.SlabLinks(slab)(tier).ContainsKey(column) Then BatchCodec.SlabLinks(slab)(tier).Add(column, New Dictionary(Of Integer, Long))
+        If Not BatchCodec.SlabLinks(slab)(tier)(column).ContainsKey(target) Then BatchCodec.SlabLinks(slab)(tier)(column).Add(target, 0)
+        BatchCodec.SlabLinks(slab)(tier)(column)(target) += votes
     End Sub
 
     Private Sub Vote(ByVal slab As Integer, ByVal other As Integer)
         If slab = other Then Return
         For Each pair As Integer() In {New Integer() {slab, other}, New Integer() {other, slab}}
-            Dim votes As Dictionary(Of Integer, Long) = BatchCodec.aam(pair(0)).abo
+            Dim votes As Dictionary(Of Integer, Long) = BatchCodec.SlabStates(pair(0)).Votes
             If Not votes.ContainsKey(pair(1)) Then votes.Add(pair(1), 0)
             votes(pair(1)) += 1
         Next
@@ -351,7 +351,7 @@ Friend Module DeepScan
     ''' only those are read again, each disk's once for all their widths.
     ''' </summary>
     Private Sub ConfirmParityColumns(ByVal places As Dictionary(Of Integer, Dictionary(Of Long, Long)))
-        For disk As Integer = 0 To EntryCodec.agp - 1
+        For disk As Integer = 0 To EntryCodec.CheckedSourceCount - 1
             Dim slots As New List(Of Long)
             Dim widths As New List(Of Integer)
             For Each pair As KeyValuePair(Of Integer, Dictionary(Of Long, Long)) In places
@@ -366,12 +366,12 @@ Friend Module DeepScan
                 Next
             Next
             If slots.Count = 0 Then Continue For
-            EntropyAnalyzer.AnalyzeAll(New List(Of Sources.Context) From {EntryCodec.ago(disk)}, slots, widths)
+            EntropyAnalyzer.AnalyzeAll(New List(Of Sources.Context) From {EntryCodec.CheckedSources(disk)}, slots, widths)
             If CancelState.Cancelled Then Return
             For Each slot As Long In slots
                 Dim votes As Dictionary(Of Long, Long) = places(Bits.Pack(disk, slot))
                 For Each packed As Long In New List(Of Long)(votes.Keys)
-                    If PackedFields.GetKind(packed) = LayoutTypes.BoundKind.Parity AndAlso EntropyAnalyzer.GetCachedSplit(EntryCodec.ago(disk), slot, CInt(PackedFields.GetLowNibble(packed))) = PackedFields.GetSignedNibble(packed) Then
+                    If PackedFields.GetKind(packed) = LayoutTypes.BoundKind.Parity AndAlso EntropyAnalyzer.GetCachedSplit(EntryCodec.CheckedSources(disk), slot, CInt(PackedFields.GetLowNibble(packed))) = PackedFields.GetSignedNibble(packed) Then
                         votes(packed) += 1
                     End If
                 Next
@@ -380,18 +380,18 @@ Friend Module DeepScan
     End Sub
 
     Private Sub FindLayout()
-        EntryCodec.agm.Clear()
-        EntryCodec.agl.Clear()
-        BatchCodec.aam.Clear()
-        BatchCodec.aaq.Clear()
+        EntryCodec.SlabReferences.Clear()
+        EntryCodec.SlabReferrers.Clear()
+        BatchCodec.SlabStates.Clear()
+        BatchCodec.SlabLinks.Clear()
         Planner.ResetIndexes()
         Planner.SimpleCandidates.Clear()
         Planner.ParityCandidates.Clear()
 
         Dim records As New List(Of FoundRecord)
         Dim slabsByNumber As New Dictionary(Of Long, List(Of Integer))
-        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.agj
-            BatchCodec.aam(pair.Key) = New BatchCodec.BatchState()
+        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.SlabStructures
+            BatchCodec.SlabStates(pair.Key) = New BatchCodec.BatchState()
             For Each found As Fingerprints.Fingerprint In pair.Value
                 Dim record As Fingerprints.FileRecordFingerprint = TryCast(found, Fingerprints.FileRecordFingerprint)
                 If record Is Nothing Then Continue For
@@ -413,7 +413,7 @@ Friend Module DeepScan
             Next
         Next
         ' INDX parents and pointers link the slab holding them to the slab they reach into.
-        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.agj
+        For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.SlabStructures
             For Each found As Fingerprints.Fingerprint In pair.Value
                 If TypeOf found Is Fingerprints.IndxFingerprint Then
                     Dim parent As Long = CType(found, Fingerprints.IndxFingerprint).MaskedTag And &HFFFFFFFFL
@@ -422,8 +422,8 @@ Friend Module DeepScan
                             AddReference(pair.Key, match, 1)
                         Next
                     End If
-                ElseIf TypeOf found Is Fingerprints.PointerFingerprint AndAlso EntryCodec.ags.ContainsKey(found.Offset \ 32) Then
-                    Dim target As Long = EntryCodec.ags(found.Offset \ 32)
+                ElseIf TypeOf found Is Fingerprints.PointerFingerprint AndAlso EntryCodec.PointerTargets.ContainsKey(found.Offset \ 32) Then
+                    Dim target As Long = EntryCodec.PointerTargets(found.Offset \ 32)
                     Planner.IncrementHitCount(found.Offset \ 32, target Mod 1048576L)
                     AddReference(pair.Key, CInt(target \ 1048576L), 1)
                     samples = True
@@ -498,7 +498,7 @@ Friend Module DeepScan
             For Each candidate As KeyValuePair(Of Long, Long) In pair.Value
                 If candidate.Value > most Then
                     most = candidate.Value
-                    BatchCodec.aam(pair.Key).abn = candidate.Key
+                    BatchCodec.SlabStates(pair.Key).Place = candidate.Key
                 End If
             Next
         Next

@@ -6,28 +6,28 @@ Friend Module EntryCodec
     ''' <summary>
     ''' The sources the user checked, and their count.
     ''' </summary>
-    Friend ago As Sources.Context() = New Sources.Context() {}
-    Friend agp As Integer = 0
+    Friend CheckedSources As Sources.Context() = New Sources.Context() {}
+    Friend CheckedSourceCount As Integer = 0
 
     ''' <summary>
     ''' Pointer targets the deep scan found: pointer value to slab * 2^20 + sector in the slab.
     ''' </summary>
-    Friend ags As New Dictionary(Of Long, Long)
+    Friend PointerTargets As New Dictionary(Of Long, Long)
     ''' <summary>
     ''' Slab to the slabs it holds references into (INDX parents, pointers) and their count.
     ''' </summary>
-    Friend agm As New Dictionary(Of Integer, Dictionary(Of Integer, Long))
+    Friend SlabReferences As New Dictionary(Of Integer, Dictionary(Of Integer, Long))
     ''' <summary>
-    ''' Slab to the slabs that hold references into it; the reverse of agm.
+    ''' Slab to the slabs that hold references into it; the reverse of SlabReferences.
     ''' </summary>
-    Friend agl As New Dictionary(Of Integer, List(Of Integer))
+    Friend SlabReferrers As New Dictionary(Of Integer, List(Of Integer))
     ''' <summary>
     ''' Slab to the structures found in it: FILE and INDX records (Offset = sector in the slab)
     ''' and pointers (Offset = the pointed block in volume sectors), and the name rules whose
     ''' signatures lie at their file's data (Offset = its first byte's sector start, in bytes).
     ''' Key 0 of the command-line check holds its all-signatures rule.
     ''' </summary>
-    Friend agj As New Dictionary(Of Integer, List(Of Fingerprints.Fingerprint))
+    Friend SlabStructures As New Dictionary(Of Integer, List(Of Fingerprints.Fingerprint))
 
     ''' <summary>
     ''' The NTFS structure a file-system start gives the place of.
@@ -41,8 +41,8 @@ Friend Module EntryCodec
     ''' Data under test and, per signature, the 512-aligned offsets where it matched.
     ''' </summary>
     Friend NotInheritable Class ScanBuffer
-        Friend ahl As Byte()
-        Friend ahm As List(Of HashSet(Of Integer))
+        Friend Data As Byte()
+        Friend Matches As List(Of HashSet(Of Integer))
     End Class
 
     ''' <summary>
@@ -73,7 +73,7 @@ Friend Module EntryCodec
     End Class
 
     ''' <summary>
-    ''' One agm count: Slab holds Votes references into MatchSlab.
+    ''' One SlabReferences count: Slab holds Votes references into MatchSlab.
     ''' </summary>
     Friend NotInheritable Class BlockRecord
         Friend Slab As Integer

@@ -99,8 +99,8 @@ Friend Module FileSignatures
                 firstThirdPairs(i1, i2) = False
             Next
         Next
-        For Each slab As Integer In EntryCodec.agj.Keys
-            For Each fingerprint As Fingerprints.Fingerprint In EntryCodec.agj(slab)
+        For Each slab As Integer In EntryCodec.SlabStructures.Keys
+            For Each fingerprint As Fingerprints.Fingerprint In EntryCodec.SlabStructures(slab)
                 If TypeOf fingerprint Is NameSignatureRule Then
                     Dim rule As NameSignatureRule = fingerprint
                     For j As Integer = 0 To (rule.SignatureIndices.Count - 1)
@@ -501,8 +501,8 @@ Friend Module FileSignatures
         For i As Integer = 0 To (signatures.Count - 1)
             allRule.SignatureIndices.Add(i)
         Next
-        EntryCodec.agj.Add(0, New List(Of Fingerprints.Fingerprint))
-        EntryCodec.agj(0).Add(allRule)
+        EntryCodec.SlabStructures.Add(0, New List(Of Fingerprints.Fingerprint))
+        EntryCodec.SlabStructures(0).Add(allRule)
         BuildSignatureTables()
         DebugLog.LogLine(StringTable.GetString(-1707699380))
         My.Forms.SplashScreen.Hide()
@@ -550,7 +550,7 @@ Friend Module FileSignatures
             stream.Close()
         End Try
         Dim scan As New EntryCodec.ScanBuffer
-        scan.ahm = FindMatches(buffer)
+        scan.Matches = FindMatches(buffer)
         Dim matched As Boolean = False
         For Each rule As Fingerprints.Fingerprint In rules
             matched = (matched Or rule.Match(scan, 0))
@@ -691,8 +691,8 @@ Friend Module FileSignatures
                                         ByVal segment As Integer) As Boolean
             For i As Integer = 0 To (Me.SignatureIndices.Count - 1)
                 Dim index As Integer = Me.SignatureIndices(i)
-                If buffer.ahm(index) Is Nothing = False Then
-                    If buffer.ahm(index).Contains(segment) = True Then Return True
+                If buffer.Matches(index) Is Nothing = False Then
+                    If buffer.Matches(index).Contains(segment) = True Then Return True
                 End If
             Next
             Return False

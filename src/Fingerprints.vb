@@ -76,7 +76,7 @@ Module Fingerprints
         ''' to Checksum, and the UInt16 at offset 6 minus one equal to LastSectionIndex.
         ''' </summary>
         Friend Overrides Function Match(ByVal buf As EntryCodec.ScanBuffer, ByVal position As Integer) As Boolean
-            Dim data As Byte() = buf.ahl
+            Dim data As Byte() = buf.Data
             ' The last read is the dword at offset 44, so at least 48 bytes must remain from
             ' position.
             If position + 44 + 4 > data.Length Then Return False
@@ -130,7 +130,7 @@ Module Fingerprints
         Friend MaskedTag As Long
 
         Friend Overrides Function Match(ByVal buf As EntryCodec.ScanBuffer, ByVal position As Integer) As Boolean
-            Dim data As Byte() = buf.ahl
+            Dim data As Byte() = buf.Data
             ' Covers the dword at offset 28. The entry read further down is bounded separately
             ' once its offset is known.
             If position + 28 + 4 > data.Length Then Return False
@@ -291,7 +291,7 @@ Module Fingerprints
         End Function
 
         Friend Overrides Function Match(ByVal buf As EntryCodec.ScanBuffer, ByVal position As Integer) As Boolean
-            Dim data As Byte() = buf.ahl
+            Dim data As Byte() = buf.Data
             ' The last field read is the qword at offset 32. This check also demands a byte beyond
             ' offset 48.
             If position + 48 >= data.Length Then Return False

@@ -141,10 +141,10 @@ Public Class MainWnd
         ' Create array of checked disk images
         Dim iIndex As Integer = 0
         ' The array holds exactly the checked items; the assert above guarantees at least one.
-        ReDim EntryCodec.ago(ListViewReference.CheckedItems.Count - 1)
-        EntryCodec.agp = EntryCodec.ago.Length
+        ReDim EntryCodec.CheckedSources(ListViewReference.CheckedItems.Count - 1)
+        EntryCodec.CheckedSourceCount = EntryCodec.CheckedSources.Length
         For Each oItem As ListViewItem In ListViewReference.CheckedItems
-            EntryCodec.ago(iIndex) = CType(oItem.Tag, Sources.Context)
+            EntryCodec.CheckedSources(iIndex) = CType(oItem.Tag, Sources.Context)
             iIndex += 1
         Next
 
@@ -163,8 +163,8 @@ Public Class MainWnd
 
         ' CheckLicense later compares BlockHasher.Checksum, so keep this call ahead of any
         ' licensed action.
-        BlockHasher.ComputeAll(EntryCodec.ago)
-        RecoveryScanner.ScanDisks(EntryCodec.ago)
+        BlockHasher.ComputeAll(EntryCodec.CheckedSources)
+        RecoveryScanner.ScanDisks(EntryCodec.CheckedSources)
         RecoveryScanner.PopulateResults(ListViewPools)
 
         TraceLog.WriteLine("Pools to scan")
@@ -445,8 +445,8 @@ Public Class MainWnd
 
         ShowInTabPage(TabFindDisksProgress)
         BtnStop.Enabled = True
-        ' The list is a copy of the source array, so the search does not share EntryCodec.ago.
-        CombinationSearch.StartSearch(New List(Of Sources.Context)(EntryCodec.ago), listFrames)
+        ' The list is a copy of the source array, so the search does not share EntryCodec.CheckedSources.
+        CombinationSearch.StartSearch(New List(Of Sources.Context)(EntryCodec.CheckedSources), listFrames)
 
     End Sub
 

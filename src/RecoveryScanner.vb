@@ -460,7 +460,7 @@ Module RecoveryScanner
 
                 Dim frame As New LayoutXml.Frame(counter.GetTopKey, layout, label)
 
-                Dim remainingDisks As New List(Of Sources.Context)(EntryCodec.ago)
+                Dim remainingDisks As New List(Of Sources.Context)(EntryCodec.CheckedSources)
                 Dim missingTargets As New List(Of Int64)
                 Dim childByTarget As New Dictionary(Of Integer, Integer)
                 Dim childNames As New Dictionary(Of Integer, String)

@@ -6,8 +6,8 @@ Public Class DataCacheTests
     Private Shared Sub FillState(ByVal images As PoolImages)
         DeepScanTests.StartState(images)
         DeepScan.Scanned.Add(Bits.Pack(0, 2), 3)
-        EntryCodec.ags.Add(77, Bits.Pack(0, 2) * 1048576L + 40)
-        EntryCodec.agj.Add(Bits.Pack(0, 2), New List(Of Fingerprints.Fingerprint) From {
+        EntryCodec.PointerTargets.Add(77, Bits.Pack(0, 2) * 1048576L + 40)
+        EntryCodec.SlabStructures.Add(Bits.Pack(0, 2), New List(Of Fingerprints.Fingerprint) From {
             New Fingerprints.FileRecordFingerprint With {.Offset = 16, .Checksum = 5, .LastSectionIndex = 2},
             New Fingerprints.IndxFingerprint With {.Offset = 24, .Checkpoint = 9, .MaskedTag = 5},
             New Fingerprints.PointerFingerprint With {.Offset = 77 * 32},
@@ -17,9 +17,9 @@ Public Class DataCacheTests
         DeepScan.Volumes.Add(New EntryCodec.BlockEntry With {.Slab = Bits.Pack(0, 2), .Sector = 0, .Type = EntryCodec.NtfsFsStartType.Mft, .Key = 16})
         DeepScan.AddReference(Bits.Pack(0, 2), Bits.Pack(0, 3), 2)
         DeepScan.AddLink(Bits.Pack(0, 2), PackedFields.Pack(1, LayoutTypes.BoundKind.Parity, 0, 2, 3), 1, Bits.Pack(0, 3), 12)
-        BatchCodec.aam.Add(Bits.Pack(0, 2), New BatchCodec.BatchState With {.abn = PackedFields.Pack(0, LayoutTypes.BoundKind.Parity, 1, 1, 3)})
-        BatchCodec.aam(Bits.Pack(0, 2)).abo.Add(Bits.Pack(0, 3), 4)
-        BatchCodec.aam.Add(Bits.Pack(0, 3), New BatchCodec.BatchState)
+        BatchCodec.SlabStates.Add(Bits.Pack(0, 2), New BatchCodec.BatchState With {.Place = PackedFields.Pack(0, LayoutTypes.BoundKind.Parity, 1, 1, 3)})
+        BatchCodec.SlabStates(Bits.Pack(0, 2)).Votes.Add(Bits.Pack(0, 3), 4)
+        BatchCodec.SlabStates.Add(Bits.Pack(0, 3), New BatchCodec.BatchState)
     End Sub
 
     Private Shared Function Saved(ByVal folder As String) As Byte()
@@ -37,10 +37,10 @@ Public Class DataCacheTests
 
             Assert.True(DataCache.LoadDataset(first.Folder))
 
-            Assert.Equal(PackedFields.Pack(0, LayoutTypes.BoundKind.Parity, 1, 1, 3), BatchCodec.aam(Bits.Pack(0, 2)).abn)
-            Assert.Equal(12, BatchCodec.aaq(Bits.Pack(0, 2)).Values.Single()(1)(Bits.Pack(0, 3)))
-            Assert.Equal({Bits.Pack(0, 2)}, EntryCodec.agl(Bits.Pack(0, 3)))
-            Assert.Equal(5, CType(EntryCodec.agj(Bits.Pack(0, 2))(0), Fingerprints.FileRecordFingerprint).Checksum)
+            Assert.Equal(PackedFields.Pack(0, LayoutTypes.BoundKind.Parity, 1, 1, 3), BatchCodec.SlabStates(Bits.Pack(0, 2)).Place)
+            Assert.Equal(12, BatchCodec.SlabLinks(Bits.Pack(0, 2)).Values.Single()(1)(Bits.Pack(0, 3)))
+            Assert.Equal({Bits.Pack(0, 2)}, EntryCodec.SlabReferrers(Bits.Pack(0, 3)))
+            Assert.Equal(5, CType(EntryCodec.SlabStructures(Bits.Pack(0, 2))(0), Fingerprints.FileRecordFingerprint).Checksum)
             Assert.Equal(before, Saved(second.Folder))
         End Using
     End Sub

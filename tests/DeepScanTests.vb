@@ -9,16 +9,16 @@ Public Class DeepScanTests
         DeepScan.Scanned.Clear()
         DeepScan.Volumes.Clear()
         DeepScan.Items.Clear()
-        EntryCodec.agj.Clear()
-        EntryCodec.ags.Clear()
-        EntryCodec.agm.Clear()
-        EntryCodec.agl.Clear()
-        BatchCodec.aam.Clear()
-        BatchCodec.aaq.Clear()
+        EntryCodec.SlabStructures.Clear()
+        EntryCodec.PointerTargets.Clear()
+        EntryCodec.SlabReferences.Clear()
+        EntryCodec.SlabReferrers.Clear()
+        BatchCodec.SlabStates.Clear()
+        BatchCodec.SlabLinks.Clear()
         ClusterBuilder.Results.Clear()
         CancelState.Cancelled = False
-        EntryCodec.ago = images.Paths.Select(Function(p) CType(New FileSourceDisk(p), Sources.Context)).ToArray()
-        EntryCodec.agp = EntryCodec.ago.Length
+        EntryCodec.CheckedSources = images.Paths.Select(Function(p) CType(New FileSourceDisk(p), Sources.Context)).ToArray()
+        EntryCodec.CheckedSourceCount = EntryCodec.CheckedSources.Length
     End Sub
 
     Friend Shared Function FileRecord(ByVal number As Long) As Byte()
@@ -146,8 +146,8 @@ Public Class DeepScanTests
     Public Sub FixedOffsetSignaturesRunningPastTheBufferAreNotFound()
         Dim bytes As Byte()() = {New Byte() {&H12, &H34, 0, &H56}, New Byte() {&HAB, &HCD, &HEF, 1}}
         Dim rule As New FileSignatures.NameSignatureRule() With {.SignatureIndices = bytes.Select(Function(sig) AddFixedSignature(509, sig)).ToList()}
-        EntryCodec.agj.Clear()
-        EntryCodec.agj.Add(0, New List(Of Fingerprints.Fingerprint) From {rule})
+        EntryCodec.SlabStructures.Clear()
+        EntryCodec.SlabStructures.Add(0, New List(Of Fingerprints.Fingerprint) From {rule})
         Try
             FileSignatures.BuildSignatureTables()
             For i As Integer = 0 To bytes.Length - 1
@@ -158,7 +158,7 @@ Public Class DeepScanTests
                 Assert.True(found.Contains(0) And found.Count = 1)
             Next
         Finally
-            EntryCodec.agj.Clear()
+            EntryCodec.SlabStructures.Clear()
             For Each name As String In {"signatures", "signaturesByName", "twoByteSignatures", "threeByteSignatures"}
                 GetType(FileSignatures).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing).Clear()
             Next

@@ -87,7 +87,7 @@ Public Class FindDisksTests
                 frames.Add(CType(item.Tag, LayoutXml.Frame))
             End If
         Next
-        CombinationSearch.StartSearch(New List(Of Sources.Context)(EntryCodec.ago), frames)
+        CombinationSearch.StartSearch(New List(Of Sources.Context)(EntryCodec.CheckedSources), frames)
         Assert.True(StartupTests.WaitFor(Function() window.BtnCloseFindDisks.Enabled, 120))
         Return frames.Single(Function(frame) frame.GetLabel() = space)
     End Function
@@ -115,7 +115,7 @@ Public Class FindDisksTests
             window.BtnCloseFindDisks.PerformClick()
             Dim row As ListViewItem = window.ListViewPools.Items.Cast(Of ListViewItem)().Single(Function(item) item.Tag Is space)
             Assert.Equal("OK", row.SubItems(3).Text)
-            Assert.Equal(EntryCodec.ago, space._children.Select(Function(child) CType(child, LayoutXml.Segment)._source))
+            Assert.Equal(EntryCodec.CheckedSources, space._children.Select(Function(child) CType(child, LayoutXml.Segment)._source))
             ' A finished search locks further searching for the rest of the process.
             RecoveryScanner._readOnlyMode = False
         End Using
@@ -134,7 +134,7 @@ Public Class FindDisksTests
             Dim window As MainWnd = ScanInWindow(images)
             Dim space As LayoutXml.Frame = SearchBehindTheGate(window, "Mirror space")
             Assert.Contains("Checking partition layout: 1, 2", LogLines(window))
-            Assert.Same(EntryCodec.ago(1), CType(space._children(1), LayoutXml.Segment)._source)
+            Assert.Same(EntryCodec.CheckedSources(1), CType(space._children(1), LayoutXml.Segment)._source)
             Assert.Equal(LayoutXml.Redundancy.Healthy, space.AssessRedundancy())
         End Using
     End Sub
@@ -163,7 +163,7 @@ Public Class FindDisksTests
             Dim window As MainWnd = ScanInWindow(images)
             Dim space As LayoutXml.Frame = SearchBehindTheGate(window, "Mirror space")
             Assert.Equal("Disks located: 1", LogLines(window).Last())
-            Assert.Same(EntryCodec.ago(3), CType(space._children(2), LayoutXml.Segment)._source)
+            Assert.Same(EntryCodec.CheckedSources(3), CType(space._children(2), LayoutXml.Segment)._source)
         End Using
     End Sub
 

@@ -22,9 +22,9 @@ Public Class ScanTests
     ''' </summary>
     Private Shared Function Scan(ByVal ParamArray files As String()) As List(Of String)
         ClearScanResults()
-        EntryCodec.ago = files.Select(Function(file) CType(New FileSourceDisk(file), Sources.Context)).ToArray()
-        EntryCodec.agp = EntryCodec.ago.Length
-        RecoveryScanner.ScanDisks(EntryCodec.ago)
+        EntryCodec.CheckedSources = files.Select(Function(file) CType(New FileSourceDisk(file), Sources.Context)).ToArray()
+        EntryCodec.CheckedSourceCount = EntryCodec.CheckedSources.Length
+        RecoveryScanner.ScanDisks(EntryCodec.CheckedSources)
         RecoveryScanner.PopulateResults(My.Forms.MainWnd.ListViewPools)
         Return Rows(My.Forms.MainWnd.ListViewPools)
     End Function
@@ -59,7 +59,7 @@ Public Class ScanTests
 
     Friend Shared Sub CloseWindow()
         DiskTests.DisposeRows(My.Forms.MainWnd.ListViewDisks)
-        For Each source As Sources.Context In EntryCodec.ago
+        For Each source As Sources.Context In EntryCodec.CheckedSources
             source.Dispose()
         Next
         My.Forms.MainWnd.Close()
