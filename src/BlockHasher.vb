@@ -17,7 +17,7 @@ Friend Module BlockHasher
 
             Dim retries As Integer = 0
 
-            ' While pj flags the buffer, reread 6144 further on, at most three times; after that
+            ' While IsAllZeros flags the buffer, reread 6144 further on, at most three times; after that
             ' the last read is used anyway.
             While retries < 3 And BufferUtil.IsAllZeros(sector.Bytes)
                 mediaCoordinate += 6144L

@@ -3,8 +3,8 @@ Module Launcher
     Friend _mainWindow As StorageSpacesRecovery.MainWnd = Nothing
 
     ''' <summary>
-    ''' Shows tl topmost for about two seconds before the main dialog. Session.StartServices and Session.StopServices
-    ''' bracket the dialog.
+    ''' Shows the splash screen topmost for about two seconds before the main dialog.
+    ''' Session.StartServices and Session.StopServices bracket the dialog.
     ''' </summary>
     <STAThread()> Public Sub Main()
 
@@ -23,7 +23,7 @@ Module Launcher
         My.Forms.SplashScreen.Show()
         Session.StartServices()
 
-        ' DoEvents keeps tl painting during the wait.
+        ' DoEvents keeps the splash screen painting during the wait.
         Do
 
             Application.DoEvents()

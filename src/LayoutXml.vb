@@ -712,7 +712,7 @@ Friend Module LayoutXml
     End Class
 
     ''' <summary>
-    ''' Maps stripe rows to per-column entries. Bits.aor splits an entry into a child index and a
+    ''' Maps stripe rows to per-column entries. Bits.Unpack splits an entry into a child index and a
     ''' slot; -1 means the column has no copy. Per row, each column carries 1024 units of 512, that
     ''' is 524288.
     ''' </summary>
