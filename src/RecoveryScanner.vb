@@ -68,7 +68,7 @@ Module RecoveryScanner
     ''' </summary>
     Private Sub RegisterDiskHeader(ByVal disk As Sources.Context)
 
-        Dim header() As Byte = disk.zg(264192, 0, 512, Nothing)
+        Dim header() As Byte = disk.ReadSectorBytes(264192, 0, 512, Nothing)
 
         ' A mismatch in any of the first seven bytes leaves the disk unregistered, so its extents
         ' later count as missing members.

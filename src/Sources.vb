@@ -109,7 +109,7 @@ Namespace Global.Sources
         ''' Returns byteCount bytes from byteOffset within the sector, in buffer when one is given.
         ''' Bytes that cannot be read stay zero.
         ''' </summary>
-        Friend Function zg(ByVal sector As Long, ByVal byteOffset As Integer, ByVal byteCount As Integer, ByVal buffer As Byte()) As Byte()
+        Friend Function ReadSectorBytes(ByVal sector As Long, ByVal byteOffset As Integer, ByVal byteCount As Integer, ByVal buffer As Byte()) As Byte()
             If buffer Is Nothing Then
                 ReDim buffer(byteCount - 1)
             End If
