@@ -203,7 +203,7 @@ Partial Friend Module CombinationSearch
             Dim childIndex As Integer
             Dim offset As Long
             ' Each column entry packs a child index together with an offset.
-            Bits.Unpack(frame._groups(group.GroupKey)(column), childIndex, offset)
+            Bits.Unpack(frame._rows(group.GroupKey)(column), childIndex, offset)
             If IsDiskNode(frame._children(childIndex)) Then
                 If Not offsetCounts.ContainsKey(offset) Then
                     offsetCounts.Add(offset, 0)
@@ -229,7 +229,7 @@ Partial Friend Module CombinationSearch
             columns.Add(New List(Of SearchCandidate))
             Dim childIndex As Integer
             Dim offset As Long
-            Bits.Unpack(frame._groups(group.GroupKey)(column), childIndex, offset)
+            Bits.Unpack(frame._rows(group.GroupKey)(column), childIndex, offset)
             If IsDiskNode(frame._children(childIndex)) Then
                 For Each disk As Sources.Context In _disks
                     If EntropyAnalyzer.GetCachedSplit(disk, offset, frame.GetWidth()) = column Then
@@ -264,7 +264,7 @@ Partial Friend Module CombinationSearch
             DebugLog.LogLine("Checking physical structure: no known devices?")
             Dim line As String = String.Empty
             For column As Integer = 0 To columns.Count - 1
-                line += String.Format("{0}({1}), ", frame._groups(group.GroupKey)(column), columns(column).Count)
+                line += String.Format("{0}({1}), ", frame._rows(group.GroupKey)(column), columns(column).Count)
             Next
             DebugLog.LogLine(line)
             'We don't know about this disk.  see if we can "infer" the drive
@@ -302,7 +302,7 @@ Partial Friend Module CombinationSearch
             DebugLog.LogLine("Checking physical structure:")
             Dim line As String = String.Empty
             For column As Integer = 0 To columns.Count - 1
-                line += String.Format("P{0}, ", frame._groups(group.GroupKey)(column))
+                line += String.Format("P{0}, ", frame._rows(group.GroupKey)(column))
             Next
             DebugLog.LogLine(line)
             For row As Integer = 0 To maxRows - 1
@@ -350,7 +350,7 @@ Partial Friend Module CombinationSearch
                     If columns(column)(order(column)).IsSelected Then
                         Dim childIndex As Integer
                         Dim offset As Long
-                        Bits.Unpack(frame._groups(group.GroupKey)(column), childIndex, offset)
+                        Bits.Unpack(frame._rows(group.GroupKey)(column), childIndex, offset)
                         Trace.Assert(IsDiskNode(frame._children(childIndex)), "Can't get physical drive?")
                         Dim catalog As Markers.DiskCatalog = CType(frame._children(childIndex), LayoutXml.Segment)._source
                         Dim key As String = catalog.GetIdentifier()
@@ -520,11 +520,11 @@ Partial Friend Module CombinationSearch
                 End If
             Next
             lines.Add(disks.Trim)
-            lines.Add(frame._groups.Count)
-            For Each key As Integer In frame._groups.Keys
+            lines.Add(frame._rows.Count)
+            For Each key As Integer In frame._rows.Keys
                 Dim entry As String = key.ToString & ", "
                 For column As Integer = 0 To frame.GetWidth() - 1
-                    entry &= frame._groups(key)(column).ToString & ", "
+                    entry &= frame._rows(key)(column).ToString & ", "
                 Next
                 lines.Add(entry.Trim)
             Next

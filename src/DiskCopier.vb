@@ -40,9 +40,9 @@ Module DiskCopier
       Dim lastOffset As Long = -1L
       Try
          Dim groupIndex As Integer = 0
-         For Each key As Integer In source._groups.Keys
+         For Each key As Integer In source._rows.Keys
             ' Progress advances per group, e.g. after 3 of 10 groups it shows 0.3.
-            ProgressDialog.SetProgressFraction(groupIndex / source._groups.Keys.Count)
+            ProgressDialog.SetProgressFraction(groupIndex / source._rows.Keys.Count)
             groupIndex += 1
             Dim first As Long = source.ScaleBlocks(key)
             ' Offsets count 512-byte sectors, so a step of 4096 is one 2 MB chunk.

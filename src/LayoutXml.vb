@@ -717,7 +717,7 @@ Friend Module LayoutXml
     ''' is 524288.
     ''' </summary>
     Friend Class Frame : Inherits Node
-        Friend _groups As New Dictionary(Of Integer, List(Of Integer))
+        Friend _rows As New Dictionary(Of Integer, List(Of Integer))
 
         Private _width As Int64
         Private _kind As LayoutTypes.BoundKind = LayoutTypes.BoundKind.Simple
@@ -777,15 +777,15 @@ Friend Module LayoutXml
             _signature = String.Empty
             ' A new row starts with every column at -1, so unset columns read as absent. Rows
             ' never set make reads in their range fail.
-            If Not _groups.ContainsKey(CInt(row)) Then
-                _groups.Add(CInt(row), New List(Of Integer))
+            If Not _rows.ContainsKey(CInt(row)) Then
+                _rows.Add(CInt(row), New List(Of Integer))
 
                 For i As Integer = 0 To CInt(_width - 1)
-                    _groups.Item(CInt(row)).Add(-1)
+                    _rows.Item(CInt(row)).Add(-1)
                 Next
             End If
 
-            _groups.Item(CInt(row)).Item(column) = value
+            _rows.Item(CInt(row)).Item(column) = value
             Dim extent As Int64 = 0
 
             Select Case _kind
@@ -837,12 +837,12 @@ Friend Module LayoutXml
         Friend Function CountCompleteRows() As Int64
             Dim complete As Int64 = 0
 
-            For Each key As Integer In _groups.Keys
+            For Each key As Integer In _rows.Keys
                 Dim missing As Int64 = 0
                 For i As Integer = 0 To CInt(_width - 1)
 
                     ' Device param is not in stripe.
-                    If _groups.Item(key).Item(i) < 0 Then
+                    If _rows.Item(key).Item(i) < 0 Then
                         missing += 1
                     End If
                 Next
@@ -878,11 +878,11 @@ Friend Module LayoutXml
                     Dim sectorIndex As Int64 = (unit Mod (_width * 1024)) \ _width
                     Dim column As Int64 = unit Mod _width
 
-                    If Not _groups.ContainsKey(CInt(row)) Then
+                    If Not _rows.ContainsKey(CInt(row)) Then
                         Return (False)
                     End If
 
-                    Dim entry As Integer = _groups.Item(CInt(row)).Item(CInt(column))
+                    Dim entry As Integer = _rows.Item(CInt(row)).Item(CInt(column))
                     If entry < 0 Then
                         Return (False)
                     End If
@@ -907,7 +907,7 @@ Friend Module LayoutXml
                     Dim sectorIndex As Int64 = (unit Mod (half * 1024)) \ half
                     Dim pair As Int64 = unit Mod half
 
-                    If Not _groups.ContainsKey(CInt(row)) Then
+                    If Not _rows.ContainsKey(CInt(row)) Then
                         Return (False)
                     End If
 
@@ -923,7 +923,7 @@ Friend Module LayoutXml
                         ' Pair p uses columns 2p and 2p+1. Example: width 6, unit 7 gives pair 1,
                         ' columns 2 and 3, sector index 2.
                         Dim column As Integer = CInt((pair * 2) + _hint)
-                        Dim entry As Integer = _groups.Item(CInt(row)).Item(column)
+                        Dim entry As Integer = _rows.Item(CInt(row)).Item(column)
 
                         If entry >= 0 Then
                             Bits.Unpack(entry, device, slot)
@@ -950,7 +950,7 @@ Friend Module LayoutXml
                     Dim sectorIndex As Int64 = (unit Mod (third * 1024)) \ third
                     Dim triple As Int64 = unit Mod third
 
-                    If Not _groups.ContainsKey(CInt(row)) Then
+                    If Not _rows.ContainsKey(CInt(row)) Then
                         Return (False)
                     End If
 
@@ -960,7 +960,7 @@ Friend Module LayoutXml
 
                     For attempt As Integer = 0 To 3 - 1
                         Dim column As Integer = CInt((triple * 3) + _hint)
-                        Dim entry As Integer = _groups.Item(CInt(row)).Item(column)
+                        Dim entry As Integer = _rows.Item(CInt(row)).Item(column)
 
                         If entry >= 0 Then
                             Bits.Unpack(entry, device, slot)
@@ -992,14 +992,14 @@ Friend Module LayoutXml
                     ' (2 + 1 + 2) Mod 4 = 1.
                     Dim column As Int64 = (parityColumn + 1 + (unit Mod (_width - 1))) Mod _width
 
-                    If Not _groups.ContainsKey(CInt(row)) Then
+                    If Not _rows.ContainsKey(CInt(row)) Then
                         Return (False)
                     End If
 
                     ' If the part exists, query it.
-                    If (_groups.Item(CInt(row)).Item(CInt(column)) >= 0) Then
+                    If (_rows.Item(CInt(row)).Item(CInt(column)) >= 0) Then
 
-                        Dim entry As Integer = _groups.Item(CInt(row)).Item(CInt(column))
+                        Dim entry As Integer = _rows.Item(CInt(row)).Item(CInt(column))
                         Dim device As Integer
                         Dim slot As Int64
                         Bits.Unpack(entry, device, slot)
@@ -1022,7 +1022,7 @@ Friend Module LayoutXml
                     For i As Integer = 0 To CInt(_width - 1)
                         If Not i = column Then
 
-                            Dim partEntry As Integer = _groups.Item(CInt(row)).Item(i)
+                            Dim partEntry As Integer = _rows.Item(CInt(row)).Item(i)
                             If partEntry < 0 Then
                                 Return False
                             End If
@@ -1056,9 +1056,9 @@ Friend Module LayoutXml
                 Return _signature
             End If
 
-            Dim text As New System.Text.StringBuilder(CInt(1000 + _groups.Count * (_width + 1) * 20))
-            Dim keys(_groups.Keys.Count - 1) As Integer
-            _groups.Keys.CopyTo(keys, 0)
+            Dim text As New System.Text.StringBuilder(CInt(1000 + _rows.Count * (_width + 1) * 20))
+            Dim keys(_rows.Keys.Count - 1) As Integer
+            _rows.Keys.CopyTo(keys, 0)
             ' Keys are sorted so the signature does not depend on insertion order.
             Array.Sort(keys)
 
@@ -1071,7 +1071,7 @@ Friend Module LayoutXml
                 text.Append(StringTable.GetString(-1707684775))
 
                 For j As Integer = 0 To CInt(_width - 1)
-                    text.Append(_groups.Item(key).Item(j).ToString(StringTable.GetString(-1707699859)))
+                    text.Append(_rows.Item(key).Item(j).ToString(StringTable.GetString(-1707699859)))
                     If j <> _width - 1 Then
                         text.Append(";"c)
                     End If
@@ -1111,8 +1111,8 @@ Friend Module LayoutXml
 
             MyBase.WriteXml(writer)
 
-            Dim keys(_groups.Keys.Count - 1) As Integer
-            _groups.Keys.CopyTo(keys, 0)
+            Dim keys(_rows.Keys.Count - 1) As Integer
+            _rows.Keys.CopyTo(keys, 0)
             Array.Sort(keys)
 
             For i As Integer = 0 To keys.Length - 1
@@ -1120,7 +1120,7 @@ Friend Module LayoutXml
                 Dim entries As String = String.Empty
 
                 For j As Integer = 0 To CInt(_width - 1)
-                    entries &= _groups.Item(key).Item(j).ToString(StringTable.GetString(-1707699859))
+                    entries &= _rows.Item(key).Item(j).ToString(StringTable.GetString(-1707699859))
                     If j <> _width - 1 Then
                         entries &= StringTable.GetString(-1707700185)
                     End If
@@ -1163,7 +1163,7 @@ Friend Module LayoutXml
                     If _kind = LayoutTypes.BoundKind.Mirror3 Then
                         copies = 3
                     End If
-                    For Each key As Integer In _groups.Keys
+                    For Each key As Integer In _rows.Keys
                         Dim column As Integer = 0
                         While column < GetWidth()
 
@@ -1171,12 +1171,12 @@ Friend Module LayoutXml
                             ' Copy groups are consecutive columns, matching the column arithmetic
                             ' in TryGetBlock.
                             For i As Integer = column To column + copies - 1
-                                If _groups.Item(key).Item(i) < 0 Then
+                                If _rows.Item(key).Item(i) < 0 Then
                                     state = Redundancy.Partial
                                 Else
                                     Dim device As Integer
                                     Dim slot As Int64
-                                    Bits.Unpack(_groups.Item(key).Item(i), device, slot)
+                                    Bits.Unpack(_rows.Item(key).Item(i), device, slot)
                                     ' Part is missing.
                                     If IsMissing(device) Then
                                         state = Redundancy.Partial
@@ -1196,16 +1196,16 @@ Friend Module LayoutXml
                     Next
 
                 Case LayoutTypes.BoundKind.Parity, LayoutTypes.BoundKind.Simple
-                    For Each key As Integer In _groups.Keys
+                    For Each key As Integer In _rows.Keys
                         Dim missing As Integer = 0
                         For i As Integer = 0 To (GetWidth() - 1)
-                            If _groups.Item(key).Item(i) < 0 Then
+                            If _rows.Item(key).Item(i) < 0 Then
                                 missing += 1
 
                             Else
                                 Dim device As Integer
                                 Dim slot As Int64
-                                Bits.Unpack(_groups.Item(key).Item(i), device, slot)
+                                Bits.Unpack(_rows.Item(key).Item(i), device, slot)
                                 If IsMissing(device) Then
                                     missing += 1
                                 End If

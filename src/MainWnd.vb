@@ -206,10 +206,10 @@ Public Class MainWnd
 
             Dim iRowsPresent As Integer = 0
             Dim iRow As Integer
-            ' Counts how many of the keys 0 through 5 are present in _groups; four or more selects
+            ' Counts how many of the keys 0 through 5 are present in _rows; four or more selects
             ' the first label.
             For iRow = 0 To 5
-                If ClusterBuilder.Results(iPool)._groups.ContainsKey(iRow) Then
+                If ClusterBuilder.Results(iPool)._rows.ContainsKey(iRow) Then
                     iRowsPresent += 1
                 End If
             Next

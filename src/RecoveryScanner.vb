@@ -545,8 +545,8 @@ Module RecoveryScanner
                     End If
                 Next
 
-                ' A frame is kept only when _groups has more than one item.
-                If frame._groups.Count > 1 Then group._pools.Add(frame)
+                ' A frame is kept only when _rows has more than one item.
+                If frame._rows.Count > 1 Then group._pools.Add(frame)
 
             End If
 
