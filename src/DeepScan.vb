@@ -2,14 +2,15 @@ Imports System.Threading
 
 ''' <summary>
 ''' The deep scan engine. It finds spaces whose pool metadata is gone from what their slabs still
-''' hold. Phase 1 reads every 256 MiB slab of the checked disks and records NTFS boot sectors,
-''' FILE and INDX records, pointers and their target blocks, and container headers. Phase 2 feeds
+''' hold. Phase 1 reads every 256 MiB slab of the checked disks and records NTFS boot sectors, FILE
+''' and INDX records, pointers and their target blocks, and container headers. Phase 2 feeds
 ''' Planner, which ranks the layouts (kind and column count) the FILE records fit, and turns the
 ''' records into slab votes: a boot sector fixes its volume's MFT start, so each FILE record whose
 ''' place agrees with a layout gives its slab a row and column (BatchCodec.SlabStates); consecutive
 ''' records vote their slabs into one space (Votes) and give relative places (BatchCodec.SlabLinks);
 ''' INDX parents and pointers that reach into one slab link the slabs that hold them
-''' (EntryCodec.SlabReferences, SlabReferrers). Phase 3 saves the dataset and lets ClusterBuilder build the frames.
+''' (EntryCodec.SlabReferences, SlabReferrers). Phase 3 saves the dataset and lets ClusterBuilder
+''' build the frames.
 ''' </summary>
 Friend Module DeepScan
 
@@ -200,7 +201,7 @@ Friend Module DeepScan
             If IsText(data, p, "FILE") Then
                 Dim record As New Fingerprints.FileRecordFingerprint()
                 record.Offset = sector
-                record.Checksum = BitConverter.ToUInt32(data, p + 44)
+                record.RecordNumber = BitConverter.ToUInt32(data, p + 44)
                 record.LastSectionIndex = BitConverter.ToUInt16(data, p + 6) - 1
                 If record.Match(scan, p) Then
                     found.Add(record)
@@ -218,8 +219,8 @@ Friend Module DeepScan
                 If entry <= 512 Then
                     Dim index As New Fingerprints.IndxFingerprint()
                     index.Offset = sector
-                    index.Checkpoint = BitConverter.ToInt64(data, p + 16)
-                    index.MaskedTag = BitConverter.ToInt64(data, CInt(p + entry + 16)) And &HFFFFFFFFFFFFL
+                    index.LogSequenceNumber = BitConverter.ToInt64(data, p + 16)
+                    index.ParentReference = BitConverter.ToInt64(data, CInt(p + entry + 16)) And &HFFFFFFFFFFFFL
                     If index.Match(scan, p) Then found.Add(index)
                 End If
             ElseIf IsText(data, p + 3, "NTFS    ") AndAlso data(p + 510) = &H55 AndAlso data(p + 511) = &HAA Then
@@ -395,9 +396,9 @@ Friend Module DeepScan
             For Each found As Fingerprints.Fingerprint In pair.Value
                 Dim record As Fingerprints.FileRecordFingerprint = TryCast(found, Fingerprints.FileRecordFingerprint)
                 If record Is Nothing Then Continue For
-                records.Add(New FoundRecord With {.Slab = pair.Key, .Sector = record.Offset, .Number = record.Checksum})
-                If Not slabsByNumber.ContainsKey(record.Checksum) Then slabsByNumber.Add(record.Checksum, New List(Of Integer))
-                slabsByNumber(record.Checksum).Add(pair.Key)
+                records.Add(New FoundRecord With {.Slab = pair.Key, .Sector = record.Offset, .Number = record.RecordNumber})
+                If Not slabsByNumber.ContainsKey(record.RecordNumber) Then slabsByNumber.Add(record.RecordNumber, New List(Of Integer))
+                slabsByNumber(record.RecordNumber).Add(pair.Key)
             Next
         Next
         records.Sort(Function(a, b) a.Number.CompareTo(b.Number))
@@ -416,7 +417,7 @@ Friend Module DeepScan
         For Each pair As KeyValuePair(Of Integer, List(Of Fingerprints.Fingerprint)) In EntryCodec.SlabStructures
             For Each found As Fingerprints.Fingerprint In pair.Value
                 If TypeOf found Is Fingerprints.IndxFingerprint Then
-                    Dim parent As Long = CType(found, Fingerprints.IndxFingerprint).MaskedTag And &HFFFFFFFFL
+                    Dim parent As Long = CType(found, Fingerprints.IndxFingerprint).ParentReference And &HFFFFFFFFL
                     If slabsByNumber.ContainsKey(parent) Then
                         For Each match As Integer In slabsByNumber(parent)
                             AddReference(pair.Key, match, 1)

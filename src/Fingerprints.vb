@@ -68,12 +68,12 @@ Module Fingerprints
         ''' Compared with the UInt32 at offset 44 of a candidate record, so only values 0 to
         ''' &amp;HFFFFFFFF can ever match.
         ''' </summary>
-        Friend Checksum As Long
+        Friend RecordNumber As Long
         Friend LastSectionIndex As Long
 
         ''' <summary>
         ''' Matches only when all three tests pass: the "FILE" bytes, the dword at offset 44 equal
-        ''' to Checksum, and the UInt16 at offset 6 minus one equal to LastSectionIndex.
+        ''' to RecordNumber, and the UInt16 at offset 6 minus one equal to LastSectionIndex.
         ''' </summary>
         Friend Overrides Function Match(ByVal buf As EntryCodec.ScanBuffer, ByVal position As Integer) As Boolean
             Dim data As Byte() = buf.Data
@@ -86,7 +86,7 @@ Module Fingerprints
             If data(position + 3) <> AscW("E"c) Then Return False
 
             Dim value As Long = BitConverter.ToUInt32(data, position + 44)
-            If value <> Checksum Then Return False
+            If value <> RecordNumber Then Return False
 
             ' The stored field is one more than the index it is compared to: a field value of 3
             ' must equal LastSectionIndex 2.
@@ -107,14 +107,14 @@ Module Fingerprints
         Friend Overrides Sub Write(ByVal bw As System.IO.BinaryWriter)
             bw.Write(12344536)
             bw.Write(Offset)
-            bw.Write(Checksum)
+            bw.Write(RecordNumber)
             bw.Write(LastSectionIndex)
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Fingerprint
             Dim record As FileRecordFingerprint = New FileRecordFingerprint
             record.Offset = br.ReadInt64()
-            record.Checksum = br.ReadInt64()
+            record.RecordNumber = br.ReadInt64()
             record.LastSectionIndex = br.ReadInt64()
             Return record
         End Function
@@ -126,8 +126,8 @@ Module Fingerprints
     Friend NotInheritable Class IndxFingerprint
         Inherits Fingerprint
 
-        Friend Checkpoint As Long
-        Friend MaskedTag As Long
+        Friend LogSequenceNumber As Long
+        Friend ParentReference As Long
 
         Friend Overrides Function Match(ByVal buf As EntryCodec.ScanBuffer, ByVal position As Integer) As Boolean
             Dim data As Byte() = buf.Data
@@ -152,11 +152,11 @@ Module Fingerprints
             ' least this far into the buffer.
             If entryOffset + position + 32L > data.Length Then Return False
 
-            ' Only the low 48 bits (six bytes) of that qword are compared, so MaskedTag must be
-            ' stored already masked.
+            ' Only the low 48 bits (six bytes) of that qword are compared, so ParentReference must
+            ' be stored already masked.
             Dim tag As Long = BitConverter.ToInt64(data, CInt(entryOffset + position + 16L)) And &HFFFFFFFFFFFFL
-            If tag <> MaskedTag Then Return False
-            If lsn <> Checkpoint Then Return False
+            If tag <> ParentReference Then Return False
+            If lsn <> LogSequenceNumber Then Return False
 
             Return True
         End Function
@@ -166,21 +166,21 @@ Module Fingerprints
         End Function
 
         ''' <summary>
-        ''' The type code goes first for ReadFingerprint, then Offset, Checkpoint and MaskedTag as
-        ''' Int64s. Read uses the same order.
+        ''' The type code goes first for ReadFingerprint, then Offset, LogSequenceNumber and
+        ''' ParentReference as Int64s. Read uses the same order.
         ''' </summary>
         Friend Overrides Sub Write(ByVal bw As System.IO.BinaryWriter)
             bw.Write(88765)
             bw.Write(Offset)
-            bw.Write(Checkpoint)
-            bw.Write(MaskedTag)
+            bw.Write(LogSequenceNumber)
+            bw.Write(ParentReference)
         End Sub
 
         Friend Shared Function Read(ByVal br As System.IO.BinaryReader) As Fingerprint
             Dim block As IndxFingerprint = New IndxFingerprint
             block.Offset = br.ReadInt64()
-            block.Checkpoint = br.ReadInt64()
-            block.MaskedTag = br.ReadInt64()
+            block.LogSequenceNumber = br.ReadInt64()
+            block.ParentReference = br.ReadInt64()
             Return block
         End Function
     End Class

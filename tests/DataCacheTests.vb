@@ -8,8 +8,8 @@ Public Class DataCacheTests
         DeepScan.Scanned.Add(Bits.Pack(0, 2), 3)
         EntryCodec.PointerTargets.Add(77, Bits.Pack(0, 2) * 1048576L + 40)
         EntryCodec.SlabStructures.Add(Bits.Pack(0, 2), New List(Of Fingerprints.Fingerprint) From {
-            New Fingerprints.FileRecordFingerprint With {.Offset = 16, .Checksum = 5, .LastSectionIndex = 2},
-            New Fingerprints.IndxFingerprint With {.Offset = 24, .Checkpoint = 9, .MaskedTag = 5},
+            New Fingerprints.FileRecordFingerprint With {.Offset = 16, .RecordNumber = 5, .LastSectionIndex = 2},
+            New Fingerprints.IndxFingerprint With {.Offset = 24, .LogSequenceNumber = 9, .ParentReference = 5},
             New Fingerprints.PointerFingerprint With {.Offset = 77 * 32},
             New FileSignatures.NameSignatureRule With {.Offset = 8, .SignatureIndices = New List(Of Integer) From {1, 4}}})
         DeepScan.Items.Add(New Signatures.TaggedBlockSignature With {.Offset = 1024, .totalLength = 2000})
@@ -40,7 +40,7 @@ Public Class DataCacheTests
             Assert.Equal(PackedFields.Pack(0, LayoutTypes.BoundKind.Parity, 1, 1, 3), BatchCodec.SlabStates(Bits.Pack(0, 2)).Place)
             Assert.Equal(12, BatchCodec.SlabLinks(Bits.Pack(0, 2)).Values.Single()(1)(Bits.Pack(0, 3)))
             Assert.Equal({Bits.Pack(0, 2)}, EntryCodec.SlabReferrers(Bits.Pack(0, 3)))
-            Assert.Equal(5, CType(EntryCodec.SlabStructures(Bits.Pack(0, 2))(0), Fingerprints.FileRecordFingerprint).Checksum)
+            Assert.Equal(5, CType(EntryCodec.SlabStructures(Bits.Pack(0, 2))(0), Fingerprints.FileRecordFingerprint).RecordNumber)
             Assert.Equal(before, Saved(second.Folder))
         End Using
     End Sub
