@@ -43,8 +43,8 @@ Friend Module BatchCodec
     End Class
 
     ''' <summary>
-    ''' Place is the PackedFields place (row, kind, space, column, width), -1 when unknown; Votes maps
-    ''' slabs of the same space to votes.
+    ''' Place is the PackedFields place (row, kind, space, column, width), -1 when unknown; Votes
+    ''' maps slabs of the same space to votes.
     ''' </summary>
     Friend NotInheritable Class BatchState
         Friend Place As Long = -1

@@ -17,8 +17,8 @@ Friend Module BlockHasher
 
             Dim retries As Integer = 0
 
-            ' While IsAllZeros flags the buffer, reread 6144 further on, at most three times; after that
-            ' the last read is used anyway.
+            ' While IsAllZeros flags the buffer, reread 6144 further on, at most three times; after
+            ' that the last read is used anyway.
             While retries < 3 And BufferUtil.IsAllZeros(sector.Bytes)
                 mediaCoordinate += 6144L
                 job.Volume.TryReadSector(mediaCoordinate, sector)

@@ -28,8 +28,8 @@ Module ClusterBuilder
     End Sub
     Private Sub remove_empty_slab_matches_from_match_lists()
 
-        ' Slabs whose Place is -1 are collected first and removed after the scan, so SlabStates is not
-        ' changed while its keys are enumerated.
+        ' Slabs whose Place is -1 are collected first and removed after the scan, so SlabStates is
+        ' not changed while its keys are enumerated.
         Dim slab_indexes_to_remove As New Queue(Of Int64)
 
         For Each slab_index As Int32 In BatchCodec.SlabStates.Keys
@@ -171,9 +171,9 @@ Module ClusterBuilder
 
     End Function
     ''' <summary>
-    ''' For each slab with metadata, every match slab listed in SlabReferrers passes its SlabReferences vote count to
-    ''' each source slab listed for it. Votes reaching the same source through several match slabs
-    ''' add up.
+    ''' For each slab with metadata, every match slab listed in SlabReferrers passes its
+    ''' SlabReferences vote count to each source slab listed for it. Votes reaching the same source
+    ''' through several match slabs add up.
     ''' </summary>
     Private Sub add_transitive_slabs_to_match_list()
 
@@ -414,8 +414,8 @@ Module ClusterBuilder
 
             With match_list_and_votes_memory.Item(i)
 
-                ' Membership in SlabStates is checked live. A target attached earlier in this pass can
-                ' act as a source later in the same pass.
+                ' Membership in SlabStates is checked live. A target attached earlier in this pass
+                ' can act as a source later in the same pass.
                 If BatchCodec.SlabStates.ContainsKey(.SourceNode) = False Then Continue For
                 ' A slab is only attached once, by its highest-scoring link, because the list is
                 ' sorted and a target already in SlabStates is skipped.
@@ -679,8 +679,8 @@ Module ClusterBuilder
         DebugLog.LogFormat(StringTable.GetString(-1707682841), Now.Subtract(start_time).TotalSeconds, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing)
 
         start_time = Now
-        ' Slabs of dropped pools leave SlabStates here, so they cannot act as sources when inference runs
-        ' again.
+        ' Slabs of dropped pools leave SlabStates here, so they cannot act as sources when inference
+        ' runs again.
         remove_pools_that_have_less_than_6_elements()
         ' Emptied so the next identify_slab_pools call puts its holding list at index 0.
         slabs_attributed_to_pools.Clear()
@@ -712,8 +712,8 @@ Module ClusterBuilder
 
             Else
 
-                ' This holds because pool pruning removes slabs from SlabStates and from the pool list
-                ' together.
+                ' This holds because pool pruning removes slabs from SlabStates and from the pool
+                ' list together.
                 Trace.Assert(BatchCodec.SlabStates.ContainsKey(slabs_attributed_to_pools.Item(pool_index).Item(0)), StringTable.GetString(-1707683679))
 
                 Dim slab_meta As BatchCodec.BatchState = BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(pool_index).Item(0))
@@ -884,8 +884,8 @@ Module ClusterBuilder
 
             Dim slabs_found As New HashSet(Of Int64)
 
-            ' If slabs_found.Contains reports True for any slab's packed state in either pool, the merge
-            ' is abandoned and both pools stay as they are.
+            ' If slabs_found.Contains reports True for any slab's packed state in either pool, the
+            ' merge is abandoned and both pools stay as they are.
             For x As Int32 = 0 To slabs_attributed_to_pools.Item(first_pool_index).Count - 1
 
                 Dim packed_state = BatchCodec.SlabStates.Item(slabs_attributed_to_pools.Item(first_pool_index).Item(x)).Place
@@ -964,8 +964,8 @@ Module ClusterBuilder
     End Class
 
     ''' <summary>
-    ''' Tier and Variant are the SlabLinks keys the link was read from, and sorting puts the highest Score
-    ''' first.
+    ''' Tier and Variant are the SlabLinks keys the link was read from, and sorting puts the highest
+    ''' Score first.
     ''' </summary>
     Private NotInheritable Class ScoredLink
         Implements IComparable(Of ScoredLink)

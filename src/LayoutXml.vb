@@ -265,12 +265,14 @@ Friend Module LayoutXml
                 End If
             Next
 
-            ' An empty path gives Markers.EmptySource, so the Nothing check below does not fire for it.
+            ' An empty path gives Markers.EmptySource, so the Nothing check below does not fire for
+            ' it.
             Dim source As Sources.Context = ParseSource(sourcePath)
             If source Is Nothing Then
                 Throw New Exception(StringTable.GetString(-1707685932) & sourcePath)
             End If
-            ' A length of 0 or an absent length takes the whole source as reported by LengthInSectors.
+            ' A length of 0 or an absent length takes the whole source as reported by
+            ' LengthInSectors.
             If length = 0 Then
                 length = source.LengthInSectors()
             End If

@@ -310,8 +310,8 @@ Public Class MainWnd
                                 Dim dtElapsed As TimeSpan = Now.Subtract(dtPStart)
                                 Dim dElapsedSeconds As Double = dtElapsed.TotalSeconds
                                 ' Remaining time is elapsed time per unit since the baseline,
-                                ' multiplied by the units left. Example with PhaseDone of 1000: baseline
-                                ' 100, now 300 after 60 s, gives 60 / 200 * 700 = 210 s.
+                                ' multiplied by the units left. Example with PhaseDone of 1000:
+                                ' baseline 100, now 300 after 60 s, gives 60 / 200 * 700 = 210 s.
                                 Dim dRoughEstimate As Double = dElapsedSeconds / (iPProgress - iPBeforeStart) * (ProgressReporter.PhaseDone - iPProgress)
                                 strRemaining = " - approximately " + AppHost.FormatDuration(dRoughEstimate) + " remaining"
                                 iPBeforeDone = iPProgress
@@ -339,8 +339,8 @@ Public Class MainWnd
 
         ' Compute progress
         Dim iP1Progress, iP2Progress, iP3Progress As Integer
-        ' The bars have Maximum 1000, and ProgressBar.Value throws outside 0..Maximum, so ReadPhases must
-        ' report values in that range.
+        ' The bars have Maximum 1000, and ProgressBar.Value throws outside 0..Maximum, so ReadPhases
+        ' must report values in that range.
         ProgressReporter.ReadPhases(iP1Progress, iP2Progress, iP3Progress)
 
         ' Update GUI
@@ -445,7 +445,8 @@ Public Class MainWnd
 
         ShowInTabPage(TabFindDisksProgress)
         BtnStop.Enabled = True
-        ' The list is a copy of the source array, so the search does not share EntryCodec.CheckedSources.
+        ' The list is a copy of the source array, so the search does not share
+        ' EntryCodec.CheckedSources.
         CombinationSearch.StartSearch(New List(Of Sources.Context)(EntryCodec.CheckedSources), listFrames)
 
     End Sub

@@ -1,6 +1,6 @@
 ''' <summary>
-''' Progress of the three deep-scan phases, each from 0 to PhaseDone, written by the scan and read by
-''' the window's timer.
+''' Progress of the three deep-scan phases, each from 0 to PhaseDone, written by the scan and read
+''' by the window's timer.
 ''' </summary>
 Friend Module ProgressReporter
 
