@@ -736,7 +736,7 @@ Module RecoveryScanner
 
             Dim disks As New SortedList(Of String, Sources.Context)
 
-            ' Keying by SourcePath and jv lists a disk once even when several frames use it.
+            ' Keying by SourcePath and GetDescription lists a disk once even when several frames use it.
             For poolIndex As Integer = 0 To group._pools.Count - 1
                 For childIndex As Integer = 0 To group._pools(poolIndex)._children.Count - 1
 
