@@ -280,7 +280,7 @@ Module Signatures
                         tag = BitConverter.ToUInt32(buf, CInt(childPos))
                         If tag = &H749B4D11 Then
                             size = ReadVarInt(buf, CInt(childPos + 4))
-                            Dim sectorSize As Long = Math.Min(262144L, 262144L)
+                            Dim sectorSize As Long = 262144L
                             Dim inSector As Long = childPos Mod sectorSize
                             ' The body is clamped so that it does not cross a 262144-byte
                             ' boundary. A childPos of 262000 allows at most 144 bytes.
@@ -456,8 +456,8 @@ Module Signatures
 
             ' Both chunks must fall in the same 262144-byte window. A chunk at 262100 with length
             ' 200 puts the second at 262300 in the next window, so it is rejected.
-            Dim firstSector As Integer = CInt(position \ Math.Min(262144L, 262144L))
-            Dim secondSector As Integer = CInt(secondoffset \ Math.Min(262144L, 262144L))
+            Dim firstSector As Integer = CInt(position \ 262144L)
+            Dim secondSector As Integer = CInt(secondoffset \ 262144L)
             If firstSector <> secondSector Then Return Nothing
 
             position = CInt(secondoffset)
